@@ -511,6 +511,13 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>The current space: model space (the stand-in has no layout tabs).</summary>
+        Public ReadOnly Property CurrentSpaceId As ObjectId
+            Get
+                Return CType(mBlockTable.Obj(), BlockTable)(BlockTableRecord.ModelSpace)
+            End Get
+        End Property
+
         Public Property Clayer As ObjectId
             Get
                 Return Header.Clayer

@@ -1,0 +1,149 @@
+Imports Bricscad.ApplicationServices
+Imports Bricscad.EditorInput
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+Namespace Global.TORTERIO.TORTERIOAcadConn
+
+    ''' <summary>
+    ''' Drawing helpers: spaces, selections, attributes and angles. They work on the database and
+    ''' transaction handed in, so side databases without a document work too.
+    ''' </summary>
+    Public Module TORTERIOAcTools
+
+        '--------------------------------------------------------------- spaces and tables
+
+        Public Function getModelSpace(ByVal tr As Transaction, ByVal db As Database, ByVal mode As OpenMode) As BlockTableRecord
+            Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+            Return tr.GetObject(bt(BlockTableRecord.ModelSpace), mode)
+        End Function
+
+        ''' <summary>The space that is current in the database (model space or the current layout).</summary>
+        Public Function getActiveSpace(ByVal tr As Transaction, ByVal db As Database, ByVal mode As OpenMode) As BlockTableRecord
+            Return tr.GetObject(db.CurrentSpaceId, mode)
+        End Function
+
+        ''' <summary>The ids of all references of the named block, nested ones too; empty when there are none.</summary>
+        Public Function getBlockRefsByName(ByVal tr As Transaction, ByVal db As Database, ByVal blockName As String) As ObjectIdCollection
+            Dim ids As New ObjectIdCollection
+            Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+            If Not bt.Has(blockName) Then Return ids
+            Dim defId As ObjectId = bt(blockName)
+            For Each btrId As ObjectId In bt
+                Dim btr As BlockTableRecord = tr.GetObject(btrId, OpenMode.ForRead)
+                For Each id As ObjectId In btr
+                    Dim br As BlockReference = TryCast(tr.GetObject(id, OpenMode.ForRead), BlockReference)
+                    If br IsNot Nothing AndAlso br.BlockTableRecord = defId Then ids.Add(id)
+                Next
+            Next
+            Return ids
+        End Function
+
+        '--------------------------------------------------------------- selections
+
+        ''' <summary>The user's selection (askUser, with the prompt) or all entities that pass the filter; Nothing when none.</summary>
+        Private Function SelectEntities(ByVal ed As Editor, ByVal filter As SelectionFilter, ByVal askUser As Boolean, ByVal prompt As String) As SelectionSet
+            Dim res As PromptSelectionResult
+            If askUser Then
+                Dim opts As New PromptSelectionOptions
+                If prompt <> "" Then opts.MessageForAdding = prompt
+                res = ed.GetSelection(opts, filter)
+            Else
+                res = ed.SelectAll(filter)
+            End If
+            Return If(res.Status = PromptStatus.OK, res.Value, Nothing)
+        End Function
+
+        ''' <summary>Entities on layers matching the pattern, picked by the user or all of them; Nothing when none.</summary>
+        Public Function getSelectionSet(ByVal ed As Editor, ByVal layerPattern As String, ByVal reserved As Boolean, ByVal askUser As Boolean, Optional ByVal prompt As String = "") As SelectionSet
+            Return SelectEntities(ed, New SelectionFilter({New TypedValue(DxfCode.LayerName, layerPattern)}), askUser, prompt)
+        End Function
+
+        ''' <summary>What the user picks, on layers matching the filter ("" for any layer); Nothing when none.</summary>
+        Public Function getSelectionSet_byUser(ByVal ed As Editor, ByVal prompt As String, ByVal reserved As Boolean, ByVal layerFilter As String) As SelectionSet
+            Return SelectEntities(ed, If(layerFilter = "", Nothing, New SelectionFilter({New TypedValue(DxfCode.LayerName, layerFilter)})), True, prompt)
+        End Function
+
+        ''' <summary>Entities whose type matches ("Text,MText", "*TEXT") on layers matching the pattern; Nothing when none.</summary>
+        Public Function getSelectionSet_ByObjectType(ByVal ed As Editor, ByVal typeFilter As String, ByVal layerPattern As String, ByVal reserved As Boolean, ByVal askUser As Boolean, ByVal prompt As String) As SelectionSet
+            Return SelectEntities(ed, New SelectionFilter({New TypedValue(DxfCode.Start, typeFilter), New TypedValue(DxfCode.LayerName, layerPattern)}), askUser, prompt)
+        End Function
+
+        ''' <summary>References of blocks whose name matches, on layers matching the pattern; Nothing when none.</summary>
+        Public Function getSelectionSet_ByBlockNames(ByVal ed As Editor, ByVal blockPattern As String, ByVal layerPattern As String, ByVal reserved As Boolean, ByVal askUser As Boolean, ByVal prompt As String) As SelectionSet
+            Return SelectEntities(ed, New SelectionFilter({New TypedValue(DxfCode.Start, "INSERT"), New TypedValue(DxfCode.BlockName, blockPattern),
+                                                          New TypedValue(DxfCode.LayerName, layerPattern)}), askUser, prompt)
+        End Function
+
+        ''' <summary>The selected objects, opened in the mode; Nothing for no selection.</summary>
+        Public Function SelectionSet_to_DBObjectCollection(ByVal ss As SelectionSet, ByVal tr As Transaction, ByVal mode As OpenMode) As DBObjectCollection
+            If ss Is Nothing Then Return Nothing
+            Dim objs As New DBObjectCollection
+            For Each id As ObjectId In ss.GetObjectIds()
+                objs.Add(tr.GetObject(id, mode))
+            Next
+            Return objs
+        End Function
+
+        ''' <summary>The ids of the curves on the layer: all of them (allOnLayer) or those the user picks; never Nothing.</summary>
+        Public Function selectMultipleCurves(ByVal doc As Document, ByVal prompt As String, ByVal layer As String, ByVal allOnLayer As Boolean,
+                                             ByVal reserved5 As Boolean, ByVal reserved6 As Boolean, ByVal reserved7 As Boolean, ByVal reserved8 As Boolean, ByVal reserved9 As Boolean) As ObjectIdCollection
+            Dim filter As New SelectionFilter({New TypedValue(DxfCode.Start, "LINE,LWPOLYLINE,POLYLINE,CIRCLE,ARC,ELLIPSE,SPLINE"), New TypedValue(DxfCode.LayerName, layer)})
+            Dim ss As SelectionSet = SelectEntities(doc.Editor, filter, Not allOnLayer, prompt)
+            Return If(ss Is Nothing, New ObjectIdCollection, New ObjectIdCollection(ss.GetObjectIds()))
+        End Function
+
+        Public Function selectMultipleCurves(ByVal tr As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal layer As String, ByVal allOnLayer As Boolean, ByVal mode As OpenMode,
+                                             ByVal reserved7 As Boolean, ByVal reserved8 As Boolean, ByVal reserved9 As Boolean, ByVal reserved10 As Boolean) As ObjectIdCollection
+            Return selectMultipleCurves(doc, prompt, layer, allOnLayer, reserved7, reserved8, reserved9, reserved10, False)
+        End Function
+
+        '--------------------------------------------------------------- attributes
+
+        ''' <summary>The attribute reference with the tag (any case), opened in the mode; Nothing when there is none.</summary>
+        Public Function BlockRefGetAttRef(ByVal tr As Transaction, ByVal attCol As AttributeCollection, ByVal tag As String, ByVal mode As OpenMode) As AttributeReference
+            For Each id As ObjectId In attCol
+                Dim att As AttributeReference = tr.GetObject(id, OpenMode.ForRead)
+                If String.Equals(att.Tag, tag, StringComparison.OrdinalIgnoreCase) Then Return tr.GetObject(id, mode)
+            Next
+            Return Nothing
+        End Function
+
+        ''' <summary>The tag's text; "" when the tag is missing.</summary>
+        Public Function BlockRefGetAttValue(ByVal tr As Transaction, ByVal attCol As AttributeCollection, ByVal tag As String) As String
+            Dim att As AttributeReference = BlockRefGetAttRef(tr, attCol, tag, OpenMode.ForRead)
+            Return If(att Is Nothing, "", att.TextString)
+        End Function
+
+        ''' <summary>Sets the tag's text; a missing tag is left alone.</summary>
+        Public Sub BlockRefSetAttValue(ByVal tr As Transaction, ByVal attCol As AttributeCollection, ByVal tag As String, ByVal value As String, ByVal reserved5 As Boolean, ByVal reserved6 As Boolean)
+            Dim att As AttributeReference = BlockRefGetAttRef(tr, attCol, tag, OpenMode.ForWrite)
+            If att IsNot Nothing Then att.TextString = value
+        End Sub
+
+        '--------------------------------------------------------------- angles
+
+        ''' <summary>The angle of p1 to p2 in plan, in radians (-pi to pi).</summary>
+        Public Function getAngle(ByVal p1 As Point3d, ByVal p2 As Point3d) As Double
+            Return Math.Atan2(p2.Y - p1.Y, p2.X - p1.X)
+        End Function
+
+        Public Function getAngle(ByVal p1 As Point2d, ByVal p2 As Point2d) As Double
+            Return Math.Atan2(p2.Y - p1.Y, p2.X - p1.X)
+        End Function
+
+        ''' <summary>newAngle - oldAngle, brought into (-pi, pi].</summary>
+        Public Function getAngleDiff(ByVal newAngle As Double, ByVal oldAngle As Double) As Double
+            Dim d As Double = newAngle - oldAngle
+            While d > Math.PI
+                d -= 2 * Math.PI
+            End While
+            While d <= -Math.PI
+                d += 2 * Math.PI
+            End While
+            Return d
+        End Function
+
+    End Module
+
+End Namespace
