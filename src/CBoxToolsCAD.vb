@@ -51,6 +51,12 @@ Public Module CBoxToolsCAD
         Return insertBlockRef(bt(blockName), space, position, rotation, scale, layerId, db, tr)
     End Function
 
+    ''' <summary>The id of the block definition with the name; a null id when the drawing has none.</summary>
+    Public Function getBlockDefByBlockName(ByVal blockName As String, ByVal reserved2 As Boolean, ByVal reserved3 As Boolean, ByVal db As Database, ByVal tr As Transaction) As ObjectId
+        Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+        Return If(bt.Has(blockName), bt(blockName), ObjectId.Null)
+    End Function
+
     Public Class CBoxConstants
         ''' <summary>Group "CAD, various" by LanguageCodeAsInt (0 German, 1 English).</summary>
         Public Shared ReadOnly CBoxGroupName_CADDIV As New List(Of String) From {"CAD, Diverses", "CAD, various"}

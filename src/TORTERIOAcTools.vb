@@ -132,6 +132,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return Math.Atan2(p2.Y - p1.Y, p2.X - p1.X)
         End Function
 
+        ''' <summary>The point at the distance from the base point in the direction of the angle (radians) in plan.</summary>
+        Public Function getPolarPoint(ByVal basePnt As Point3d, ByVal dist As Double, ByVal angle As Double) As Point3d
+            Return New Point3d(basePnt.X + dist * Math.Cos(angle), basePnt.Y + dist * Math.Sin(angle), basePnt.Z)
+        End Function
+
         ''' <summary>newAngle - oldAngle, brought into (-pi, pi].</summary>
         Public Function getAngleDiff(ByVal newAngle As Double, ByVal oldAngle As Double) As Double
             Dim d As Double = newAngle - oldAngle
