@@ -1,5 +1,5 @@
 ' Stand-in for the CAD program's entities (namespace Teigha.DatabaseServices): the entity base with
-' layer, colour and linetype, curves, lines and lightweight polylines, with real geometry.
+' layer, colour and linetype, curves, lines, lightweight polylines, circles and points, with real geometry.
 Imports Teigha.Colors
 Imports Teigha.Geometry
 
@@ -264,6 +264,21 @@ Namespace Teigha.DatabaseServices
             Return p(i).GetVectorTo(p(i + 1)) / ParamStep
         End Function
 
+        ''' <summary>A copy outside the database, projected along the direction onto the plane.</summary>
+        Public Function GetProjectedCurve(planeToProjectOn As Plane, projectionDirection As Vector3d) As Curve
+            Dim n As Vector3d = planeToProjectOn.Normal, d As Vector3d = projectionDirection
+            Dim k As Double = n.DotProduct(d), h As Double = n.DotProduct(planeToProjectOn.PointOnPlane.GetAsVector())
+            ' p - d * (n.p - h) / k, row by row.
+            Dim dir() As Double = {d.X, d.Y, d.Z}, v(11) As Double
+            For r As Integer = 0 To 2
+                v(r * 4) = If(r = 0, 1, 0) - dir(r) * n.X / k
+                v(r * 4 + 1) = If(r = 1, 1, 0) - dir(r) * n.Y / k
+                v(r * 4 + 2) = If(r = 2, 1, 0) - dir(r) * n.Z / k
+                v(r * 4 + 3) = dir(r) * h / k
+            Next
+            Return CType(GetTransformedCopy(New Matrix3d(v)), Curve)
+        End Function
+
         ''' <summary>The area enclosed in plan; zero for an open curve.</summary>
         Public Overridable ReadOnly Property Area As Double
             Get
@@ -483,6 +498,91 @@ Namespace Teigha.DatabaseServices
                     AddVertexAt(mVertices.Count, New Point2d(n(0), n(1)), If(n.Length > 2, n(2), 0), If(n.Length > 3, n(3), 0), If(n.Length > 4, n(4), 0))
                 Next
             End If
+        End Sub
+    End Class
+
+    ''' <summary>A circle in a plane parallel to XY, drawn as a 64-sided polygon; its parameter runs from 0 to 2 pi.</summary>
+    Partial Public Class Circle
+        Inherits Curve
+        Friend mCenter As Point3d
+        Friend mRadius As Double
+
+        Public Sub New()
+        End Sub
+
+        Public ReadOnly Property Center As Point3d
+            Get
+                Return mCenter
+            End Get
+        End Property
+
+        Public ReadOnly Property Radius As Double
+            Get
+                Return mRadius
+            End Get
+        End Property
+
+        Public Overrides Property Closed As Boolean
+            Get
+                Return True
+            End Get
+            Set(value As Boolean)
+                Throw New InvalidOperationException("eNotApplicable")
+            End Set
+        End Property
+
+        Friend Overrides Function PathPoints() As List(Of Point3d)
+            Return Enumerable.Range(0, 65).Select(Function(i) mCenter + New Vector3d(Math.Cos(i * ParamStep), Math.Sin(i * ParamStep), 0) * mRadius).ToList()
+        End Function
+
+        Friend Overrides ReadOnly Property ParamStep As Double
+            Get
+                Return 2 * Math.PI / 64
+            End Get
+        End Property
+
+        ''' <summary>The nearest point on the circle itself.</summary>
+        Public Overrides Function GetClosestPointTo(point As Point3d, extend As Boolean) As Point3d
+            Dim v As New Vector3d(point.X - mCenter.X, point.Y - mCenter.Y, 0)
+            Return mCenter + If(v.Length = 0, Vector3d.XAxis, v.GetNormal()) * mRadius
+        End Function
+
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            mCenter = mCenter.TransformBy(m)
+            mRadius *= Vector3d.XAxis.TransformBy(m).Length
+        End Sub
+
+        Friend Overrides Sub Persist(io As DwgIO)
+            MyBase.Persist(io)
+            io.Value("Center", mCenter)
+            io.Value("Radius", mRadius)
+        End Sub
+    End Class
+
+    Partial Public Class DBPoint
+        Inherits Entity
+        Friend mPosition As Point3d
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(position As Point3d)
+            mPosition = position
+        End Sub
+
+        Public ReadOnly Property Position As Point3d
+            Get
+                Return mPosition
+            End Get
+        End Property
+
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            mPosition = mPosition.TransformBy(m)
+        End Sub
+
+        Friend Overrides Sub Persist(io As DwgIO)
+            MyBase.Persist(io)
+            io.Value("Position", mPosition)
         End Sub
     End Class
 
