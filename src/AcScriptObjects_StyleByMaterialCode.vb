@@ -226,7 +226,7 @@ Public Class AcScriptObjects_StyleByMaterialCode
 
 
             'check validity of input
-            If Not String.IsNullOrWhiteSpace(pFilePath) OrElse System.IO.File.Exists(pFilePath) Then
+            If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso System.IO.File.Exists(pFilePath) Then
 
                 'Read the Register file
                 Dim package As OfficeOpenXml.ExcelPackage = Nothing

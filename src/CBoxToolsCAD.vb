@@ -57,6 +57,17 @@ Public Module CBoxToolsCAD
         Return If(bt.Has(blockName), bt(blockName), ObjectId.Null)
     End Function
 
+    ''' <summary>
+    ''' Whether the value matches one of the patterns (wildcards * ? #, "*" matches everything); the
+    ''' patterns are trimmed, and the comparison is as the caller's case leaves it.
+    ''' </summary>
+    Public Function isStringPartOfList(ByVal value As String, ByVal patterns As String(), ByVal reserved As Boolean) As Boolean
+        For Each pattern As String In patterns
+            If value Like pattern.Trim() Then Return True
+        Next
+        Return False
+    End Function
+
     Public Class CBoxConstants
         ''' <summary>Group "CAD, various" by LanguageCodeAsInt (0 German, 1 English).</summary>
         Public Shared ReadOnly CBoxGroupName_CADDIV As New List(Of String) From {"CAD, Diverses", "CAD, various"}

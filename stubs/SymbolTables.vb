@@ -90,6 +90,7 @@ Namespace Teigha.DatabaseServices
 
         Friend mEntities As New List(Of ObjectId)
         Friend mOrigin As Point3d
+        Friend mIsXref, mIsOverlay, mIsProxy As Boolean
 
         Public Property Origin As Point3d
             Get
@@ -109,6 +110,25 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property IsAnonymous As Boolean
             Get
                 Return mName.StartsWith("*") AndAlso Not IsLayout
+            End Get
+        End Property
+
+        Public ReadOnly Property IsFromExternalReference As Boolean
+            Get
+                Return mIsXref
+            End Get
+        End Property
+
+        Public ReadOnly Property IsFromOverlayReference As Boolean
+            Get
+                Return mIsOverlay
+            End Get
+        End Property
+
+        ''' <summary>A record that an application not loaded here made.</summary>
+        Public ReadOnly Property IsAProxy As Boolean
+            Get
+                Return mIsProxy
             End Get
         End Property
 
@@ -139,6 +159,10 @@ Namespace Teigha.DatabaseServices
         Friend Overrides Sub Persist(io As DwgIO)
             MyBase.Persist(io)
             io.Value("Origin", mOrigin)
+            io.Value("IsFromExternalReference", mIsXref)
+            io.Value("IsFromOverlayReference", mIsOverlay)
+            io.Value("IsAProxy", mIsProxy)
+            PersistDynamic(io)
         End Sub
 
         Friend Overrides Function OwnedIds() As IEnumerable(Of ObjectId)

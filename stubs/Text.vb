@@ -573,6 +573,7 @@ Namespace Teigha.DatabaseServices
                 Dim n() As Double = DwgIO.Nums(s)
                 mScale = New Scale3d(n(0), n(1), n(2))
             End If
+            PersistDynamic(io)
         End Sub
 
         Friend Overrides Function OwnedIds() As IEnumerable(Of ObjectId)
