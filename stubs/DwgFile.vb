@@ -99,11 +99,12 @@ Namespace Teigha.DatabaseServices
             If s IsNot Nothing Then v = New ObjectId(Db, Convert.ToInt64(s, 16))
         End Sub
 
-        ''' <summary>The entity's layer, by name; a layer that the drawing lacks is made.</summary>
+        ''' <summary>The entity's layer, by name ("0" when none is written); a layer that the drawing lacks is made.</summary>
         Friend Sub Layer(ByRef v As ObjectId)
             Dim rec As SymbolTableRecord = TryCast(v.Obj(), SymbolTableRecord)
             Dim s As String = Text("Layer", If(rec Is Nothing, "", rec.Name), rec Is Nothing)
-            If s Is Nothing Then Return
+            If Not Reading Then Return
+            If s Is Nothing Then s = "0"
             Dim lt As LayerTable = CType(Db.LayerTableId.Obj(), LayerTable)
             If Not lt.Has(s) Then lt.Add(New LayerTableRecord With {.Name = s})
             v = lt(s)
