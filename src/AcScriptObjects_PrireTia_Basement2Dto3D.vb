@@ -323,7 +323,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                     Dim LineVect As Vector3d = Diag.StartPoint.GetVectorTo(Diag.EndPoint)
                                     'Wenn nicht Richtung von StartPnt zu EndPnt so soll mit umgekehrter Sortierung durchgelaufen werden -> istInvertedDirection = True
                                     Dim isInvDir As Boolean = True
-                                    ' Tolerance(equal point 0.5, equal vector 0.00001). The order
+                                    ' Tolerance(equal vector 0.5, equal point 0.00001). The order
                                     ' is kept only when the text runs from the diagonal's start
                                     ' towards its end within the vector tolerance. Any other text
                                     ' angle reverses it, and so does the zero vector returned for
@@ -715,7 +715,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
             If Not String.IsNullOrWhiteSpace(TextStr) Then
                 If TextStr.ToUpper.Contains(TextStart.ToUpper) Then
                     'gefundener Text ist kompatibel und kann erst bearbeitet werden
-                    Dim NewText As String = TextStr.Substring(TextStr.LastIndexOf(TextStart) + TextStart.Length).Trim()
+                    Dim NewText As String = TextStr.Substring(TextStr.ToUpper.LastIndexOf(TextStart.ToUpper) + TextStart.Length).Trim()
 
                     ' Val reads only '.' as the decimal separator and stops at the first character
                     ' that cannot belong to a number. Example: "2,35 m" becomes "2.35 m" and then
@@ -768,7 +768,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
             If Not String.IsNullOrWhiteSpace(TextStr) Then
                 If TextStr.ToUpper.Contains(TextStart.ToUpper) AndAlso TextStr.ToUpper.Contains(TextSep.ToUpper) Then
                     'gefundener Text ist kompatibel und kann erst bearbeitet werden
-                    Dim NewText As String = TextStr.Substring(TextStr.LastIndexOf(TextStart) + TextStart.Length).Trim()
+                    Dim NewText As String = TextStr.Substring(TextStr.ToUpper.LastIndexOf(TextStart.ToUpper) + TextStart.Length).Trim()
 
                     ' Splitting the upper-cased text on the upper-cased separator makes the
                     ' separator case-insensitive. A separator that appears twice yields three

@@ -98,6 +98,38 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return selectMultipleCurves(doc, prompt, layer, allOnLayer, reserved7, reserved8, reserved9, reserved10, False)
         End Function
 
+        ''' <summary>The entity the user picks (nested: also one inside a block) that passes the test, opened in the mode; a pick that fails it asks again. Nothing on cancel or an empty answer.</summary>
+        Private Function PickEntity(ByVal tr As Transaction, ByVal ed As Editor, ByVal prompt As String, ByVal nested As Boolean, ByVal accept As Func(Of DBObject, Boolean), ByVal mode As OpenMode) As DBObject
+            Do
+                Dim res As PromptEntityResult = If(nested, ed.GetNestedEntity(New PromptNestedEntityOptions(prompt)), ed.GetEntity(prompt))
+                If res.Status = PromptStatus.Cancel OrElse res.Status = PromptStatus.None Then Return Nothing
+                If res.Status = PromptStatus.OK AndAlso accept(tr.GetObject(res.ObjectId, OpenMode.ForRead)) Then Return tr.GetObject(res.ObjectId, mode)
+            Loop
+        End Function
+
+        ''' <summary>One entity the user picks whose class name ("AcDbText") is one of the names; Nothing on cancel.</summary>
+        Public Function selectSingle_byGeomName(ByVal tr As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal classNames As String(), ByVal mode As OpenMode, ByVal reserved As Boolean) As DBObject
+            Return PickEntity(tr, doc.Editor, prompt, False, Function(o) classNames.Contains(o.ObjectClass.Name, StringComparer.OrdinalIgnoreCase), mode)
+        End Function
+
+        ''' <summary>One curve the user picks; Nothing on cancel.</summary>
+        Public Function selectSingleCurve(ByVal tr As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal mode As OpenMode, ByVal reserved As Boolean) As Curve
+            Return PickEntity(tr, doc.Editor, prompt, False, Function(o) TypeOf o Is Curve, mode)
+        End Function
+
+        ''' <summary>One entity, also inside a block, whose class name matches the wildcard ("*LINE*"); Nothing on cancel.</summary>
+        Public Function selectSingleNested_byGeomName(ByVal tr As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal classPattern As String, ByVal mode As OpenMode,
+                                                      ByVal reserved6 As String, ByVal reserved7 As Double()) As DBObject
+            Return PickEntity(tr, doc.Editor, prompt, True, Function(o) o.ObjectClass.Name.ToUpper Like classPattern.ToUpper, mode)
+        End Function
+
+        ''' <summary>The point the user gives; True when one was given.</summary>
+        Public Function getPoint(ByVal ed As Editor, ByVal prompt As String, ByRef pnt As Point3d) As Boolean
+            Dim res As PromptPointResult = ed.GetPoint(prompt)
+            If res.Status = PromptStatus.OK Then pnt = res.Value
+            Return res.Status = PromptStatus.OK
+        End Function
+
         '--------------------------------------------------------------- attributes
 
         ''' <summary>The attribute reference with the tag (any case), opened in the mode; Nothing when there is none.</summary>

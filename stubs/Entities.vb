@@ -460,6 +460,12 @@ Namespace Teigha.DatabaseServices
             mVertices(index) = v
         End Sub
 
+        ''' <summary>The straight segment from vertex index to the next (the first after the last); an arc segment throws.</summary>
+        Public Function GetLineSegmentAt(index As Integer) As LineSegment3d
+            If mVertices(index).Bulge <> 0 Then Throw New InvalidOperationException("eNotApplicable")
+            Return New LineSegment3d(GetPoint3dAt(index), GetPoint3dAt((index + 1) Mod mVertices.Count))
+        End Function
+
         Public ReadOnly Property Length As Double
             Get
                 Return GetDistanceAtParameter(EndParam)

@@ -43,7 +43,7 @@ Namespace Teigha.Runtime
         ' Class and DXF names that do not follow "AcDb" & type name and the upper-case type name.
         Private Shared ReadOnly Names As New Dictionary(Of String, String()) From {
             {"DBText", {"AcDbText", "TEXT"}}, {"DBPoint", {"AcDbPoint", "POINT"}},
-            {"Polyline", {"AcDbPolyline", "LWPOLYLINE"}}, {"Polyline3d", {"AcDb3dPolyline", "POLYLINE"}},
+            {"Polyline", {"AcDbPolyline", "LWPOLYLINE"}}, {"Polyline3d", {"AcDb3dPolyline", "POLYLINE"}}, {"PolylineVertex3d", {"AcDb3dPolylineVertex", "VERTEX"}},
             {"PolyFaceMesh", {"AcDbPolyFaceMesh", "POLYLINE"}}, {"Solid3d", {"AcDb3dSolid", "3DSOLID"}},
             {"Face", {"AcDbFace", "3DFACE"}}, {"BlockReference", {"AcDbBlockReference", "INSERT"}},
             {"AttributeReference", {"AcDbAttribute", "ATTRIB"}}, {"AttributeDefinition", {"AcDbAttributeDefinition", "ATTDEF"}},
