@@ -28,7 +28,7 @@ Namespace Teigha.DatabaseServices
         End Function
 
         Friend Overrides Function PathPoints() As List(Of Point3d)
-            Dim l As List(Of Point3d) = mVertices.Select(Function(id) CType(id.Obj(), PolylineVertex3d)).Where(Function(v) Not v.IsErased).Select(Function(v) v.mPosition).ToList()
+            Dim l As List(Of Point3d) = mVertices.Select(Function(id) CType(id.Obj(), PolylineVertex3d).mPosition).ToList()
             If mClosed AndAlso l.Count > 0 Then l.Add(l(0))
             Return l
         End Function
