@@ -267,7 +267,7 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
 
           For Each myID As ObjectId In myBlocks
             Dim myBlockRef As BlockReference = baseTransaction.GetObject(myID, OpenMode.ForRead)
-            Dim myAttrColl As AttributeCollection = myBlockRef.AttributeCollection
+            Dim myAttrColl As Teigha.DatabaseServices.AttributeCollection = myBlockRef.AttributeCollection
             Dim myRoom As String = BlockRefGetAttValue(baseTransaction, myAttrColl, "RAUM_BEZEICHNUNG")
 
             ' Rows are tried in sheet order and the first matching row wins through Exit For, so
@@ -316,7 +316,7 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
     ''' <summary>
     ''' True when every search pair names an attribute whose value equals the sheet value exactly.
     ''' </summary>
-    Private Function matchAttributes(ByRef TrAct As Transaction, ByRef AttrColl As AttributeCollection, Filter As FilterClass.SearchCriteria) As Boolean
+    Private Function matchAttributes(ByRef TrAct As Transaction, ByRef AttrColl As Teigha.DatabaseServices.AttributeCollection, Filter As FilterClass.SearchCriteria) As Boolean
       ' Starts True, so an empty search list matches any block. All pairs must be equal for a
       ' match.
       Dim myRetVal As Boolean = True

@@ -11,7 +11,7 @@ Imports Teigha.GraLib
 Imports Teigha.Colors
 Imports Teigha.Interop
 
-Imports BricsCAD = Bricscad.ApplicationServices.Core.Application
+Imports BricsCAD_ = Bricscad.ApplicationServices.Core.Application
 Imports System.ComponentModel
 Imports System.Drawing.Design
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
@@ -256,7 +256,7 @@ Imports CBox_BASE
                             ' attribute collections are not read.
                             If normalDBObject_BL.ObjectId.IsValid = True AndAlso normalDBObject_BL.ObjectId.IsErased = False Then
 
-                                Dim tColl As AttributeCollection = normalDBObject_BL.AttributeCollection
+                                Dim tColl As Teigha.DatabaseServices.AttributeCollection = normalDBObject_BL.AttributeCollection
                                 For Each blcAttribId_Org As ObjectId In tColl
                                     ' Each attribute is opened through the same transaction, so
                                     ' its change is committed or discarded together with the text

@@ -75,6 +75,12 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
                                                           New TypedValue(DxfCode.LayerName, layerPattern)}), askUser, prompt)
         End Function
 
+        ''' <summary>The ids of references of blocks whose name matches, on layers matching the pattern, placed directly in model or paper space; never Nothing.</summary>
+        Public Function getDBObjIDCol_ByBlockNamesLayoutsOnly(ByVal doc As Document, ByVal blockPattern As String, ByVal layerPattern As String) As ObjectIdCollection
+            Dim ss As SelectionSet = getSelectionSet_ByBlockNames(doc.Editor, blockPattern, layerPattern, True, False, "")
+            Return If(ss Is Nothing, New ObjectIdCollection, New ObjectIdCollection(ss.GetObjectIds()))
+        End Function
+
         ''' <summary>The selected objects, opened in the mode; Nothing for no selection.</summary>
         Public Function SelectionSet_to_DBObjectCollection(ByVal ss As SelectionSet, ByVal tr As Transaction, ByVal mode As OpenMode) As DBObjectCollection
             If ss Is Nothing Then Return Nothing
