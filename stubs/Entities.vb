@@ -466,6 +466,32 @@ Namespace Teigha.DatabaseServices
             Return New LineSegment3d(GetPoint3dAt(index), GetPoint3dAt((index + 1) Mod mVertices.Count))
         End Function
 
+        ''' <summary>
+        ''' Joins an open polyline that shares an end point (within the global tolerance) with this
+        ''' open one, turning it round as needed; the shared vertex is kept once. Anything else throws.
+        ''' </summary>
+        Public Sub JoinEntity(secondaryEntity As Entity)
+            Dim o As Polyline = TryCast(secondaryEntity, Polyline)
+            If o Is Nothing OrElse o.NumberOfVertices = 0 OrElse NumberOfVertices = 0 OrElse mClosed OrElse o.mClosed Then Throw New InvalidOperationException("eNotApplicable")
+            Dim fwd As List(Of Vertex) = o.mVertices.ToList(), back As New List(Of Vertex)
+            For i As Integer = fwd.Count - 1 To 0 Step -1
+                back.Add(New Vertex With {.Pt = fwd(i).Pt, .Bulge = If(i > 0, -fwd(i - 1).Bulge, 0), .StartWidth = fwd(i).EndWidth, .EndWidth = fwd(i).StartWidth})
+            Next
+            Dim add As List(Of Vertex) = If(EndPoint.IsEqualTo(o.StartPoint), fwd, If(EndPoint.IsEqualTo(o.EndPoint), back, Nothing))
+            If add IsNot Nothing Then
+                Dim v As Vertex = add(0)
+                v.Pt = mVertices(mVertices.Count - 1).Pt
+                mVertices(mVertices.Count - 1) = v
+                mVertices.AddRange(add.Skip(1))
+            ElseIf StartPoint.IsEqualTo(o.EndPoint) Then
+                mVertices.InsertRange(0, fwd.Take(fwd.Count - 1))
+            ElseIf StartPoint.IsEqualTo(o.StartPoint) Then
+                mVertices.InsertRange(0, back.Take(back.Count - 1))
+            Else
+                Throw New InvalidOperationException("eNotApplicable")
+            End If
+        End Sub
+
         Public ReadOnly Property Length As Double
             Get
                 Return GetDistanceAtParameter(EndParam)
