@@ -39,6 +39,32 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return ids
         End Function
 
+        ''' <summary>The layer record of that name, opened in the mode; Nothing when the drawing lacks it.</summary>
+        Public Function getLayerDef(ByVal tr As Transaction, ByVal db As Database, ByVal layerName As String, ByVal mode As OpenMode) As LayerTableRecord
+            Dim lt As LayerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead)
+            If Not lt.Has(layerName) Then Return Nothing
+            Return tr.GetObject(lt(layerName), mode)
+        End Function
+
+        ''' <summary>The name of the entity's layer.</summary>
+        Public Function getLayerNameFromObject(ByVal tr As Transaction, ByVal id As ObjectId) As String
+            Dim ent As Entity = tr.GetObject(id, OpenMode.ForRead)
+            Return ent.Layer
+        End Function
+
+        ''' <summary>The object with the handle (hex text), opened in the mode, erased ones too; Nothing for an unknown handle.</summary>
+        Public Function getObjectByHandle(ByVal tr As Transaction, ByVal db As Database, ByVal handleHex As String, ByVal mode As OpenMode) As DBObject
+            Dim value As Long
+            If Not Long.TryParse(handleHex, Globalization.NumberStyles.HexNumber, Globalization.CultureInfo.InvariantCulture, value) Then Return Nothing
+            Dim id As ObjectId
+            Try
+                id = db.GetObjectId(False, New Handle(value), 0)
+            Catch ex As System.Exception
+                Return Nothing
+            End Try
+            Return tr.GetObject(id, mode, True)
+        End Function
+
         '--------------------------------------------------------------- selections
 
         ''' <summary>The user's selection (askUser, with the prompt) or all entities that pass the filter; Nothing when none.</summary>
@@ -158,6 +184,47 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Dim att As AttributeReference = BlockRefGetAttRef(tr, attCol, tag, OpenMode.ForWrite)
             If att IsNot Nothing Then att.TextString = value
         End Sub
+
+        '--------------------------------------------------------------- extents
+
+        ''' <summary>The world box of the block's geometry without the attributes; False when it has none.</summary>
+        Public Function getBlockRefExtentsWithoutAttReferences(ByVal blockRef As BlockReference, ByRef minPt As Point3d, ByRef maxPt As Point3d) As Boolean
+            Dim found As Boolean = False
+            Dim box As Extents3d
+            Using parts As New DBObjectCollection
+                blockRef.Explode(parts)
+                For Each part As DBObject In parts
+                    Dim ent As Entity = TryCast(part, Entity)
+                    If ent IsNot Nothing AndAlso Not TypeOf ent Is AttributeDefinition Then
+                        Try
+                            If found Then box.AddExtents(ent.GeometricExtents) Else box = ent.GeometricExtents
+                            found = True
+                        Catch ex As System.Exception
+                        End Try
+                    End If
+                    part.Dispose()
+                Next
+            End Using
+            If found Then
+                minPt = box.MinPoint
+                maxPt = box.MaxPoint
+            End If
+            Return found
+        End Function
+
+        ''' <summary>The world box of the reference, with its attributes (withAttributes) or without; False when it has none.</summary>
+        Public Function getBlockRefExtents(ByVal tr As Transaction, ByVal blockRef As BlockReference, ByVal withAttributes As Boolean,
+                                           ByRef minPt As Point3d, ByRef maxPt As Point3d, ByVal reserved As Boolean) As Boolean
+            If Not withAttributes Then Return getBlockRefExtentsWithoutAttReferences(blockRef, minPt, maxPt)
+            Try
+                Dim box As Extents3d = blockRef.GeometricExtents
+                minPt = box.MinPoint
+                maxPt = box.MaxPoint
+                Return True
+            Catch ex As System.Exception
+                Return False
+            End Try
+        End Function
 
         '--------------------------------------------------------------- angles
 

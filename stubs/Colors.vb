@@ -71,6 +71,14 @@ Namespace Teigha.Colors
         Public Overrides Function GetHashCode() As Integer
             Return ToString().GetHashCode()
         End Function
+
+        Public Shared Operator =(a As Color, b As Color) As Boolean
+            Return If(a Is Nothing, b Is Nothing, a.Equals(b))
+        End Operator
+
+        Public Shared Operator <>(a As Color, b As Color) As Boolean
+            Return Not a = b
+        End Operator
     End Class
 
     Public Structure Transparency

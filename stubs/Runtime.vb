@@ -47,7 +47,8 @@ Namespace Teigha.Runtime
             {"PolyFaceMesh", {"AcDbPolyFaceMesh", "POLYLINE"}}, {"Solid3d", {"AcDb3dSolid", "3DSOLID"}},
             {"Face", {"AcDbFace", "3DFACE"}}, {"BlockReference", {"AcDbBlockReference", "INSERT"}},
             {"AttributeReference", {"AcDbAttribute", "ATTRIB"}}, {"AttributeDefinition", {"AcDbAttributeDefinition", "ATTDEF"}},
-            {"SubDMesh", {"AcDbSubDMesh", "MESH"}}, {"Section", {"AcDbSection", "SECTIONOBJECT"}}}
+            {"SubDMesh", {"AcDbSubDMesh", "MESH"}}, {"Section", {"AcDbSection", "SECTIONOBJECT"}},
+            {"DBDictionary", {"AcDbDictionary", "DICTIONARY"}}}
 
         Public Shared Function GetClass(t As Type) As RXClass
             Dim n As String() = Nothing

@@ -144,6 +144,7 @@ Namespace Teigha.DatabaseServices
             Dim id As ObjectId = Database.AddObject(e, ObjectId)
             If e.mLayer.IsNull Then e.mLayer = Database.Clayer
             mEntities.Add(id)
+            If TypeOf e Is BlockReference Then CType(e, BlockReference).AppendCarried()
             Return id
         End Function
 

@@ -43,6 +43,16 @@ Namespace Teigha.DatabaseServices
         Friend mText As String = ""
         Friend mHMode As TextHorizontalMode = TextHorizontalMode.TextLeft
         Friend mVMode As TextVerticalMode = TextVerticalMode.TextBase
+        Friend mTextStyle As ObjectId
+
+        Public Property TextStyleId As ObjectId
+            Get
+                Return mTextStyle
+            End Get
+            Set(value As ObjectId)
+                mTextStyle = value
+            End Set
+        End Property
 
         Public Property TextString As String
             Get
@@ -170,6 +180,7 @@ Namespace Teigha.DatabaseServices
             io.Value("WidthFactor", mWidthFactor, 1)
             io.EnumValue("HorizontalMode", mHMode, TextHorizontalMode.TextLeft)
             io.EnumValue("VerticalMode", mVMode, TextVerticalMode.TextBase)
+            io.Id("TextStyleId", mTextStyle)
         End Sub
     End Class
 
@@ -233,7 +244,7 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Public Sub New(position As Point3d, text As String, tag As String, style As ObjectId)
-            mPosition = position : mText = text : mTag = tag
+            mPosition = position : mText = text : mTag = tag : mTextStyle = style
         End Sub
 
         Public Property Tag As String
@@ -432,6 +443,8 @@ Namespace Teigha.DatabaseServices
         Friend mRotation As Double
         Friend mScale As New Scale3d(1)
         Friend mAttributes As New List(Of ObjectId)
+        ''' <summary>Only on a clone outside the database: copies of the attributes, which join the drawing with it.</summary>
+        Friend mCarried As List(Of AttributeReference)
 
         Public Sub New()
         End Sub
@@ -540,6 +553,24 @@ Namespace Teigha.DatabaseServices
                     New Point3d(a.X, a.Y, b.Z), New Point3d(b.X, a.Y, b.Z), New Point3d(a.X, b.Y, b.Z), b}
         End Function
 
+        ''' <summary>A copy outside the database that carries copies of the attributes; AppendEntity adds them.</summary>
+        Public Overrides Function Clone() As Object
+            Dim c As BlockReference = CType(MyBase.Clone(), BlockReference)
+            c.mCarried = mAttributes.Select(Function(id) id.Obj()).Where(Function(a) a IsNot Nothing AndAlso Not a.IsErased).
+                Concat(If(mCarried, New List(Of AttributeReference))).Select(Function(a) CType(a.Clone(), AttributeReference)).ToList()
+            c.mAttributes = New List(Of ObjectId)
+            Return c
+        End Function
+
+        ''' <summary>Appends the attributes a clone carries, once it is in the database.</summary>
+        Friend Sub AppendCarried()
+            If mCarried Is Nothing Then Return
+            For Each a As AttributeReference In mCarried
+                AttributeCollection.AppendAttribute(a)
+            Next
+            mCarried = Nothing
+        End Sub
+
         ''' <summary>Moves and turns the reference, and its attributes with it.</summary>
         Public Overrides Sub TransformBy(m As Matrix3d)
             Dim dirX As Vector3d = New Vector3d(Math.Cos(mRotation), Math.Sin(mRotation), 0).TransformBy(m)
@@ -553,6 +584,7 @@ Namespace Teigha.DatabaseServices
                 a.Database.Touch(a)
                 CType(a, AttributeReference).TransformBy(m)
             Next
+            If mCarried IsNot Nothing Then mCarried.ForEach(Sub(a) a.TransformBy(m))
         End Sub
 
         Public Overrides Sub [Erase](erasing As Boolean)
