@@ -174,7 +174,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
         Private pBaseItem As DBObject = Nothing
         Private pCurve As Curve = Nothing
         Private pCurve2D As Curve = Nothing
-        Private pRegion As Region = Nothing
+        Private pRegion As TeighaDb.Region = Nothing
         Private pRegionCenter As Point3d
         Private pRegionEvaluated As Boolean = False
         Private pIsCircle As Boolean = False
@@ -295,7 +295,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                                 ' Non-circle outlines are turned into a region so their
                                 ' centroid can be used as the centre. The result is cached
                                 ' after the first call.
-                                Dim RegionColl As BricscadDb.DBObjectCollection = Region.CreateFromCurves(CrcCollection)
+                                Dim RegionColl As BricscadDb.DBObjectCollection = TeighaDb.Region.CreateFromCurves(CrcCollection)
                                 If Not RegionColl Is Nothing Then
                                     pRegion = RegionColl(0)
                                 End If

@@ -90,6 +90,12 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return SelectEntities(ed, If(layerFilter = "", Nothing, New SelectionFilter({New TypedValue(DxfCode.LayerName, layerFilter)})), True, prompt)
         End Function
 
+        ''' <summary>The ids of what the user picks, on layers matching the filter ("" for any layer); Nothing when none.</summary>
+        Public Function getSelectionSet_byUser_asIDs(ByVal ed As Editor, ByVal prompt As String, ByVal reserved As Boolean, ByVal layerFilter As String) As ObjectIdCollection
+            Dim ss As SelectionSet = getSelectionSet_byUser(ed, prompt, reserved, layerFilter)
+            Return If(ss Is Nothing, Nothing, New ObjectIdCollection(ss.GetObjectIds()))
+        End Function
+
         ''' <summary>Entities whose type matches ("Text,MText", "*TEXT") on layers matching the pattern; Nothing when none.</summary>
         Public Function getSelectionSet_ByObjectType(ByVal ed As Editor, ByVal typeFilter As String, ByVal layerPattern As String, ByVal reserved As Boolean, ByVal askUser As Boolean, ByVal prompt As String) As SelectionSet
             Return SelectEntities(ed, New SelectionFilter({New TypedValue(DxfCode.Start, typeFilter), New TypedValue(DxfCode.LayerName, layerPattern)}), askUser, prompt)

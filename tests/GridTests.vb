@@ -10,9 +10,9 @@ Public Class GridTests
         "<Drawing><Polyline Layer=""CBoxRasterBorder"" Closed=""true"" Vertices=""0,0;10,0;10,5;0,5"" />" &
         "<Line Layer=""CBoxRasterAngle"" StartPoint=""0,0"" EndPoint=""0.866025403784439,0.5"" /></Drawing>"
 
-    ''' <summary>Opens TenByFive and makes its grid (GridSize 1, 13 x 11 cells, 49 nodes inside) for the grid chain.</summary>
-    Public Shared Function MakeGrid() As Document
-        Dim doc = OpenDrawing(TenByFive)
+    ''' <summary>Opens TenByFive (with more entities, as drawing text) and makes its grid (GridSize 1, 13 x 11 cells, 49 nodes inside) for the grid chain.</summary>
+    Public Shared Function MakeGrid(Optional more As String = "") As Document
+        Dim doc = OpenDrawing(TenByFive.Replace("</Drawing>", more & "</Drawing>"))
         Assert.True(New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc))
         Return doc
     End Function

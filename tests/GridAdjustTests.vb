@@ -1,0 +1,95 @@
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports TORTERIO.CBox
+Imports App = Bricscad.ApplicationServices.Core.Application
+
+''' <summary>Grid adjustment and Enhanced grid adjustment on the grid of GridTests.TenByFive (node P at 5.196, 3).</summary>
+Public Class GridAdjustTests
+
+    Private Const Px As Double = 5.196152422706631
+
+    ''' <summary>Z of the Display grid marker at the node (x, y).</summary>
+    Private Shared Function NodeRef(db As Database, x As Double, y As Double) As BlockReference
+        Return ModelSpace(db).OfType(Of BlockReference)().Single(Function(r) r.Layer = "CBoxRasterBlock" AndAlso Math.Abs(r.Position.X - x) < 0.001 AndAlso Math.Abs(r.Position.Y - y) < 0.001)
+    End Function
+
+    ''' <summary>Runs Grid adjustment on the document, picking every marker, then Display grid.</summary>
+    Private Shared Sub AdjustAndDisplay(doc As Document, job As AcScriptObjects_PrireTia_AdjustGridHeights, ParamArray more As CBoxBase())
+        App.CommandInput = New IO.StringReader("ALL" & vbLf)
+        Try
+            Assert.True(job.adjustGridHeights(doc))
+        Finally
+            App.CommandInput = Console.In
+        End Try
+        For Each item As CBoxBase In more
+            Assert.True(item.executeFunction(doc))
+        Next
+        Assert.True(New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc))
+    End Sub
+
+    ''' <summary>The issue's try: three circles at depths -1, -2 and -3; nodes inside a circle take its depth, colours run yellow (highest) to red (deepest).</summary>
+    <Fact>
+    Public Sub CboxHeightsFollowTheMarkers()
+        Dim path = NewPath(".dwg")
+        IO.File.WriteAllText(path, GridTests.TenByFive.Replace("</Drawing>",
+            "<Circle Layer=""CBoxExcelPnt"" Center=""2,2,-1"" Radius=""0.5"" /><Circle Layer=""CBoxExcelPnt"" Center=""5,3,-2"" Radius=""0.5"" />" &
+            "<Circle Layer=""CBoxExcelPnt"" Center=""8,2,-3"" Radius=""0.5"" /></Drawing>"))
+
+        RunCommandLine(path, "CBOX", "Grid Creation", "", "CBOX", "Grid Adjustment", "", "ALL", "CBOX", "Display Grid", "", "QSAVE")
+
+        Dim saved As New Database(False, True)
+        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim shallow = NodeRef(saved, 2.098076211353315, 2.36602540378444), deep = NodeRef(saved, 7.928203230275509, 2.267949192431123)
+        Assert.Equal({-1.0, -2.0, -3.0}, {shallow.Position.Z, NodeRef(saved, Px, 3).Position.Z, deep.Position.Z})
+        Assert.All(ModelSpace(saved).OfType(Of BlockReference)(), Sub(r) Assert.InRange(r.Position.Z, -3.0, -1.0))
+        Assert.Equal("255,255,0", shallow.Color.ToString())
+        Assert.Equal("255,0,0", deep.Color.ToString())
+    End Sub
+
+    ''' <summary>
+    ''' Two units from P: a block holding a circle of radius 1 at depth -1; three units from P the
+    ''' centre of a square at -4 whose edge is two units away. Formula 1 weighs the centres by 1/2
+    ''' and 1/3, formula 2 the outlines by 1/1 and 1/2.
+    ''' </summary>
+    <Theory, InlineData(1, -2.2), InlineData(2, -2.0)>
+    Public Sub FormulasWeighMarkerCentresOrOutlines(formula As Integer, expected As Double)
+        Dim doc = GridTests.MakeGrid(
+            "<BlockTable><BlockTableRecord Name=""Depth""><Circle Radius=""1"" /></BlockTableRecord></BlockTable>" &
+            "<BlockReference Layer=""CBoxExcelPnt"" Name=""Depth"" Position=""3.464101615137754,2,-1"" />" &
+            "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""-4"" Vertices=""7.196152422706631,2;9.196152422706631,2;9.196152422706631,4;7.196152422706631,4"" />")
+
+        AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights With {.FormulaSwitch = formula})
+
+        Assert.Equal(expected, NodeRef(doc.Database, Px, 3).Position.Z, 9)
+    End Sub
+
+    ''' <summary>A node lowered to -7 (inside a small circle and a large one at 0) is drawn up towards its neighbours, which go down; nodes three steps away keep 0.</summary>
+    <Fact>
+    Public Sub EnhancedAdjustmentSmoothsASingleLoweredNode()
+        For Each multithread As Boolean In {False, True}
+            Dim doc = GridTests.MakeGrid("<Circle Layer=""CBoxExcelPnt"" Center=""5,2.5,0"" Radius=""20"" />" &
+                                         "<Circle Layer=""CBoxExcelPnt"" Center=""" & Px & ",3,-7"" Radius=""0.3"" />")
+
+            AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights(),
+                             New AcScriptObjects_PrireTia_EnhancedGridHeightAdjustment With {.Multithread = multithread})
+
+            Assert.InRange(NodeRef(doc.Database, Px, 3).Position.Z, -2.5, -1.0)
+            Assert.InRange(NodeRef(doc.Database, 4.330127018922193, 2.5).Position.Z, -2.5, -0.1)
+            Assert.Equal(0.0, NodeRef(doc.Database, 2.598076211353315, 1.5).Position.Z)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BothNeedAGridOfThisDrawing()
+        Dim doc = OpenDrawing(GridTests.TenByFive)
+        Dim results As New List(Of Boolean)
+        Dim messages = MessagesOf(Sub()
+                                      results.Add(New AcScriptObjects_PrireTia_AdjustGridHeights().executeFunction(doc))
+                                      results.Add(New AcScriptObjects_PrireTia_EnhancedGridHeightAdjustment().executeFunction(doc))
+                                  End Sub)
+
+        Assert.Equal({False, False}, results)
+        Assert.Equal(2, messages.Split({"Function to evaluate raster points was not started for this dwg-file (or failed)."}, StringSplitOptions.None).Length - 1)
+    End Sub
+
+End Class
