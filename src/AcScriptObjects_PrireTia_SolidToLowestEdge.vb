@@ -4,11 +4,11 @@ Imports System.Reflection
 Imports System.ComponentModel
 Imports TORTERIO.TORTERIOTools
 
-Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.Geometry
-Imports Autodesk.AutoCAD.EditorInput
-Imports Autodesk.AutoCAD.BoundaryRepresentation
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports Bricscad.EditorInput
+Imports Teigha.BoundaryRepresentation
 
 Imports TORTERIO.TORTERIOAcadConn
 
@@ -182,9 +182,9 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
     ''' Session context requires the explicit document lock. The transaction is never committed,
     ''' so nothing is written to the drawing.
     ''' </summary>
-    <Autodesk.AutoCAD.Runtime.CommandMethod("TORTERIO_AcToolsTest", "TORTERIO_rayTest", Autodesk.AutoCAD.Runtime.CommandFlags.Session)>
+    <Teigha.Runtime.CommandMethod("TORTERIO_AcToolsTest", "TORTERIO_rayTest", Teigha.Runtime.CommandFlags.Session)>
     Public Sub rayTest()
-        Dim AcadDoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
+        Dim AcadDoc As Document = Bricscad.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim AcadDB As Database = AcadDoc.Database
         Dim AcadEd As Editor = AcadDoc.Editor
         Dim AcadLock As DocumentLock = Nothing
@@ -296,9 +296,9 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
 
                         For Each tReg As Region In tSolObjs
                             Dim tBrep As Brep = New Brep(tReg)
-                            For Each tEdge As Autodesk.AutoCAD.BoundaryRepresentation.Edge In tBrep.Edges
+                            For Each tEdge As Teigha.BoundaryRepresentation.Edge In tBrep.Edges
                                 For Each tLoop As BoundaryLoop In tEdge.Loops
-                                    For Each tVertex As Autodesk.AutoCAD.BoundaryRepresentation.Vertex In tLoop.Vertices
+                                    For Each tVertex As Teigha.BoundaryRepresentation.Vertex In tLoop.Vertices
                                         ' Collects each vertex of the solid once. lowestPnts
                                         ' uses this list to find the lowest vertex under a
                                         ' given point.
@@ -335,10 +335,6 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                                     End If
                                 End If
                             Next
-
-                            ' After this, later lowestEdge calls for the same solid skip this
-                            ' region through its IsDisposed check.
-                            tReg.Dispose()
 
                         Next
 
@@ -385,7 +381,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                                                         tCounter += tPL2.Length
                                                     End If
                                                     If pShowRayPoints = True Then
-                                                        For Each tHit As Autodesk.AutoCAD.BoundaryRepresentation.Hit In tPL2
+                                                        For Each tHit As Teigha.BoundaryRepresentation.Hit In tPL2
                                                             Dim tPoint As DBPoint = (New DBPoint(tHit.Point))
                                                             insertOffset(TrAct, ModelSpace, tPoint, "Debug_RayPoints", pZOffset)
                                                         Next
@@ -514,7 +510,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
 
         For Each tReg As Region In Regions
             Try
-                ' Regions disposed earlier in the caller's loop are skipped and add no hits.
+                ' Disposed regions are skipped and add no hits.
                 If Not tReg Is Nothing AndAlso Not tReg.IsDisposed Then
                     Dim tBrep As Brep = New Brep(tReg)
                     Dim tPL1 As Hit() = tBrep.GetLineContainment(tRay1, 1)
@@ -654,7 +650,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
         Return tRet
     End Function
 
-    Private Function surfaceRay(StartPnt As Point3d, Surface As Autodesk.AutoCAD.DatabaseServices.Surface, UCS As Matrix3d) As DoubleCollection
+    Private Function surfaceRay(StartPnt As Point3d, Surface As Teigha.DatabaseServices.Surface, UCS As Matrix3d) As DoubleCollection
         Dim tRet As DoubleCollection = New DoubleCollection
         Dim tPnt1 As Point3d = StartPnt.TransformBy(UCS)
         Dim tSupID As SubentityId() = Nothing
@@ -877,9 +873,9 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
         End Sub
         Private Function getBrepVertices(Brep As Brep) As Point3dCollection
             Dim tRet As Point3dCollection = New Point3dCollection
-            For Each tEdge As Autodesk.AutoCAD.BoundaryRepresentation.Edge In Brep.Edges
+            For Each tEdge As Teigha.BoundaryRepresentation.Edge In Brep.Edges
                 For Each tLoop As BoundaryLoop In tEdge.Loops
-                    For Each tVertex As Autodesk.AutoCAD.BoundaryRepresentation.Vertex In tLoop.Vertices
+                    For Each tVertex As Teigha.BoundaryRepresentation.Vertex In tLoop.Vertices
                         If Not tRet.Contains(tVertex.Point) Then
                             tRet.Add(tVertex.Point)
                         End If
@@ -939,7 +935,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
         Friend ReadOnly Property Plane As Plane
             Get
                 Dim tRet As Plane = Nothing
-                For Each tBFace As Autodesk.AutoCAD.BoundaryRepresentation.Face In Brep.Faces
+                For Each tBFace As Teigha.BoundaryRepresentation.Face In Brep.Faces
                     If tRet Is Nothing Then
                         tRet = pBrep.Surf.GetPlane
                     Else

@@ -1,11 +1,11 @@
 Imports CBox_BASE.CBoxBase
-Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.Runtime
-Imports Autodesk.AutoCAD.EditorInput
-Imports Autodesk.AutoCAD.DatabaseServices
+Imports Bricscad.ApplicationServices
+Imports Teigha.Runtime
+Imports Bricscad.EditorInput
+Imports Teigha.DatabaseServices
 Imports System.ComponentModel
-Imports Autodesk.AutoCAD.Geometry
-Imports hb = Autodesk.AutoCAD.BoundaryRepresentation
+Imports Teigha.Geometry
+Imports hb = Teigha.BoundaryRepresentation
 
 ''' <summary>
 ''' Command that turns the surfaces, regions and polyface meshes on SourceLayer into solids. Each
@@ -262,8 +262,8 @@ Imports hb = Autodesk.AutoCAD.BoundaryRepresentation
 
                         ' Exact type comparison. An object whose runtime type only derives from
                         ' Surface does not match here and is listed in tmpBadObjects.
-                        If dbObj.GetType Is GetType(Autodesk.AutoCAD.DatabaseServices.Surface) Then
-                            Dim tmpSurface As Autodesk.AutoCAD.DatabaseServices.Surface = DirectCast(dbObj, Autodesk.AutoCAD.DatabaseServices.Surface)
+                        If dbObj.GetType Is GetType(Teigha.DatabaseServices.Surface) Then
+                            Dim tmpSurface As Teigha.DatabaseServices.Surface = DirectCast(dbObj, Teigha.DatabaseServices.Surface)
 
                             tmpsurfaces.Add(tmpSurface)
 
@@ -282,7 +282,7 @@ Imports hb = Autodesk.AutoCAD.BoundaryRepresentation
                                 Dim tmpRegionRunningTemp As Region = Nothing
                                 Dim tmpRegionRunningLast As Region = Nothing
 
-                                For Each tmpFace As Autodesk.AutoCAD.DatabaseServices.Face In tmpExplosion
+                                For Each tmpFace As Teigha.DatabaseServices.Face In tmpExplosion
                                     Dim tmpFaceRegion As Region = Nothing
 
                                     Try
@@ -370,7 +370,7 @@ Imports hb = Autodesk.AutoCAD.BoundaryRepresentation
 
                     Dim tmpVolumeFaces As New List(Of volumeFace)
 
-                    For Each tmpsurface As Autodesk.AutoCAD.DatabaseServices.Surface In tmpsurfaces
+                    For Each tmpsurface As Teigha.DatabaseServices.Surface In tmpsurfaces
                         ' Height is the common top minus this surface's own top, so all solids end
                         ' at the same plane. For example, a top at 5 with highestPoint 12.1
                         ' extrudes by 7.1.
@@ -460,7 +460,7 @@ Imports hb = Autodesk.AutoCAD.BoundaryRepresentation
     ''' Returns Nothing when extrusion fails, and the caller then leaves that surface out. A
     ''' positive Length extrudes upward along Z.
     ''' </summary>
-    Private Function extrudeSurface(Surface As Autodesk.AutoCAD.DatabaseServices.Surface, Optional Length As Double = 1.0) As Solid3d
+    Private Function extrudeSurface(Surface As Teigha.DatabaseServices.Surface, Optional Length As Double = 1.0) As Solid3d
         Dim tmpSolid As New Solid3d()
         Try
             Dim options As New SweepOptions

@@ -65,6 +65,19 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(id, mode, True)
         End Function
 
+        ''' <summary>
+        ''' The id of the layer, made with the colour index when the drawing lacks it (through
+        ''' CBoxToolsCAD.createLayer); a null id when it cannot be made.
+        ''' </summary>
+        Public Function createLayer(ByVal tr As Transaction, ByVal db As Database, ByVal name As String, ByVal colorIndex As Short, ByVal reserved5 As Integer,
+                                    ByVal reserved6 As Double, ByVal reserved7 As String, ByVal reserved8 As Boolean, ByVal reserved9 As Boolean, ByVal reserved10 As Integer) As ObjectId
+            Dim lt As LayerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead)
+            If lt.Has(name) Then Return lt(name)
+            Dim id As ObjectId = TORTERIO.CBox.CBoxToolsCAD.createLayer(tr, db, name, False)
+            If id.IsValid Then CType(tr.GetObject(id, OpenMode.ForWrite), LayerTableRecord).Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, colorIndex)
+            Return id
+        End Function
+
         '--------------------------------------------------------------- selections
 
         ''' <summary>The user's selection (askUser, with the prompt) or all entities that pass the filter; Nothing when none.</summary>

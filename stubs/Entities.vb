@@ -618,4 +618,39 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    ''' <summary>A half-infinite line from its base point along its unit direction.</summary>
+    Partial Public Class Ray
+        Inherits Entity
+        Friend mBase As Point3d
+        Friend mDir As Vector3d = Vector3d.XAxis
+
+        Public Property BasePoint As Point3d
+            Get
+                Return mBase
+            End Get
+            Set(value As Point3d)
+                mBase = value
+            End Set
+        End Property
+
+        Public Property UnitDir As Vector3d
+            Get
+                Return mDir
+            End Get
+            Set(value As Vector3d)
+                mDir = value.GetNormal()
+            End Set
+        End Property
+
+        Public Overrides Sub TransformBy(m As Matrix3d)
+            mBase = mBase.TransformBy(m) : mDir = mDir.TransformBy(m).GetNormal()
+        End Sub
+
+        Friend Overrides Sub Persist(io As DwgIO)
+            MyBase.Persist(io)
+            io.Value("BasePoint", mBase)
+            io.Value("UnitDir", mDir, Vector3d.XAxis)
+        End Sub
+    End Class
+
 End Namespace

@@ -372,4 +372,16 @@ Namespace Teigha.Geometry
         Inherits List(Of Double)
     End Class
 
+    ''' <summary>A half-infinite line in space.</summary>
+    Public Class Ray3d
+        Implements IDisposable
+        Public ReadOnly Property StartPoint As Point3d
+        Public ReadOnly Property Direction As Vector3d
+        Public Sub New(point As Point3d, vector As Vector3d)
+            StartPoint = point : Direction = vector
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
 End Namespace
