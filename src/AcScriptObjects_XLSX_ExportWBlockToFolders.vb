@@ -156,7 +156,7 @@ Imports System.Reflection.Emit
         Dim tResult As Boolean = True
 
         Try
-            If Not String.IsNullOrWhiteSpace(pFilePath) OrElse IO.File.Exists(pFilePath) Then
+            If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso IO.File.Exists(pFilePath) Then
 
                 'EPLus Package öffnen
                 Dim xlPackage As ExcelPackage = Nothing
@@ -573,8 +573,8 @@ Imports System.Reflection.Emit
 
     ''' <summary>
     ''' Accepts an entity only if it lies within the X range [X, X+ScaleX] and its Y extent
-    ''' reaches at or below Y and at or above Y+ScaleY. Example: X=0, ScaleX=10, Y=5, ScaleY=2;
-    ''' extents (1,4)-(9,8) pass, because 1&gt;=0, 4&lt;=5, 9&lt;=10 and 8&gt;=7.
+    ''' reaches no lower than Y and no higher than Y+ScaleY. Example: X=0, ScaleX=10, Y=5, ScaleY=2;
+    ''' extents (1,5)-(9,7) pass, because 1&gt;=0, 5&gt;=5, 9&lt;=10 and 7&lt;=7.
     ''' </summary>
     Private Function isInBounds(ByVal Entity As Entity, ByVal StartPos As Point2d, ByVal Scale As Scale2d) As Boolean
         Dim tResult As Boolean = False
@@ -587,11 +587,11 @@ Imports System.Reflection.Emit
             Dim ext1MaxPt As Point3d = ext.MaxPoint
 
             If ext1MinPt.X >= StartPos.X Then
-                If ext1MinPt.Y <= StartPos.Y Then
+                If ext1MinPt.Y >= StartPos.Y Then
 
                     '
                     If ext1MaxPt.X <= StartPos.X + Scale.X Then
-                        If ext1MaxPt.Y >= StartPos.Y + Scale.Y Then
+                        If ext1MaxPt.Y <= StartPos.Y + Scale.Y Then
 
                             Return True
 

@@ -18,6 +18,13 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(bt(BlockTableRecord.ModelSpace), mode)
         End Function
 
+        ''' <summary>The id of the database's model space, read in a transaction of its own (side databases too).</summary>
+        Public Function getModelSpaceID(ByVal db As Database) As ObjectId
+            Using tr As Transaction = db.TransactionManager.StartTransaction()
+                Return getModelSpace(tr, db, OpenMode.ForRead).ObjectId
+            End Using
+        End Function
+
         ''' <summary>The space that is current in the database (model space or the current layout).</summary>
         Public Function getActiveSpace(ByVal tr As Transaction, ByVal db As Database, ByVal mode As OpenMode) As BlockTableRecord
             Return tr.GetObject(db.CurrentSpaceId, mode)

@@ -646,12 +646,12 @@ Namespace Teigha.DatabaseServices
         ''' <summary>Loads a drawing file into this (empty) database.</summary>
         Public Sub ReadDwgFile(fileName As String, share As IO.FileShare, allowCPConversion As Boolean, password As String)
             DwgFile.Read(Me, fileName)
-            Filename = fileName
+            Me.Filename = fileName
         End Sub
 
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             DwgFile.Write(Me, fileName)
-            Filename = fileName
+            Me.Filename = fileName
         End Sub
 
         Public ReadOnly Property IsDisposed As Boolean

@@ -210,6 +210,14 @@ Namespace Teigha.Geometry
         End Sub
     End Structure
 
+    Public Structure Scale2d
+        Public ReadOnly Property X As Double
+        Public ReadOnly Property Y As Double
+        Public Sub New(x As Double, y As Double)
+            Me.X = x : Me.Y = y
+        End Sub
+    End Structure
+
     Public Structure CoordinateSystem3d
         Public ReadOnly Property Origin As Point3d
         Public ReadOnly Property Xaxis As Vector3d

@@ -164,6 +164,7 @@ Namespace Teigha.DatabaseServices
             io.Value("IsFromOverlayReference", mIsOverlay)
             io.Value("IsAProxy", mIsProxy)
             PersistDynamic(io)
+            io.Value("PathName", mPathName)
         End Sub
 
         Friend Overrides Function OwnedIds() As IEnumerable(Of ObjectId)

@@ -522,11 +522,11 @@ Namespace Teigha.DatabaseServices
             Next
         End Sub
 
-        ''' <summary>The box of the block's content in world coordinates, with the attributes.</summary>
+        ''' <summary>The box of the block's content (an xref's drawing) in world coordinates, with the attributes.</summary>
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
                 Dim pts As New List(Of Point3d)
-                Dim b As BlockTableRecord = CType(mBlock.Obj(), BlockTableRecord)
+                Dim b As BlockTableRecord = CType(mBlock.Obj(), BlockTableRecord).Content()
                 Dim m As Matrix3d = BlockTransform
                 For Each id As ObjectId In b
                     Dim e As Entity = TryCast(id.Obj(), Entity)
