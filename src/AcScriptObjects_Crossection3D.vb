@@ -438,7 +438,7 @@ Public Class AcScriptObjects_Crossection3D
 						For Each tmpSObj As SelectedObject In SSet
 							Dim TBlockRef As BlockReference = Transaction.GetObject(tmpSObj.ObjectId, OpenMode.ForRead)
 
-							Dim AttC As AttributeCollection = TBlockRef.AttributeCollection
+							Dim AttC As Teigha.DatabaseServices.AttributeCollection = TBlockRef.AttributeCollection
 							Dim attValue_SourceFiles As String = CType(TORTERIOAcTools.BlockRefGetAttRef(Transaction, AttC, pAttNameSource, OpenMode.ForRead), DBText).TextString
 							'' 2.) check if file can be loaded (file exists) 
 							Dim tempSourceFileArray As String() = Split(attValue_SourceFiles.Replace(",", ";"), ";")
@@ -556,7 +556,7 @@ Public Class AcScriptObjects_Crossection3D
 							For Each tmpSelObj As SelectedObject In SSet
 								Dim SectionTemplateBlockRef As BlockReference = Transaction.GetObject(tmpSelObj.ObjectId, OpenMode.ForRead)
 								Dim SectionTemplateID As ObjectId = SectionTemplateBlockRef.Id
-								Dim AttColl As AttributeCollection = SectionTemplateBlockRef.AttributeCollection
+								Dim AttColl As Teigha.DatabaseServices.AttributeCollection = SectionTemplateBlockRef.AttributeCollection
 								Dim attValue_Sources As String = CType(TORTERIOAcTools.BlockRefGetAttRef(Transaction, AttColl, pAttNameSource, OpenMode.ForRead), DBText).TextString
 								Dim BlockSourceFiles As New List(Of String)
 								BlockSourceFiles.AddRange(Split(attValue_Sources.Replace(",", ";"), ";"))
@@ -1033,7 +1033,7 @@ Public Class AcScriptObjects_Crossection3D
 	''' unrecognized view direction do. All collected model files are checked, not only this
 	''' block's, and the check stops at the first missing one.
 	''' </summary>
-	Private Function validBlockData(SourceFiles As List(Of String), ByRef TrAct As Transaction, AttrColl As AttributeCollection) As Boolean
+	Private Function validBlockData(SourceFiles As List(Of String), ByRef TrAct As Transaction, AttrColl As Teigha.DatabaseServices.AttributeCollection) As Boolean
 		Dim tmpSuccess As Boolean = True
 		Dim TargetDirectory As String = CType(TORTERIOAcTools.BlockRefGetAttRef(TrAct, AttrColl, pAttNameTargetDirectory, OpenMode.ForRead), DBText).TextString
 		Dim TargetFileName As String = CType(TORTERIOAcTools.BlockRefGetAttRef(TrAct, AttrColl, pAttNameTargetFile, OpenMode.ForRead), DBText).TextString

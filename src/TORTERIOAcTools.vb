@@ -30,6 +30,12 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
             Return tr.GetObject(db.CurrentSpaceId, mode)
         End Function
 
+        ''' <summary>The block definition with the name, opened in the mode; Nothing when the drawing has none.</summary>
+        Public Function getBlockDef(ByVal tr As Transaction, ByVal db As Database, ByVal blockName As String, ByVal mode As OpenMode) As BlockTableRecord
+            Dim id As ObjectId = TORTERIO.CBox.CBoxToolsCAD.getBlockDefByBlockName(blockName, False, False, db, tr)
+            Return If(id.IsNull, Nothing, tr.GetObject(id, mode))
+        End Function
+
         ''' <summary>The ids of all references of the named block, nested ones too; empty when there are none.</summary>
         Public Function getBlockRefsByName(ByVal tr As Transaction, ByVal db As Database, ByVal blockName As String) As ObjectIdCollection
             Dim ids As New ObjectIdCollection
@@ -141,6 +147,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
                 objs.Add(tr.GetObject(id, mode))
             Next
             Return objs
+        End Function
+
+        ''' <summary>The ids of the selected objects; Nothing for no selection.</summary>
+        Public Function SelectionSet_to_ObjectIDCollection(ByVal ss As SelectionSet) As ObjectIdCollection
+            Return If(ss Is Nothing, Nothing, New ObjectIdCollection(ss.GetObjectIds()))
         End Function
 
         ''' <summary>The ids of the curves on the layer: all of them (allOnLayer) or those the user picks; never Nothing.</summary>

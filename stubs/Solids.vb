@@ -1,5 +1,5 @@
 ' Stand-in for the CAD program's bodies (namespace Teigha.DatabaseServices): solids, planar
-' surfaces and polyface meshes, planar-faced like regions (Region.vb). Each keeps its faces as
+' surfaces, polyface and subdivision meshes, planar-faced like regions (Region.vb). Each keeps its faces as
 ' point loops in world coordinates; there is no curved-surface kernel. A union of solids keeps
 ' both bodies.
 Imports Teigha.Geometry
@@ -104,6 +104,14 @@ Namespace Teigha.DatabaseServices
             mFaces = faces
         End Sub
 
+        ''' <summary>Becomes a box of the sizes centred on the origin.</summary>
+        Public Sub CreateBox(xLen As Double, yLen As Double, zLen As Double)
+            Dim base As Point3d() = {New Point3d(-xLen / 2, -yLen / 2, -zLen / 2), New Point3d(xLen / 2, -yLen / 2, -zLen / 2), New Point3d(xLen / 2, yLen / 2, -zLen / 2), New Point3d(-xLen / 2, yLen / 2, -zLen / 2)}
+            Dim r As New Region()
+            r.mFaces.Add(base)
+            CreateExtrudedSolid(r, New Vector3d(0, 0, zLen), New SweepOptions())
+        End Sub
+
         ''' <summary>Unite keeps the other solid's faces beside its own (one body of several lumps) and empties the other.</summary>
         Public Sub BooleanOperation(operation As BooleanOperationType, solid As Solid3d)
             If operation <> BooleanOperationType.BoolUnite Then Throw New InvalidOperationException("eNotImplementedYet")
@@ -159,10 +167,25 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    ''' <summary>A mesh of planar faces (not smoothed).</summary>
+    Partial Public Class SubDMesh
+        Inherits FacetedEntity
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A surface outside the database with the mesh's faces.</summary>
+        Public Function ConvertToSurface(bConvertAsSmooth As Boolean, optimize As Boolean) As Surface
+            Return Piece(Of Surface)(mFaces)
+        End Function
+    End Class
+
     ''' <summary>Plane geometry of point loops, shared by the bodies, their Breps and sections.</summary>
     Friend Module Facets
 
         Friend Const Tol As Double = 0.0000001
+        ''' <summary>How near two computed points count as one when pieces are joined.</summary>
+        Friend ReadOnly JoinTol As New Tolerance(0.000001, 0.000001)
 
         ''' <summary>The unit normal of the loop (Newell's method): counter-clockwise seen from its tip.</summary>
         Friend Function Normal(f As IList(Of Point3d)) As Vector3d
@@ -184,6 +207,20 @@ Namespace Teigha.DatabaseServices
                 l.RemoveAt(l.Count - 1)
             End While
             Return l.ToArray()
+        End Function
+
+        ''' <summary>The area of the planar loop.</summary>
+        Friend Function Area(f As IList(Of Point3d)) As Double
+            Dim v As New Vector3d(0, 0, 0)
+            For i As Integer = 0 To f.Count - 1
+                v = v + f(i).GetAsVector().CrossProduct(f((i + 1) Mod f.Count).GetAsVector())
+            Next
+            Return v.Length / 2
+        End Function
+
+        ''' <summary>How many of the other loops hold the first point of loop i.</summary>
+        Friend Function Depth(loops As List(Of Point3d()), i As Integer) As Integer
+            Return Enumerable.Range(0, loops.Count).Count(Function(j) j <> i AndAlso Contains(loops(j), loops(i)(0)))
         End Function
 
         ''' <summary>The enclosed volume (divergence theorem over the faces); faces all turned inward count too.</summary>

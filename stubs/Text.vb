@@ -442,6 +442,8 @@ Namespace Teigha.DatabaseServices
         Friend mBlock As ObjectId
         Friend mRotation As Double
         Friend mScale As New Scale3d(1)
+        ''' <summary>The Z axis of the plane the block lies in (its X and Y axes by the arbitrary axis rule).</summary>
+        Friend mNormal As Vector3d = Vector3d.ZAxis
         Friend mAttributes As New List(Of ObjectId)
         ''' <summary>Only on a clone outside the database: copies of the attributes, which join the drawing with it.</summary>
         Friend mCarried As List(Of AttributeReference)
@@ -501,15 +503,21 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        ''' <summary>Block coordinates to world: scale, turn, move the block's origin to the position.</summary>
+        ''' <summary>Block coordinates to world: scale, turn, lay into the plane of the normal, move the block's origin to the position.</summary>
         Public ReadOnly Property BlockTransform As Matrix3d
             Get
                 Dim b As BlockTableRecord = TryCast(mBlock.Obj(), BlockTableRecord)
                 Dim origin As Point3d = If(b Is Nothing, Point3d.Origin, b.Origin)
                 Dim scale As New Matrix3d({mScale.X, 0, 0, 0, 0, mScale.Y, 0, 0, 0, 0, mScale.Z, 0})
-                Return Matrix3d.Displacement(mPosition.GetAsVector()) * Matrix3d.Rotation(mRotation, Vector3d.ZAxis, Point3d.Origin) * scale * Matrix3d.Displacement(-origin.GetAsVector())
+                Return Matrix3d.Displacement(mPosition.GetAsVector()) * Ocs() * Matrix3d.Rotation(mRotation, Vector3d.ZAxis, Point3d.Origin) * scale * Matrix3d.Displacement(-origin.GetAsVector())
             End Get
         End Property
+
+        ''' <summary>World axes onto the axes of the normal's plane.</summary>
+        Private Function Ocs() As Matrix3d
+            Dim pl As New Plane(Point3d.Origin, mNormal)
+            Return Matrix3d.AlignCoordinateSystem(Point3d.Origin, Vector3d.XAxis, Vector3d.YAxis, Vector3d.ZAxis, Point3d.Origin, pl.XAxis, pl.YAxis, pl.Normal)
+        End Function
 
         ''' <summary>The block's entities as copies outside the database, in world coordinates; nested references stay references.</summary>
         Public Overrides Sub Explode(entitySet As DBObjectCollection)
@@ -571,11 +579,13 @@ Namespace Teigha.DatabaseServices
             mCarried = Nothing
         End Sub
 
-        ''' <summary>Moves and turns the reference, and its attributes with it.</summary>
+        ''' <summary>Moves and turns the reference (also out of its plane), and its attributes with it.</summary>
         Public Overrides Sub TransformBy(m As Matrix3d)
-            Dim dirX As Vector3d = New Vector3d(Math.Cos(mRotation), Math.Sin(mRotation), 0).TransformBy(m)
+            Dim dirX As Vector3d = New Vector3d(Math.Cos(mRotation), Math.Sin(mRotation), 0).TransformBy(Ocs()).TransformBy(m)
             mPosition = mPosition.TransformBy(m)
-            mRotation = New Vector2d(dirX.X, dirX.Y).Angle
+            mNormal = mNormal.TransformBy(m).GetNormal()
+            Dim inPlane As Vector3d = dirX.TransformBy(Ocs().Inverse())
+            mRotation = New Vector2d(inPlane.X, inPlane.Y).Angle
             Dim f As Double = dirX.Length
             mScale = New Scale3d(mScale.X * f, mScale.Y * f, mScale.Z * f)
             For Each id As ObjectId In mAttributes
@@ -599,6 +609,7 @@ Namespace Teigha.DatabaseServices
             io.Block("Name", mBlock)
             io.Value("Position", mPosition)
             io.Value("Rotation", mRotation)
+            io.Value("Normal", mNormal, Vector3d.ZAxis)
             Dim s As String = DwgIO.Num(mScale.X) & "," & DwgIO.Num(mScale.Y) & "," & DwgIO.Num(mScale.Z)
             io.Value("ScaleFactors", s, "1,1,1")
             If io.Reading Then

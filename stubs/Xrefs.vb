@@ -1,6 +1,7 @@
 ' Stand-in for the CAD program's external references (namespace Teigha.DatabaseServices): a block
-' that names another drawing file (its path kept in the drawing file), loading those drawings, and
-' the graph of a drawing's xrefs, for the plug-in to run outside the CAD program.
+' that names another drawing file (its path kept in the drawing file), attaching, loading, binding
+' and detaching those drawings, and the graph of a drawing's xrefs, for the plug-in to run outside
+' the CAD program.
 Namespace Teigha.DatabaseServices
 
     Public Enum XrefStatus
@@ -76,6 +77,48 @@ Namespace Teigha.DatabaseServices
                 Touch(b)
                 b.mXrefDb = xdb
             Next
+        End Sub
+
+        ''' <summary>A new xref block of that name for the drawing file, with its drawing loaded; a file that cannot be read throws.</summary>
+        Public Function AttachXref(fileName As String, blockName As String) As ObjectId
+            Dim xdb As New Database(False, True)
+            xdb.ReadDwgFile(fileName, IO.FileShare.Read, True, "")
+            Return CType(mBlockTable.Obj(), BlockTable).Add(New BlockTableRecord With {.Name = blockName, .mIsXref = True, .mPathName = fileName, .mXrefDb = xdb})
+        End Function
+
+        ''' <summary>
+        ''' Binds the loaded xrefs (insertBind: as if inserted): each becomes an ordinary block with
+        ''' copies of its drawing's model space, and that drawing's layers, linetypes and styles join
+        ''' this one under their own names (a name this drawing has keeps its record). References
+        ''' keep their ids. An xref that is not loaded throws.
+        ''' </summary>
+        Public Sub BindXrefs(xrefIds As ObjectIdCollection, insertBind As Boolean)
+            For Each id As ObjectId In xrefIds
+                Dim b As BlockTableRecord = CType(id.Obj(), BlockTableRecord)
+                Dim xdb As Database = b.mXrefDb
+                If xdb Is Nothing Then Throw New InvalidOperationException("eXRefNotLoaded: " & b.Name)
+                Dim c As New Cloner With {.Src = xdb, .Dst = Me, .Mapping = New IdMapping}
+                For Each table As ObjectId In {xdb.mLayerTable, xdb.mLinetypeTable, xdb.mDimStyleTable, xdb.mTextStyleTable}
+                    For Each r As ObjectId In CType(table.Obj(), SymbolTable)
+                        c.CloneRecord(CType(r.Obj(), SymbolTableRecord))
+                    Next
+                Next
+                Touch(b)
+                For Each e As ObjectId In b.Content()
+                    b.mEntities.Add(c.Copy(e.Obj(), id))
+                Next
+                b.mIsXref = False : b.mPathName = "" : b.mXrefDb = Nothing
+            Next
+        End Sub
+
+        ''' <summary>Erases the xref block and its references; a block that is not an xref throws.</summary>
+        Public Sub DetachXref(xrefId As ObjectId)
+            Dim b As BlockTableRecord = TryCast(xrefId.Obj(), BlockTableRecord)
+            If b Is Nothing OrElse b.IsErased OrElse Not b.IsFromExternalReference Then Throw New ArgumentException("eInvalidInput")
+            For Each r As BlockReference In AllObjects().OfType(Of BlockReference)().Where(Function(x) x.mBlock = xrefId AndAlso Not x.IsErased)
+                r.Erase()
+            Next
+            b.Erase()
         End Sub
 
         Public Function GetHostDwgXrefGraph(includeGhosts As Boolean) As XrefGraph
