@@ -662,15 +662,15 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
     End Function
     ''' <summary>
     ''' Returns the two end points of segment SegmentID, keyed by their vertex parameters. The end
-    ''' key is SegmentID+1, also for the closing segment of a closed curve. Key 0 with the start
-    ''' point is used only when SegmentID+1 lies beyond EndParam, that is when the pick hit the last
-    ''' vertex of an open curve. Example: an open polyline with 4 vertices (EndParam 3) picked at
-    ''' its end gives keys 3 and 0.
+    ''' key is SegmentID+1; key 0 with the start point is used when SegmentID+1 lies beyond EndParam,
+    ''' that is when the pick hit the last vertex of an open curve, and for the closing segment of a
+    ''' closed curve. Example: an open polyline with 4 vertices (EndParam 3) picked at its end gives
+    ''' keys 3 and 0; closed (EndParam 4), its closing segment 3 gives keys 3 and 0.
     ''' </summary>
     Private Function getPointsOfSegment(ByVal Curve As Curve, ByVal SegmentID As Integer) As Dictionary(Of Integer, Point3d)
         Dim RetPoints As New Dictionary(Of Integer, Point3d)
         RetPoints.Add(SegmentID, Curve.GetPointAtParameter(SegmentID))
-        If SegmentID + 1 > Curve.EndParam Then
+        If SegmentID + 1 > Curve.EndParam OrElse (Curve.Closed AndAlso SegmentID + 1 = Curve.EndParam) Then
             RetPoints.Add(0, Curve.StartPoint)
         Else
             RetPoints.Add(SegmentID + 1, Curve.GetPointAtParameter(SegmentID + 1))

@@ -199,7 +199,7 @@ Imports CBox_BASE
                         Dim objectSet As DBObjectCollection = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, transMain, OpenMode.ForWrite)
 
                         Dim old As New List(Of String)
-                        For Each normalDBObject As DBObject In objectSet
+                        For Each normalDBObject As DBObject In If(objectSet, New DBObjectCollection)
                             Dim tStr As String = ""
                             ' Compares exact runtime types, so classes derived from DBText or
                             ' MText fall through to the "unknown" branch instead of being edited.
@@ -251,7 +251,7 @@ Imports CBox_BASE
                         Dim ss_BL As SelectionSet = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByObjectType(ed, "INSERT", "*", False, False, "")
                         Dim objectSet_BL As DBObjectCollection = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss_BL, transMain, OpenMode.ForWrite)
 
-                        For Each normalDBObject_BL As BlockReference In objectSet_BL
+                        For Each normalDBObject_BL As BlockReference In If(objectSet_BL, New DBObjectCollection)
                             ' Skips block references that are invalid or already erased. Their
                             ' attribute collections are not read.
                             If normalDBObject_BL.ObjectId.IsValid = True AndAlso normalDBObject_BL.ObjectId.IsErased = False Then

@@ -92,4 +92,14 @@ Public Class Basement2Dto3DTests
         Assert.Equal({2.35, 2.5, 0.75, 0}, made.Select(Function(p) Double.Parse(p.Split(","c, ")"c)(2), Globalization.CultureInfo.InvariantCulture)))
     End Sub
 
+    <Fact>
+    Public Sub Mode0ClosingEdgeRaisesBothItsVertices()
+        Dim xml As String = "<Polyline Handle=""A0"" Closed=""true"" Vertices=""20,0;30,0;30,6;20,6"" />" &
+            "<DBText Handle=""A1"" Position=""19,3"" TextString=""fuk=0,75"" /><DBText Handle=""A2"" Position=""31,3"" TextString=""Kante"" />"
+
+        Dim made = Run(New AcScriptObjects_PrireTia_Basement2Dto3D, xml, "A0 20,3", "A1", "A0 30,3", "A2")
+
+        Assert.Equal({"0: (20,0,0.75) (30,0,0) (30,6,0) (20,6,0.75) closed"}, made)
+    End Sub
+
 End Class

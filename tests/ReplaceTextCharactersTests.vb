@@ -42,4 +42,13 @@ Public Class ReplaceTextCharactersTests
         Assert.Equal({"Strasse", "Gaerten", "Grösse\Paeh", "Baeder", "Erdgeschoss"}, Texts(doc.Database))
     End Sub
 
+    <Fact>
+    Public Sub ReplacesTextsOfADrawingWithoutBlockReferences()
+        Dim doc = OpenDrawing("<Drawing><DBText TextString=""Straße"" /><MText Contents=""Gärten"" /></Drawing>")
+
+        Assert.True(New AcScriptObjects_PrireTia_ReplaceTextCharacters With {.CharacterList = "ä|ae;ß|ss"}.replaceTextChar(doc))
+
+        Assert.Equal({"Strasse", "Gaerten"}, Texts(doc.Database))
+    End Sub
+
 End Class
