@@ -9,6 +9,7 @@ Imports System.Text.RegularExpressions
 Imports TORTERIO.CBoxToolsCAD
 Imports TORTERIO.TORTERIOAcadTextLesbar
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcConn
+Imports Teigha.LayerManager
 
 ''' <summary>
 ''' The settings fields are serialized with the object; the form is excluded.
@@ -1452,7 +1453,20 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
 
     Private Function createLayerGroup(ByVal GroupName As String, ByRef DataBase As Database, ByVal ObjColl As DBObjectCollection) As Boolean
         Dim ReturnValue As Boolean = True
-        ReturnValue = False
+        ' A group of that name is updated; the tree counts only once set back on the database.
+        Dim FilterTree As LayerFilterTree = DataBase.LayerFilters
+        Dim LayerGrp As LayerGroup = Nothing
+        For Each Filter As LayerFilter In FilterTree.Root.NestedFilters
+            If TypeOf Filter Is LayerGroup AndAlso Filter.Name.ToUpper = GroupName.ToUpper Then LayerGrp = Filter
+        Next
+        If LayerGrp Is Nothing Then
+            LayerGrp = New LayerGroup With {.Name = GroupName}
+            FilterTree.Root.NestedFilters.Add(LayerGrp)
+        End If
+        For Each Ent As Entity In ObjColl
+            If Not LayerGrp.LayerIds.Contains(Ent.LayerId) Then LayerGrp.LayerIds.Add(Ent.LayerId)
+        Next
+        DataBase.LayerFilters = FilterTree
         Return ReturnValue
     End Function
 

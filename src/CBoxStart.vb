@@ -38,6 +38,7 @@ Public Class CBoxStart
                 ed.WriteMessage("  " & p.DisplayName & " (" & p.Name & ") = " & p.Converter.ConvertToInvariantString(p.GetValue(item)) & vbLf)
             End If
         Next
+        Dim lastId As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         Do
             Dim setting As PromptResult = ed.GetString(New PromptStringOptions("Setting (name=value, empty line runs): ") With {.AllowSpaces = True})
             If setting.Status <> PromptStatus.OK Then Return
@@ -58,7 +59,6 @@ Public Class CBoxStart
             End Try
         Loop
 
-        Dim lastId As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         item.initAssembly(GetType(CBoxBase).Assembly.Location)
         Dim result As Boolean = item.executeFunction(doc)
         TORTERIOMessaging.MessagesShow(lastId, TORTERIOMessaging.MsgTypes.All, Nothing, False, False, False)

@@ -201,11 +201,11 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
 
         '--------------------------------------------------------------- attributes
 
-        ''' <summary>The attribute reference with the tag (any case), opened in the mode; Nothing when there is none.</summary>
+        ''' <summary>The attribute reference with the tag (any case), opened in the mode, also on a locked layer; Nothing when there is none.</summary>
         Public Function BlockRefGetAttRef(ByVal tr As Transaction, ByVal attCol As AttributeCollection, ByVal tag As String, ByVal mode As OpenMode) As AttributeReference
             For Each id As ObjectId In attCol
                 Dim att As AttributeReference = tr.GetObject(id, OpenMode.ForRead)
-                If String.Equals(att.Tag, tag, StringComparison.OrdinalIgnoreCase) Then Return tr.GetObject(id, mode)
+                If String.Equals(att.Tag, tag, StringComparison.OrdinalIgnoreCase) Then Return tr.GetObject(id, mode, False, True)
             Next
             Return Nothing
         End Function

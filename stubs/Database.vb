@@ -458,6 +458,7 @@ Namespace Teigha.DatabaseServices
         Friend Measurement As MeasurementValue = MeasurementValue.Metric
         Friend Clayer As ObjectId
         Friend Scales As New List(Of AnnotationScale)
+        Friend LayerFilters As New LayerManager.LayerFilter With {.Name = "All"}
 
         Friend Function Copy() As DbHeader
             Dim c As DbHeader = CType(MemberwiseClone(), DbHeader)

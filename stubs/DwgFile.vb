@@ -6,6 +6,7 @@ Imports System.Globalization
 Imports System.Xml.Linq
 Imports Teigha.Colors
 Imports Teigha.Geometry
+Imports Teigha.LayerManager
 
 Namespace Teigha.DatabaseServices
 
@@ -142,6 +143,7 @@ Namespace Teigha.DatabaseServices
                     db.Header.Scales.Add(sc)
                     Continue For
                 End If
+                If el.Name.LocalName = "LayerGroup" Then Continue For
                 Dim o As DBObject = Load(db, el, ObjectId.Null, pending)
                 If TypeOf o Is BlockTable Then db.mBlockTable = o.ObjectId
                 If TypeOf o Is LayerTable Then db.mLayerTable = o.ObjectId
@@ -154,6 +156,7 @@ Namespace Teigha.DatabaseServices
                 kv.Key.Persist(New DwgIO(True, kv.Value, db))
             Next
             db.EnsureDefaults()
+            ReadGroups(db, root, db.Header.LayerFilters.NestedFilters)
             Dim ms As BlockTableRecord = CType(CType(db.BlockTableId.Obj(), BlockTable)(BlockTableRecord.ModelSpace).Obj(), BlockTableRecord)
             For Each e As DBObject In loose
                 e.mOwner = ms.ObjectId
@@ -164,6 +167,28 @@ Namespace Teigha.DatabaseServices
             Next
             Dim cl As XAttribute = root.Attribute("Clayer")
             If cl IsNot Nothing Then db.Clayer = CType(db.LayerTableId.Obj(), LayerTable)(cl.Value)
+        End Sub
+
+        ''' <summary>The layer groups nested in the element: Name and Layers (names separated by ";").</summary>
+        Private Sub ReadGroups(db As Database, el As XElement, into As LayerFilterCollection)
+            Dim lt As LayerTable = CType(db.LayerTableId.Obj(), LayerTable)
+            For Each g As XElement In el.Elements("LayerGroup")
+                Dim grp As New LayerGroup With {.Name = CStr(g.Attribute("Name"))}
+                For Each n As String In If(CStr(g.Attribute("Layers")), "").Split(";"c).Where(Function(x) lt.Has(x))
+                    grp.LayerIds.Add(lt(n))
+                Next
+                ReadGroups(db, g, grp.NestedFilters)
+                into.Add(grp)
+            Next
+        End Sub
+
+        Private Sub WriteGroups(el As XElement, filters As LayerFilterCollection)
+            For Each grp As LayerGroup In filters.OfType(Of LayerGroup)()
+                Dim layers = grp.LayerIds.Select(Function(i) TryCast(i.Obj(), LayerTableRecord)).Where(Function(l) l IsNot Nothing AndAlso Not l.IsErased)
+                Dim g As New XElement("LayerGroup", New XAttribute("Name", grp.Name), New XAttribute("Layers", String.Join(";", layers.Select(Function(l) l.Name))))
+                WriteGroups(g, grp.NestedFilters)
+                el.Add(g)
+            Next
         End Sub
 
         Private Function Load(db As Database, el As XElement, owner As ObjectId, pending As List(Of KeyValuePair(Of DBObject, XElement))) As DBObject
@@ -194,6 +219,7 @@ Namespace Teigha.DatabaseServices
             For Each id As ObjectId In {db.LayerTableId, db.LinetypeTableId, db.TextStyleTableId, db.DimStyleTableId, db.BlockTableId}
                 If id.IsValid Then root.Add(WriteObject(id.Obj()))
             Next
+            WriteGroups(root, db.Header.LayerFilters.NestedFilters)
             Dim dir As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(path))
             System.IO.Directory.CreateDirectory(dir)
             root.Save(path)

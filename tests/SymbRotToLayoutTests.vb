@@ -1,4 +1,5 @@
 Imports Teigha.DatabaseServices
+Imports Teigha.LayerManager
 Imports TORTERIO.CBox
 
 Public Class SymbRotToLayoutTests
@@ -60,7 +61,7 @@ Public Class SymbRotToLayoutTests
     End Sub
 
     <Fact>
-    Public Sub LaterRunPushesAttributeValuesAndErasesOrphans()
+    Public Sub LaterRunOnLockedSourceLayersPushesAttributeValuesAndErasesOrphans()
         Dim doc = OpenDrawing(Drawing)
         Dim row = {"SYM", "*", "_R%A%", "ROTATE_BLOCK_90"}
         Run(doc, row)
@@ -69,12 +70,36 @@ Public Class SymbRotToLayoutTests
             Dim a1 = CType(tr.GetObject(db.GetObjectId(False, New Handle(&HA1), 0), OpenMode.ForWrite), BlockReference)
             CType(tr.GetObject(a1.AttributeCollection(0), OpenMode.ForWrite), AttributeReference).TextString = "1b"
             tr.GetObject(db.GetObjectId(False, New Handle(&HA2), 0), OpenMode.ForWrite).Erase()
+            For Each name In {"EL", "SAN"}
+                CType(tr.GetObject(CType(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)(name), OpenMode.ForWrite), LayerTableRecord).IsLocked = True
+            Next
             tr.Commit()
         End Using
 
         Assert.True(Run(doc, row))
 
         Assert.Equal({"1b"}, Copies(doc).Select(Function(b) AttText(b)))
+    End Sub
+
+    <Fact>
+    Public Sub SourceLayersGoToOneLayerGroup()
+        Dim doc = OpenDrawing(Drawing)
+        Dim row = {"SYM", "*", "_R%A%", "ROTATE_BLOCK_90"}
+        Run(doc, row)
+
+        Assert.True(Run(doc, row))
+
+        Dim group = CType(Assert.Single(doc.Database.LayerFilters.Root.NestedFilters), LayerGroup)
+        Assert.Equal("TORTERIOExcelImport_SourceLayers", group.Name)
+        Assert.Equal({"EL", "SAN"}, group.LayerIds.Select(Function(id) Look(Of LayerTableRecord)(id).Name).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedRotationIsShownThroughCBox()
+        Dim path = NewPath(".dwg")
+        IO.File.WriteAllText(path, Drawing)
+
+        Assert.Contains("Rotation must be a multiple of 90", RunCommandLine(path, "CBOX", "Rotate Symbols", "RotDeg=45", ""))
     End Sub
 
     <Fact>
