@@ -179,6 +179,7 @@ Public Class AcScriptObjects_Crossection3D
 					For Each tmpID As ObjectId In tmpCol
 
 						sol = TryCast(tr.GetObject(tmpID, OpenMode.ForRead), Solid3d)
+						If sol Is Nothing Then Continue For
 
 						Dim pl As New Plane(Point3d.Origin, Vector3d.YAxis)
 						Dim tmp_BG As Array = Nothing,
@@ -195,8 +196,7 @@ Public Class AcScriptObjects_Crossection3D
 						ModSpace.AppendEntity(tmpSection)
 						tr.AddNewlyCreatedDBObject(tmpSection, True)
 
-						Dim SolidObject As Solid3d = tr.GetObject(tmpID, OpenMode.ForRead)
-						tmpSection.GenerateSectionGeometry(SolidObject,
+						tmpSection.GenerateSectionGeometry(sol,
 								 tmp_Fill, tmp_BG, tmp_FG, tmp_Furve, tmp_Curve)
 
 						Dim tmpLayerID As ObjectId = TORTERIOAcTools.createLayer(tr, AcadDoc.Database, "Section_BG", 7, -1, 0.0, "", True, True, 0)
@@ -306,6 +306,8 @@ Public Class AcScriptObjects_Crossection3D
 
 			If Not BlTab.Has(XRefBlockName) Then
 				ImportedXRefID = DB.AttachXref(XRefPath, XRefBlockName)
+			Else
+				ImportedXRefID = BlTab(XRefBlockName)
 			End If
 			tmpXRef = New BlockReference(Point3d.Origin, ImportedXRefID)
 			ModSpace.AppendEntity(tmpXRef)
@@ -1471,7 +1473,7 @@ Public Class AcScriptObjects_Crossection3D
 
 	''' <summary>
 	''' Attaches the file under Name only when no block of that name exists, and places a reference
-	''' at the origin in Space. XRefID is set only by a new attach. Returns ObjectId.Null when
+	''' at the origin in Space. XRefID is set to the new or the existing block. Returns ObjectId.Null when
 	''' anything throws.
 	''' </summary>
 	Private Function importXRef(ByRef TrAct As Transaction, ByRef Space As BlockTableRecord, ByRef DB As Database,
@@ -1484,7 +1486,8 @@ Public Class AcScriptObjects_Crossection3D
 				XRefID = DB.AttachXref(Path, Name)
 				XRefRef = New BlockReference(Point3d.Origin, XRefID)
 			Else
-				XRefRef = New BlockReference(Point3d.Origin, BlTab(Name))
+				XRefID = BlTab(Name)
+				XRefRef = New BlockReference(Point3d.Origin, XRefID)
 			End If
 			BlRefID = Space.AppendEntity(XRefRef)
 			TrAct.AddNewlyCreatedDBObject(XRefRef, True)

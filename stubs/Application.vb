@@ -36,6 +36,7 @@ Namespace Bricscad.ApplicationServices
 
         ''' <summary>Opens the drawing (an empty new one when the file does not exist) and makes it the active document.</summary>
         Public Function Open(fileName As String) As Document
+            fileName = DwgFile.LocalPath(fileName)
             Dim db As New Database(False, False)
             If IO.File.Exists(fileName) Then
                 db.ReadDwgFile(fileName, IO.FileShare.Read, True, "")

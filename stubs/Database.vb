@@ -646,11 +646,13 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>Loads a drawing file into this (empty) database.</summary>
         Public Sub ReadDwgFile(fileName As String, share As IO.FileShare, allowCPConversion As Boolean, password As String)
+            fileName = DwgFile.LocalPath(fileName)
             DwgFile.Read(Me, fileName)
             Me.Filename = fileName
         End Sub
 
         Public Sub SaveAs(fileName As String, version As DwgVersion)
+            fileName = DwgFile.LocalPath(fileName)
             DwgFile.Write(Me, fileName)
             Me.Filename = fileName
         End Sub

@@ -124,9 +124,18 @@ Namespace Teigha.DatabaseServices
         Private ReadOnly Types As Dictionary(Of String, Type) = GetType(DBObject).Assembly.GetTypes().
             Where(Function(t) t.IsSubclassOf(GetType(DBObject)) AndAlso Not t.IsAbstract).ToDictionary(Function(t) t.Name)
 
+        ''' <summary>A drawing path as the stand-in opens it (reading, attaching, writing): backslashes are folder separators.</summary>
+        Friend Function LocalPath(path As String) As String
+            Return path.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
+        End Function
+
+        ''' <summary>Reads the file at the path (see LocalPath) itself: the XML reader would take the path as a URI.</summary>
         Friend Sub Read(db As Database, path As String)
             If Not System.IO.File.Exists(path) Then Throw New System.IO.FileNotFoundException("eFileNotFound: " & path, path)
-            Dim root As XElement = XDocument.Load(path).Root
+            Dim root As XElement
+            Using s As System.IO.Stream = System.IO.File.OpenRead(path)
+                root = XDocument.Load(s).Root
+            End Using
             Dim withHandle = root.Descendants().Select(Function(e) e.Attribute("Handle")).Where(Function(a) a IsNot Nothing)
             If withHandle.Any() Then db.ReserveHandles(withHandle.Max(Function(a) Convert.ToInt64(a.Value, 16)))
             Dim io As New DwgIO(True, root, db)

@@ -612,6 +612,12 @@ Namespace Teigha.DatabaseServices
             mPosition = mPosition.TransformBy(m)
         End Sub
 
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return New Extents3d(mPosition, mPosition)
+            End Get
+        End Property
+
         Friend Overrides Sub Persist(io As DwgIO)
             MyBase.Persist(io)
             io.Value("Position", mPosition)

@@ -40,6 +40,12 @@ Namespace Teigha.DatabaseServices
             mInvisible = mInvisible And Not (1 << index)
         End Sub
 
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Of3d(mVertices)
+            End Get
+        End Property
+
         Friend Overrides Sub Persist(io As DwgIO)
             MyBase.Persist(io)
             For i As Integer = 0 To 3

@@ -79,6 +79,12 @@ Namespace Teigha.DatabaseServices
             If nIndex = mVertices.Count Then mVertices.Add(pt) Else mVertices(nIndex) = pt
         End Sub
 
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Of3d(mVertices)
+            End Get
+        End Property
+
         Public Sub SetHeight(nHeightType As SectionHeight, fHeight As Double)
             If nHeightType = SectionHeight.HeightAboveSectionLine Then mAbove = fHeight Else mBelow = fHeight
         End Sub

@@ -18,13 +18,13 @@ Public Class Crossection3DTests
     ''' Writes the model (two boxes) and the 2D template (reference block at 1000,500), and opens a
     ''' drawing with a template block looking +X through both boxes at x = 50, its attributes as given.
     ''' </summary>
-    Private Function Open(direction As String, targetDir As String) As Bricscad.ApplicationServices.Document
+    Private Function Open(direction As String, targetDir As String, Optional blocks As String = "") As Bricscad.ApplicationServices.Document
         IO.File.WriteAllText(IO.Path.Combine(Dir, "model.dwg"), "<Drawing>" & Box("Steel", 0, 0, 100, 50, 30) & Box("Steel", 0, 80, 100, 120, 60) & "</Drawing>")
         IO.File.WriteAllText(IO.Path.Combine(Dir, "ref2d.dwg"), "<Drawing><BlockTable><BlockTableRecord Name=""Mark"" /></BlockTable>" &
                              "<BlockReference Layer=""Refs"" Name=""Mark"" Position=""1000,500,0"" /></Drawing>")
         Dim atts = {"QUELLE_DATEINAMEN", IO.Path.Combine(Dir, "model.dwg"), "ZIEL_DATEIPFAD", targetDir, "ZIEL_DATEINAME", "out",
                     "RICHTUNG", direction, "REF_PFAD", Dir, "REF_NAME", "ref2d.dwg"}
-        Return OpenDrawing("<Drawing><BlockTable><BlockTableRecord Name=""Schnittblock""><Line EndPoint=""1,1,1"" /></BlockTableRecord></BlockTable>" &
+        Return OpenDrawing("<Drawing><BlockTable><BlockTableRecord Name=""Schnittblock""><Line EndPoint=""1,1,1"" /></BlockTableRecord>" & blocks & "</BlockTable>" &
             "<BlockReference Layer=""T"" Name=""Schnittblock"" Position=""50,-5,-5"" Normal=""1,0,0"" ScaleFactors=""140,80,200"">" &
             String.Concat(Enumerable.Range(0, 6).Select(Function(i) "<AttributeReference Invisible=""true"" Tag=""" & atts(2 * i) & """ TextString=""" & atts(2 * i + 1) & """ />")) &
             "</BlockReference></Drawing>")
@@ -60,6 +60,21 @@ Public Class Crossection3DTests
     End Sub
 
     <Fact>
+    Public Sub ABlockAlreadyNamedLikeTheModelIsCut()
+        Dim doc = Open("+X", Dir, "<BlockTableRecord Name=""model"">" & Box("Steel", 0, 0, 100, 50, 30) & "</BlockTableRecord>")
+
+        Assert.True(New AcScriptObjects_Crossection3D With {.HiddenLinetype = "HIDDEN", .TargetRefBlockLayer = "Refs"}.Crossection3D(doc))
+
+        Dim db As New Database(False, True)
+        db.ReadDwgFile(IO.Path.Combine(Dir, "out.dwg"), IO.FileShare.Read, True, "")
+        Dim ref = ModelSpace(db).OfType(Of BlockReference).Single(Function(r) r.Layer = "SectionInsert")
+        Dim hatch = Look(Of BlockTableRecord)(ref.BlockTableRecord).Cast(Of ObjectId).Select(Function(id) Look(Of Entity)(id)).OfType(Of Hatch).Single()
+        Assert.Equal(1500.0, hatch.Area, 6)
+        Assert.Single(ModelSpace(doc.Database))
+        Assert.False(Look(Of LayerTable)(doc.Database.LayerTableId).Has("ModelInsert"))
+    End Sub
+
+    <Fact>
     Public Sub InvalidTemplateBlockIsReportedAndWritesNothing()
         Dim doc = Open("sideways", IO.Path.Combine(Dir, "missing"))
         Dim item As New AcScriptObjects_Crossection3D With {.HiddenLinetype = "HIDDEN", .TargetRefBlockLayer = "Refs"}
@@ -87,19 +102,41 @@ Public Class Crossection3DTests
     End Sub
 
     <Fact>
-    Public Sub SectionTestCommandDrawsTheCutOfEachPickedSolid()
+    Public Sub SectionTestCommandDrawsTheCutOfEachPickedSolidAndPassesOverTheRest()
         Dim path = NewPath(".dwg")
-        IO.File.WriteAllText(path, "<Drawing>" & Box("S", 0, -5, 10, 5, 3).Replace("<Solid3d", "<Solid3d Handle=""A0""") & "</Drawing>")
+        IO.File.WriteAllText(path, "<Drawing>" & Box("S", 0, -5, 10, 5, 3).Replace("<Solid3d", "<Solid3d Handle=""A0""") &
+                             "<Line Handle=""A3"" StartPoint=""0,-9"" EndPoint=""9,9"" /></Drawing>")
 
-        RunCommandLine(path, "BCAD_SectionTest", "A0", "QSAVE")
+        RunCommandLine(path, "BCAD_SectionTest", "A0 A3", "QSAVE")
 
         Dim db As New Database(False, True)
         db.ReadDwgFile(path, IO.FileShare.Read, True, "")
         Dim ents = ModelSpace(db)
         Assert.Equal(10 * 3, ents.OfType(Of Hatch).Single(Function(h) h.Layer = "Section_BG").Area, 6)
-        Dim lines = ents.OfType(Of Line).ToList()
+        Dim lines = ents.OfType(Of Line).Where(Function(l) l.Layer <> "0").ToList()
         Assert.Equal(4, lines.Count)
         Assert.All(lines, Sub(l) Assert.True(l.Layer = "Section_Fill" AndAlso l.StartPoint.Y = 0 AndAlso l.EndPoint.Y = 0))
+    End Sub
+
+    <Fact>
+    Public Sub LoadUnloadXRefTestCommandAttachesTheFixedDrawingFromTheWorkingFolderAndRemovesIt()
+        Dim cwd = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Dir
+        Try
+            IO.Directory.CreateDirectory("C:/Work/ixlano/3D_Schnitt")
+            IO.File.WriteAllText("C:/Work/ixlano/3D_Schnitt/E4_20220613.dwg", "<Drawing>" & Box("S", 0, 0, 1, 1, 1) & "</Drawing>")
+            Dim path = IO.Path.Combine(Dir, "host.dwg")
+            IO.File.WriteAllText(path, "<Drawing><Section Handle=""B0"" Vertices=""0,0,0;1,0,0"" /></Drawing>")
+
+            RunCommandLine(path, "BCAD_LoadUnloadXRefTest", "B0", "QSAVE")
+
+            Dim db As New Database(False, True)
+            db.ReadDwgFile(path, IO.FileShare.Read, True, "")
+            Assert.Equal({"tempblock"}, Names(db.BlockTableId).Where(Function(n) Not n.StartsWith("*")))
+            Assert.All(ModelSpace(db).OfType(Of BlockReference), Sub(r) Assert.Equal("tempblock", r.Name))
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
     End Sub
 
 End Class

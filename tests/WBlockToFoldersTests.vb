@@ -68,6 +68,16 @@ Public Class WBlockToFoldersTests
     End Sub
 
     <Fact>
+    Public Sub PointsAndFacesInsideTheRectangleAreExported()
+        IO.File.WriteAllText(IO.Path.Combine(Dir, "room.dwg"), "<Drawing><DBPoint Layer=""Walls"" Position=""2,3"" /><DBPoint Layer=""Walls"" Position=""12,3"" />" &
+            "<Face Layer=""Walls"" Vertex0=""1,1"" Vertex1=""4,1"" Vertex2=""4,4,2"" Vertex3=""1,4,2"" /></Drawing>")
+        Dim ok As Boolean
+        Run(New AcScriptObjects_XLSX_ExportWBlockToFolders, Workbook({0, 0, 10, 10, "room.dwg", "Walls"}), ok)
+
+        Assert.Equal({"DBPoint", "Face"}, ModelSpace(Output("out0.dwg")).Select(Function(e) e.GetType().Name))
+    End Sub
+
+    <Fact>
     Public Sub AlwaysIncludeXRefsExportsXrefInsertsByTheirDrawingsExtents()
         IO.File.WriteAllText(IO.Path.Combine(Dir, "plan.dwg"), "<Drawing><Line StartPoint=""1,1"" EndPoint=""2,2"" /></Drawing>")
         IO.File.WriteAllText(IO.Path.Combine(Dir, "room.dwg"),
