@@ -165,6 +165,10 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                     ' point (i, j). The last row and last column stay Nothing.
                     Dim pSharedFaceArray(pSharedPntArray.GetUpperBound(0), pSharedPntArray.GetUpperBound(1)) As my3DFace
                     Dim pSharedEdges As New Dictionary(Of Integer, my3DEdge)
+                    ' Connections of an earlier run name edges that pSharedEdges does not hold.
+                    For Each tPnt As myArrayPnt In pSharedPntArray
+                        If tPnt IsNot Nothing Then tPnt.Connections.Clear()
+                    Next
                     Dim Faces As List(Of my3DFace) = fill3DGaps(pSharedPntArray, pSharedFaceArray, pSharedEdges)
                     If Faces Is Nothing Then Weiter = False
                     'Orientierung der Flächen ermitteln
@@ -288,7 +292,7 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                                                 SpaceCur.AppendEntity(tPolyline)
                                                 TrAct.AddNewlyCreatedDBObject(tPolyline, True)
                                                 'check ob es eine Schichtenlinie oder Zwischenwert (min/max) der schichtenlinie sein soll
-                                                If System.Math.Round(tPolyline.Elevation, 8) Mod pContourIntervalMjr = 0 Then tPolyline.SetLayerId(tMjrLayerID, True) Else tPolyline.SetLayerId(tMnrLayerID, True)
+                                                If System.Math.Round(tPolyline.Elevation * 100) Mod System.Math.Round(pContourIntervalMjr * 100) = 0 Then tPolyline.SetLayerId(tMjrLayerID, True) Else tPolyline.SetLayerId(tMnrLayerID, True)
                                                 If pReduceVertCount = True Then
                                                     streightenContours(TrAct, tPolyline, pMaxContourAngle)
                                                 End If
@@ -1332,7 +1336,7 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                 Return pIsValid
             End Get
             Set(value As Boolean)
-                pIsValid = True
+                pIsValid = value
             End Set
         End Property
         Public ReadOnly Property Edges As Dictionary(Of Integer, my3DEdge)
@@ -1445,8 +1449,9 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
         End Sub
         ''' <summary>
         ''' After the first call the four edges are cached in pEdges, so generateSubFaces and
-        ''' fill3DGaps get the same instances. Each new edge's ID is recorded in its start point's
-        ''' Connections.
+        ''' fill3DGaps get the same instances. An edge a neighbour already made (found through the
+        ''' points' Connections in EdgeColl) is shared; each new edge's ID is recorded in its
+        ''' points' Connections.
         ''' </summary>
         Friend Function getEdges(ByRef EdgeColl As Dictionary(Of Integer, my3DEdge)) As List(Of my3DEdge)
             Dim retList As New List(Of my3DEdge)
@@ -1484,6 +1489,10 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                         End If
                     End If
                 End If
+                Edge1 = tedge1
+                Edge2 = tedge2
+                Edge3 = tedge3
+                Edge4 = tedge4
                 If Edge1 Is Nothing Then
                     Edge1 = New my3DEdge(pPnt1, pPnt2)
                     pPnt1.addConnection(pPnt2, Edge1.ID)

@@ -14,16 +14,21 @@ Public Class Draw3DGridFacesTests
         "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""0.06"" Vertices=""0.1,-1;0.2,-1;0.2,6;0.1,6"" />" &
         "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""2.94"" Vertices=""9.8,-1;9.9,-1;9.9,6;9.8,6"" />"
 
-    ''' <summary>Faces of each style are drawn on their layer through the nodes, quads in the mean colour of their corners.</summary>
-    <Theory, InlineData(0, 31), InlineData(1, 62), InlineData(2, 31)>
-    Public Sub FacesRunThroughTheAdjustedNodes(style As Integer, count As Integer)
-        Dim doc = GridTests.MakeGrid(Slope)
+    ''' <summary>Runs Grid adjustment on the document's grid, picking every marker.</summary>
+    Private Shared Function Adjusted(doc As Document) As Document
         App.CommandInput = New IO.StringReader("ALL" & vbLf)
         Try
             Assert.True(New AcScriptObjects_PrireTia_AdjustGridHeights().adjustGridHeights(doc))
         Finally
             App.CommandInput = Console.In
         End Try
+        Return doc
+    End Function
+
+    ''' <summary>Faces of each style are drawn on their layer through the nodes, quads in the mean colour of their corners.</summary>
+    <Theory, InlineData(0, 31), InlineData(1, 62), InlineData(2, 31)>
+    Public Sub FacesRunThroughTheAdjustedNodes(style As Integer, count As Integer)
+        Dim doc = Adjusted(GridTests.MakeGrid(Slope))
         Assert.True(New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc))
 
         Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.Draw3DFaces = True, .FaceStyle = style}.drawGrid3D(doc))
@@ -75,6 +80,47 @@ Public Class Draw3DGridFacesTests
         Assert.False(drawn)
         Assert.Contains("Major contour interval (1) is not a multiple of minor contour interval (0.3)", messages)
         Assert.Empty(ModelSpace(doc.Database).OfType(Of Face)())
+    End Sub
+
+    ''' <summary>
+    ''' The issue's valley: a 6 x 6 grid (nodes 1 to 5), circle markers at Z = 0.05 + 0.5 |x + y - 6|. Run twice on the
+    ''' grid, style 1 splits the valley cells along x + y = 6 and style 2 starts those quads on it: no triangle v0 v1 v2
+    ''' or v0 v2 v3 of a face has corners on both sides of the valley.
+    ''' </summary>
+    <Fact>
+    Public Sub ValleyCellsAreSplitAlongTheValleyOnEveryRun()
+        Dim doc = OpenDrawing("<Drawing><Polyline Layer=""CBoxRasterBorder"" Closed=""true"" Vertices=""0,0;0,6;6,6;6,0"" />" &
+            "<Line Layer=""CBoxRasterAngle"" StartPoint=""0,0"" EndPoint=""1,0"" />" &
+            String.Concat(From x In Enumerable.Range(1, 5) From y In Enumerable.Range(1, 5) Select FormattableString.Invariant(
+                $"<Circle Layer=""CBoxExcelPnt"" Center=""{x},{y},{0.05 + 0.5 * Math.Abs(x + y - 6)}"" Radius=""0.2"" />")) & "</Drawing>")
+        Assert.True(New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc))
+        Adjusted(doc)
+
+        For Each style In {1, 2, 1, 2}
+            Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.Draw3DFaces = True, .FaceStyle = style}.drawGrid3D(doc))
+        Next
+
+        Dim faces = ModelSpace(doc.Database).OfType(Of Face)().ToList()
+        Assert.Equal(2 * (32 + 16), faces.Count)
+        For Each f In faces
+            Dim side = Enumerable.Range(0, 4).Select(Function(i) Math.Sign(Math.Round(f.GetVertexAt(CShort(i)).X + f.GetVertexAt(CShort(i)).Y - 6, 9))).ToArray()
+            For Each t In {New Integer() {side(0), side(1), side(2)}, New Integer() {side(0), side(2), side(3)}}
+                Assert.False(t.Contains(-1) AndAlso t.Contains(1))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>Major interval 0.4 on the slope: its multiples (1.2 and 2.0 too) lie on the major layer, the other levels on the minor one.</summary>
+    <Fact>
+    Public Sub MultiplesOfTheMajorIntervalLieOnTheMajorLayer()
+        Dim doc = Adjusted(GridTests.MakeGrid(Slope))
+
+        Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.CreateContours = True, .ContourIntervalMjr = 0.4}.drawGrid3D(doc))
+
+        Dim levels = Function(layer As String) ModelSpace(doc.Database).OfType(Of Polyline)().Where(Function(p) p.Layer = layer).
+            Select(Function(p) Math.Round(p.Elevation, 9)).Distinct().OrderBy(Function(z) z)
+        Assert.Equal({0.4, 0.8, 1.2, 1.6, 2.0, 2.4, 2.8}, levels("CBoxContourMjr"))
+        Assert.Equal({0.2, 0.6, 1.0, 1.4, 1.8, 2.2, 2.6}, levels("CBoxContourMnr"))
     End Sub
 
 End Class
