@@ -1094,7 +1094,8 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                     Dim sumInv As Double = 0
                     For Each myCrc As myBlowCurve In BlowCurves
                         If myCrc.isValid Then
-                            Dim myDistByMySelf = myCrc.getDist2D(Pnt)
+                            Dim myDistByMySelf = myCrc.getDist2D(New Point3d(Pnt.X, Pnt.Y, 0))
+                            If myDistByMySelf < 0.0000001 Then myDistByMySelf = 0.0000001
                             Dim actZValue = myCrc.Center.Z
                             Dim distInv As Double = (1 / myDistByMySelf)
                             sum = sum + (distInv * actZValue)

@@ -241,6 +241,7 @@ End Property
                             ' Overwrites the "-1" default of the ID attribute with the running
                             ' number.
                             TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, pGridBlockIDAttrName, loopCount.ToString, False, False)
+                            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, pGridRefPntListAttrName, GridPoint.RefPntList, False, False)
                             ' Each marker takes the colour stored with its grid point rather
                             ' than its layer colour.
                             BlRef.Color = Teigha.Colors.Color.FromColor(GridPoint.Color)

@@ -223,10 +223,12 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                     Dim minZ As Double = Double.MaxValue
                     Dim maxZ As Double = Double.MinValue
 
-                    ' This is the same array as pSharedPntArray, not a copy. A neighbour
-                    ' updated earlier in the loop feeds its new Z into the averages of points
-                    ' handled after it.
-                    Dim PntArrayCopy(,) As AcScriptObjects_PrireTia_CreateGrid.myArrayPnt = Me.pSharedPntArray
+                    ' A copy of the points as they were before the run, so every average reads
+                    ' the old heights of its neighbours, not ones already smoothed.
+                    Dim PntArrayCopy(,) As AcScriptObjects_PrireTia_CreateGrid.myArrayPnt = Me.pSharedPntArray.Clone()
+                    For Each p0 As AcScriptObjects_PrireTia_CreateGrid.myArrayPnt In Me.pSharedPntArray
+                        If p0 IsNot Nothing Then PntArrayCopy(p0.ArrayX, p0.ArrayY) = New AcScriptObjects_PrireTia_CreateGrid.myArrayPnt(p0.Pnt, p0.Pnt00, p0.Angle, p0.IsInside, p0.ArrayX, p0.ArrayY)
+                    Next
                     'main processing
 
                     Dim WeightMatrix(,) As Double = getWeightMatrix()
@@ -247,7 +249,7 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                                                                                   If p1 IsNot Nothing Then
                                                                                       If p1.IsInside Then
 
-                                                                                          Dim newZ As Double = getNewZ(pSharedPntArray, p1, WeightMatrix)
+                                                                                          Dim newZ As Double = getNewZ(PntArrayCopy, p1, WeightMatrix)
 
                                                                                           If newZ < minZ Then
                                                                                               minZ = newZ
@@ -261,7 +263,6 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                                                                                           Dim v1 = p1.Pnt.GetVectorTo(p2)
                                                                                           p1.Pnt = p2
 
-                                                                                          Dim c1 As Teigha.Colors.Color = p1.getColor(minZ, maxZ, MinColorRGB, MaxColorRGB)
 
 
                                                                                           If pDebug Then
@@ -303,6 +304,10 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                             End If
                         Next
                     End If
+                    ' Colours are given once all heights are known, against the final range.
+                    For Each p1 As AcScriptObjects_PrireTia_CreateGrid.myArrayPnt In pSharedPntArray
+                        If p1 IsNot Nothing AndAlso p1.IsInside Then p1.getColor(minZ, maxZ, MinColorRGB, MaxColorRGB)
+                    Next
 
 
                     ' Save the new object to the database

@@ -8,6 +8,15 @@ Public Class GridAdjustTests
 
     Private Const Px As Double = 5.196152422706631
 
+    ''' <summary>GridTests.TenByFive with the angle line at 0 degrees: the nodes lie at whole coordinates.</summary>
+    Private Shared ReadOnly Level As String = GridTests.TenByFive.Replace("0.866025403784439,0.5", "1,0")
+
+    Private Shared Function MakeLevelGrid(more As String) As Document
+        Dim doc = OpenDrawing(Level.Replace("</Drawing>", more & "</Drawing>"))
+        Assert.True(New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc))
+        Return doc
+    End Function
+
     ''' <summary>Z of the Display grid marker at the node (x, y).</summary>
     Private Shared Function NodeRef(db As Database, x As Double, y As Double) As BlockReference
         Return ModelSpace(db).OfType(Of BlockReference)().Single(Function(r) r.Layer = "CBoxRasterBlock" AndAlso Math.Abs(r.Position.X - x) < 0.001 AndAlso Math.Abs(r.Position.Y - y) < 0.001)
@@ -63,20 +72,67 @@ Public Class GridAdjustTests
         Assert.Equal(expected, NodeRef(doc.Database, Px, 3).Position.Z, 9)
     End Sub
 
-    ''' <summary>A node lowered to -7 (inside a small circle and a large one at 0) is drawn up towards its neighbours, which go down; nodes three steps away keep 0.</summary>
+    ''' <summary>Only node (5,3) at -7: smoothed from the heights before the run, 16·(-7)/112 there, half that beside it, 0 outside the 5 x 5 window; colours over the final range.</summary>
     <Fact>
     Public Sub EnhancedAdjustmentSmoothsASingleLoweredNode()
         For Each multithread As Boolean In {False, True}
-            Dim doc = GridTests.MakeGrid("<Circle Layer=""CBoxExcelPnt"" Center=""5,2.5,0"" Radius=""20"" />" &
-                                         "<Circle Layer=""CBoxExcelPnt"" Center=""" & Px & ",3,-7"" Radius=""0.3"" />")
+            Dim doc = MakeLevelGrid("<Circle Layer=""CBoxExcelPnt"" Center=""5,2.5,0"" Radius=""20"" /><Circle Layer=""CBoxExcelPnt"" Center=""5,3,-7"" Radius=""0.3"" />")
 
             AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights(),
                              New AcScriptObjects_PrireTia_EnhancedGridHeightAdjustment With {.Multithread = multithread})
 
-            Assert.InRange(NodeRef(doc.Database, Px, 3).Position.Z, -2.5, -1.0)
-            Assert.InRange(NodeRef(doc.Database, 4.330127018922193, 2.5).Position.Z, -2.5, -0.1)
-            Assert.Equal(0.0, NodeRef(doc.Database, 2.598076211353315, 1.5).Position.Z)
+            Dim nodes = {NodeRef(doc.Database, 5, 3), NodeRef(doc.Database, 4, 3), NodeRef(doc.Database, 6, 3), NodeRef(doc.Database, 10, 0)}
+            Assert.Equal({-1.0, -0.5, -0.5, 0.0}, nodes.Select(Function(r) r.Position.Z))
+            Assert.Equal({"255,0,0", "255,128,0", "255,128,0", "255,255,0"}, nodes.Select(Function(r) r.Color.ToString()))
         Next
+    End Sub
+
+    ''' <summary>Circles, a point, a block holding a circle and a polyline at an elevation: the second run starts from the adjusted nodes.</summary>
+    <Fact>
+    Public Sub SecondAdjustmentGivesTheFirstHeights()
+        Dim doc = MakeLevelGrid(
+            "<BlockTable><BlockTableRecord Name=""Depth""><Circle Radius=""1"" /></BlockTableRecord></BlockTable>" &
+            "<BlockReference Layer=""CBoxExcelPnt"" Name=""Depth"" Position=""7,4,-1.5"" /><Circle Layer=""CBoxExcelPnt"" Center=""2,2,-1"" Radius=""0.5"" />" &
+            "<DBPoint Layer=""CBoxExcelPnt"" Position=""8.5,1.5,-3"" />" &
+            "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""-2.5"" Vertices=""1,3.5;3,3.5;3,4.5;1,4.5"" />")
+
+        AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
+        AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
+
+        Dim z = ModelSpace(doc.Database).OfType(Of BlockReference)().Where(Function(r) r.Layer = "CBoxRasterBlock").Select(Function(r) r.Position.Z).ToList()
+        Assert.Equal(z.Take(64), z.Skip(64))
+    End Sub
+
+    ''' <summary>A radius-1 circle at -2 centred on node (5,3) runs through node (4,3).</summary>
+    <Fact>
+    Public Sub NodeOnAnOutlineTakesTheMarkersHeight()
+        Dim doc = MakeLevelGrid("<Circle Layer=""CBoxExcelPnt"" Center=""5,3,-2"" Radius=""1"" /><Circle Layer=""CBoxExcelPnt"" Center=""2,2,-1"" Radius=""0.5"" />")
+
+        AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
+
+        Assert.Equal(-2.0, NodeRef(doc.Database, 4, 3).Position.Z, 6)
+    End Sub
+
+    ''' <summary>Two block markers numbered A and B in their attribute PID: each saved grid marker lists both, the nearer first.</summary>
+    <Fact>
+    Public Sub CboxDisplayedGridCarriesEachNodesReferenceList()
+        Dim path = NewPath(".dwg")
+        IO.File.WriteAllText(path, Level.Replace("</Drawing>",
+            "<BlockTable><BlockTableRecord Name=""Depth""><Circle Radius=""1"" /><AttributeDefinition Tag=""PID"" /></BlockTableRecord></BlockTable>" &
+            "<BlockReference Layer=""CBoxExcelPnt"" Name=""Depth"" Position=""2,2,-1""><AttributeReference Tag=""PID"" TextString=""A"" /></BlockReference>" &
+            "<BlockReference Layer=""CBoxExcelPnt"" Name=""Depth"" Position=""8,3,-2""><AttributeReference Tag=""PID"" TextString=""B"" /></BlockReference></Drawing>"))
+
+        RunCommandLine(path, "CBOX", "Grid Creation", "", "CBOX", "Grid Adjustment", "DepthPointIDAttrName=PID", "", "ALL", "CBOX", "Display Grid", "", "QSAVE")
+
+        Dim saved As New Database(False, True)
+        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim grid = ModelSpace(saved).OfType(Of BlockReference)().Where(Function(r) r.Layer = "CBoxRasterBlock").ToList()
+        Assert.Equal(64, grid.Count)
+        Assert.All(grid, Sub(r)
+                             Dim p = r.Position
+                             Dim nearerA = (p.X - 2) ^ 2 + (p.Y - 2) ^ 2 < (p.X - 8) ^ 2 + (p.Y - 3) ^ 2
+                             Assert.Equal(If(nearerA, "A;B", "B;A"), Look(Of AttributeReference)(r.AttributeCollection(1)).TextString)
+                         End Sub)
     End Sub
 
     <Fact>
