@@ -118,8 +118,7 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
 
         ''' <summary>The ids of what the user picks, on layers matching the filter ("" for any layer); Nothing when none.</summary>
         Public Function getSelectionSet_byUser_asIDs(ByVal ed As Editor, ByVal prompt As String, ByVal reserved As Boolean, ByVal layerFilter As String) As ObjectIdCollection
-            Dim ss As SelectionSet = getSelectionSet_byUser(ed, prompt, reserved, layerFilter)
-            Return If(ss Is Nothing, Nothing, New ObjectIdCollection(ss.GetObjectIds()))
+            Return SelectionSet_to_ObjectIDCollection(getSelectionSet_byUser(ed, prompt, reserved, layerFilter))
         End Function
 
         ''' <summary>Entities whose type matches ("Text,MText", "*TEXT") on layers matching the pattern; Nothing when none.</summary>
@@ -135,8 +134,7 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
 
         ''' <summary>The ids of references of blocks whose name matches, on layers matching the pattern, placed directly in model or paper space; never Nothing.</summary>
         Public Function getDBObjIDCol_ByBlockNamesLayoutsOnly(ByVal doc As Document, ByVal blockPattern As String, ByVal layerPattern As String) As ObjectIdCollection
-            Dim ss As SelectionSet = getSelectionSet_ByBlockNames(doc.Editor, blockPattern, layerPattern, True, False, "")
-            Return If(ss Is Nothing, New ObjectIdCollection, New ObjectIdCollection(ss.GetObjectIds()))
+            Return If(SelectionSet_to_ObjectIDCollection(getSelectionSet_ByBlockNames(doc.Editor, blockPattern, layerPattern, True, False, "")), New ObjectIdCollection)
         End Function
 
         ''' <summary>The selected objects, opened in the mode; Nothing for no selection.</summary>
@@ -158,8 +156,7 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
         Public Function selectMultipleCurves(ByVal doc As Document, ByVal prompt As String, ByVal layer As String, ByVal allOnLayer As Boolean,
                                              ByVal reserved5 As Boolean, ByVal reserved6 As Boolean, ByVal reserved7 As Boolean, ByVal reserved8 As Boolean, ByVal reserved9 As Boolean) As ObjectIdCollection
             Dim filter As New SelectionFilter({New TypedValue(DxfCode.Start, "LINE,LWPOLYLINE,POLYLINE,CIRCLE,ARC,ELLIPSE,SPLINE"), New TypedValue(DxfCode.LayerName, layer)})
-            Dim ss As SelectionSet = SelectEntities(doc.Editor, filter, Not allOnLayer, prompt)
-            Return If(ss Is Nothing, New ObjectIdCollection, New ObjectIdCollection(ss.GetObjectIds()))
+            Return If(SelectionSet_to_ObjectIDCollection(SelectEntities(doc.Editor, filter, Not allOnLayer, prompt)), New ObjectIdCollection)
         End Function
 
         Public Function selectMultipleCurves(ByVal tr As Transaction, ByVal doc As Document, ByVal prompt As String, ByVal layer As String, ByVal allOnLayer As Boolean, ByVal mode As OpenMode,
