@@ -1,7 +1,5 @@
-Imports Bricscad.ApplicationServices
 Imports Teigha.DatabaseServices
 Imports TORTERIO.CBox
-Imports App = Bricscad.ApplicationServices.Core.Application
 
 ''' <summary>
 ''' Draw grid in 3D on the grid of GridTests.TenByFive adjusted to a slope: two thin depth markers,
@@ -14,21 +12,10 @@ Public Class Draw3DGridFacesTests
         "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""0.06"" Vertices=""0.1,-1;0.2,-1;0.2,6;0.1,6"" />" &
         "<Polyline Layer=""CBoxExcelPnt"" Closed=""true"" Elevation=""2.94"" Vertices=""9.8,-1;9.9,-1;9.9,6;9.8,6"" />"
 
-    ''' <summary>Runs Grid adjustment on the document's grid, picking every marker.</summary>
-    Private Shared Function Adjusted(doc As Document) As Document
-        App.CommandInput = New IO.StringReader("ALL" & vbLf)
-        Try
-            Assert.True(New AcScriptObjects_PrireTia_AdjustGridHeights().adjustGridHeights(doc))
-        Finally
-            App.CommandInput = Console.In
-        End Try
-        Return doc
-    End Function
-
     ''' <summary>Faces of each style are drawn on their layer through the nodes, quads in the mean colour of their corners.</summary>
     <Theory, InlineData(0, 31), InlineData(1, 62), InlineData(2, 31)>
     Public Sub FacesRunThroughTheAdjustedNodes(style As Integer, count As Integer)
-        Dim doc = Adjusted(GridTests.MakeGrid(Slope))
+        Dim doc = GridAdjustTests.Adjusted(GridTests.MakeGrid(Slope), New AcScriptObjects_PrireTia_AdjustGridHeights())
         Assert.True(New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc))
 
         Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.Draw3DFaces = True, .FaceStyle = style}.drawGrid3D(doc))
@@ -94,7 +81,7 @@ Public Class Draw3DGridFacesTests
             String.Concat(From x In Enumerable.Range(1, 5) From y In Enumerable.Range(1, 5) Select FormattableString.Invariant(
                 $"<Circle Layer=""CBoxExcelPnt"" Center=""{x},{y},{0.05 + 0.5 * Math.Abs(x + y - 6)}"" Radius=""0.2"" />")) & "</Drawing>")
         Assert.True(New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc))
-        Adjusted(doc)
+        GridAdjustTests.Adjusted(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
 
         For Each style In {1, 2, 1, 2}
             Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.Draw3DFaces = True, .FaceStyle = style}.drawGrid3D(doc))
@@ -113,7 +100,7 @@ Public Class Draw3DGridFacesTests
     ''' <summary>Major interval 0.4 on the slope: its multiples (1.2 and 2.0 too) lie on the major layer, the other levels on the minor one.</summary>
     <Fact>
     Public Sub MultiplesOfTheMajorIntervalLieOnTheMajorLayer()
-        Dim doc = Adjusted(GridTests.MakeGrid(Slope))
+        Dim doc = GridAdjustTests.Adjusted(GridTests.MakeGrid(Slope), New AcScriptObjects_PrireTia_AdjustGridHeights())
 
         Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.CreateContours = True, .ContourIntervalMjr = 0.4}.drawGrid3D(doc))
 

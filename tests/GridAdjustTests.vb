@@ -22,14 +22,20 @@ Public Class GridAdjustTests
         Return ModelSpace(db).OfType(Of BlockReference)().Single(Function(r) r.Layer = "CBoxRasterBlock" AndAlso Math.Abs(r.Position.X - x) < 0.001 AndAlso Math.Abs(r.Position.Y - y) < 0.001)
     End Function
 
-    ''' <summary>Runs Grid adjustment on the document, picking every marker, then Display grid.</summary>
-    Private Shared Sub AdjustAndDisplay(doc As Document, job As AcScriptObjects_PrireTia_AdjustGridHeights, ParamArray more As CBoxBase())
+    ''' <summary>Runs the Grid adjustment job on the document's grid, picking every marker.</summary>
+    Friend Shared Function Adjusted(doc As Document, job As AcScriptObjects_PrireTia_AdjustGridHeights) As Document
         App.CommandInput = New IO.StringReader("ALL" & vbLf)
         Try
             Assert.True(job.adjustGridHeights(doc))
         Finally
             App.CommandInput = Console.In
         End Try
+        Return doc
+    End Function
+
+    ''' <summary>Runs Grid adjustment on the document, picking every marker, then Display grid.</summary>
+    Private Shared Sub AdjustAndDisplay(doc As Document, job As AcScriptObjects_PrireTia_AdjustGridHeights, ParamArray more As CBoxBase())
+        Adjusted(doc, job)
         For Each item As CBoxBase In more
             Assert.True(item.executeFunction(doc))
         Next
