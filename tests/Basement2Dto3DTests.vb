@@ -72,8 +72,7 @@ Public Class Basement2Dto3DTests
 
         RunCommandLine(path, "CBOX", "Basement 2D to 3D", "ManualSelect=False", "", "QSAVE")
 
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Assert.Equal({"TEMPLAYER: (0,0,1.5) (10,0,1.5) (10,0,2) (10,5,2) (0,5,0) closed", "TEMPLAYER: (20,0,3) (30,0,3)"}, Polys(saved))
     End Sub
 

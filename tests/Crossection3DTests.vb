@@ -42,8 +42,7 @@ Public Class Crossection3DTests
 
         Assert.True(item.Crossection3D(doc))
 
-        Dim db As New Database(False, True)
-        db.ReadDwgFile(IO.Path.Combine(Dir, "out.dwg"), IO.FileShare.Read, True, "")
+        Dim db As Database = ReadDrawing(IO.Path.Combine(Dir, "out.dwg"))
         Dim ref = ModelSpace(db).OfType(Of BlockReference).Single(Function(r) r.Layer = "SectionInsert")
         Dim parts = Look(Of BlockTableRecord)(ref.BlockTableRecord).Cast(Of ObjectId).Select(Function(id) Look(Of Entity)(id)).ToList()
         Assert.All(parts, Sub(e) Assert.Equal("Steel_Schnittgeometrie", e.Layer))
@@ -65,8 +64,7 @@ Public Class Crossection3DTests
 
         Assert.True(New AcScriptObjects_Crossection3D With {.HiddenLinetype = "HIDDEN", .TargetRefBlockLayer = "Refs"}.Crossection3D(doc))
 
-        Dim db As New Database(False, True)
-        db.ReadDwgFile(IO.Path.Combine(Dir, "out.dwg"), IO.FileShare.Read, True, "")
+        Dim db As Database = ReadDrawing(IO.Path.Combine(Dir, "out.dwg"))
         Dim ref = ModelSpace(db).OfType(Of BlockReference).Single(Function(r) r.Layer = "SectionInsert")
         Dim hatch = Look(Of BlockTableRecord)(ref.BlockTableRecord).Cast(Of ObjectId).Select(Function(id) Look(Of Entity)(id)).OfType(Of Hatch).Single()
         Assert.Equal(1500.0, hatch.Area, 6)
@@ -109,8 +107,7 @@ Public Class Crossection3DTests
 
         RunCommandLine(path, "BCAD_SectionTest", "A0 A3", "QSAVE")
 
-        Dim db As New Database(False, True)
-        db.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim db As Database = ReadDrawing(path)
         Dim ents = ModelSpace(db)
         Assert.Equal(10 * 3, ents.OfType(Of Hatch).Single(Function(h) h.Layer = "Section_BG").Area, 6)
         Dim lines = ents.OfType(Of Line).Where(Function(l) l.Layer <> "0").ToList()
@@ -130,8 +127,7 @@ Public Class Crossection3DTests
 
             RunCommandLine(path, "BCAD_LoadUnloadXRefTest", "B0", "QSAVE")
 
-            Dim db As New Database(False, True)
-            db.ReadDwgFile(path, IO.FileShare.Read, True, "")
+            Dim db As Database = ReadDrawing(path)
             Assert.Equal({"tempblock"}, Names(db.BlockTableId).Where(Function(n) Not n.StartsWith("*")))
             Assert.All(ModelSpace(db).OfType(Of BlockReference), Sub(r) Assert.Equal("tempblock", r.Name))
         Finally

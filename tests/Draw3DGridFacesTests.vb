@@ -41,8 +41,7 @@ Public Class Draw3DGridFacesTests
         RunCommandLine(path, "CBOX", "Grid Creation", "", "CBOX", "Grid Adjustment", "", "ALL",
                        "CBOX", "Draw grid in 3D", "CreateContours=true", "ReduceVerCount=true", "", "QSAVE")
 
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Dim contours = ModelSpace(saved).OfType(Of Polyline)().Where(Function(p) p.Layer.StartsWith("CBoxContour")).ToList()
         Assert.Equal(Enumerable.Range(1, 14).Select(Function(i) i / 5), contours.Select(Function(p) Math.Round(p.Elevation, 9)).Distinct().OrderBy(Function(z) z))
         For Each p In contours

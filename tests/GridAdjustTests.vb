@@ -52,8 +52,7 @@ Public Class GridAdjustTests
 
         RunCommandLine(path, "CBOX", "Grid Creation", "", "CBOX", "Grid Adjustment", "", "ALL", "CBOX", "Display Grid", "", "QSAVE")
 
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Dim shallow = NodeRef(saved, 2.098076211353315, 2.36602540378444), deep = NodeRef(saved, 7.928203230275509, 2.267949192431123)
         Assert.Equal({-1.0, -2.0, -3.0}, {shallow.Position.Z, NodeRef(saved, Px, 3).Position.Z, deep.Position.Z})
         Assert.All(ModelSpace(saved).OfType(Of BlockReference)(), Sub(r) Assert.InRange(r.Position.Z, -3.0, -1.0))
@@ -130,8 +129,7 @@ Public Class GridAdjustTests
 
         RunCommandLine(path, "CBOX", "Grid Creation", "", "CBOX", "Grid Adjustment", "DepthPointIDAttrName=PID", "", "ALL", "CBOX", "Display Grid", "", "QSAVE")
 
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Dim grid = ModelSpace(saved).OfType(Of BlockReference)().Where(Function(r) r.Layer = "CBoxRasterBlock").ToList()
         Assert.Equal(64, grid.Count)
         Assert.All(grid, Sub(r)

@@ -65,8 +65,7 @@ Public Class GridTests
                                     "CBOX", "Display Grid", "", "QSAVE")
 
         Assert.Contains("Select Second Point for Angle", output)
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Assert.Equal({"1,1", "1,2", "1,3", "2,1", "2,2", "2,3", "3,1", "3,2"},
                      GridRefs(saved).Select(Function(r) $"{r.Position.X},{r.Position.Y}").OrderBy(Function(s) s))
     End Sub

@@ -50,8 +50,7 @@ Public Class ReplaceScaleFactorsTests
         Assert.Matches("\d+  CAD, various: Replace scale factors", output)
         Assert.Contains("Scale List (ScalesToKeep) = 1:1; 1:2;", output)
         Assert.Contains("Module not activated (CBox_Advanced/TORTERIOCBox).", output)
-        Dim saved As New Database(False, True)
-        saved.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Dim saved As Database = ReadDrawing(path)
         Assert.Equal({"1:1", "1:3", "1:100"}, Scales(saved).Select(Function(s) s.Name))
     End Sub
 

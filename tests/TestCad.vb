@@ -48,6 +48,13 @@ Public Module TestCad
         Return out.ToString()
     End Function
 
+    ''' <summary>Reads the drawing file into a side database, as the command line saved it.</summary>
+    Public Function ReadDrawing(path As String) As Database
+        Dim db As New Database(False, True)
+        db.ReadDwgFile(path, IO.FileShare.Read, True, "")
+        Return db
+    End Function
+
     ''' <summary>Opens the object for reading in a transaction of its own, for a look at it.</summary>
     Public Function Look(Of T As DBObject)(id As ObjectId) As T
         Using tr As Transaction = id.Database.TransactionManager.StartTransaction()

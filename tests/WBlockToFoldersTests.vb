@@ -36,8 +36,7 @@ Public Class WBlockToFoldersTests
     End Function
 
     Private Function Output(name As String) As Database
-        Dim db As New Database(False, True)
-        db.ReadDwgFile(IO.Path.Combine(Dir, name), IO.FileShare.Read, True, "")
+        Dim db As Database = ReadDrawing(IO.Path.Combine(Dir, name))
         Return db
     End Function
 
