@@ -1,6 +1,5 @@
 Imports Teigha.DatabaseServices
 Imports TORTERIO.CBox
-Imports App = Bricscad.ApplicationServices.Core.Application
 
 Public Class Basement2Dto3DTests
 
@@ -23,12 +22,7 @@ Public Class Basement2Dto3DTests
     ''' <summary>Runs the work function on the drawing with the typed answers; returns the 3D polylines made.</summary>
     Private Shared Function Run(item As AcScriptObjects_PrireTia_Basement2Dto3D, xml As String, ParamArray answers As String()) As List(Of String)
         Dim doc = OpenDrawing("<Drawing>" & xml & "</Drawing>")
-        App.CommandInput = New IO.StringReader(String.Join(vbLf, answers) & vbLf)
-        Try
-            item.Basement2Dto3D(doc)
-        Finally
-            App.CommandInput = Console.In
-        End Try
+        Answering(Sub() item.Basement2Dto3D(doc), answers)
         Return Polys(doc.Database)
     End Function
 

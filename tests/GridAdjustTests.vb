@@ -1,7 +1,6 @@
 Imports Bricscad.ApplicationServices
 Imports Teigha.DatabaseServices
 Imports TORTERIO.CBox
-Imports App = Bricscad.ApplicationServices.Core.Application
 
 ''' <summary>Grid adjustment and Enhanced grid adjustment on the grid of GridTests.TenByFive (node P at 5.196, 3).</summary>
 Public Class GridAdjustTests
@@ -24,12 +23,7 @@ Public Class GridAdjustTests
 
     ''' <summary>Runs the Grid adjustment job on the document's grid, picking every marker.</summary>
     Friend Shared Function Adjusted(doc As Document, job As AcScriptObjects_PrireTia_AdjustGridHeights) As Document
-        App.CommandInput = New IO.StringReader("ALL" & vbLf)
-        Try
-            Assert.True(job.adjustGridHeights(doc))
-        Finally
-            App.CommandInput = Console.In
-        End Try
+        Answering(Sub() Assert.True(job.adjustGridHeights(doc)), "ALL")
         Return doc
     End Function
 

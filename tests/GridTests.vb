@@ -1,7 +1,6 @@
 Imports Bricscad.ApplicationServices
 Imports Teigha.DatabaseServices
 Imports TORTERIO.CBox
-Imports App = Bricscad.ApplicationServices.Core.Application
 
 Public Class GridTests
 
@@ -75,16 +74,11 @@ Public Class GridTests
         MakeGrid()
         Dim doc = OpenDrawing(TenByFive.Replace("Closed=""true""", ""))
         Dim created As Boolean = True, shown As Boolean = True
-        App.CommandInput = New IO.StringReader("*Cancel*" & vbLf)
-        Dim messages As String
-        Try
-            messages = MessagesOf(Sub()
-                                      created = New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc)
-                                      shown = New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc)
-                                  End Sub)
-        Finally
-            App.CommandInput = Console.In
-        End Try
+        Dim messages As String = Nothing
+        Answering(Sub() messages = MessagesOf(Sub()
+                                                  created = New AcScriptObjects_PrireTia_CreateGrid().createGrid(doc)
+                                                  shown = New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc)
+                                              End Sub), "*Cancel*")
 
         Assert.False(created)
         Assert.False(shown)

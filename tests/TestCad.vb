@@ -34,6 +34,16 @@ Public Module TestCad
         Return out.ToString()
     End Function
 
+    ''' <summary>Runs the action with the lines as the answers to its prompts.</summary>
+    Public Sub Answering(action As Action, ParamArray lines As String())
+        App.CommandInput = New IO.StringReader(String.Join(vbLf, lines) & vbLf)
+        Try
+            action()
+        Finally
+            App.CommandInput = Console.In
+        End Try
+    End Sub
+
     ''' <summary>Runs the action and returns the messages it added, as the command line shows them.</summary>
     Public Function MessagesOf(action As Action) As String
         Dim lastId As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
