@@ -47,10 +47,11 @@ Namespace Teigha.DatabaseServices
         Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
             Dim ids As New ObjectIdCollection
             Dim blocks As New List(Of ObjectId) From {ObjectId}
+            Dim refs As List(Of BlockReference) = Database.AllObjects().OfType(Of BlockReference)().Where(Function(r) Not r.IsErased).ToList()
             Dim i As Integer = 0
             While i < blocks.Count AndAlso (i = 0 OrElse Not directOnly)
-                For Each br As BlockReference In Database.AllObjects().OfType(Of BlockReference)()
-                    If br.IsErased OrElse br.mBlock <> blocks(i) OrElse ids.Contains(br.ObjectId) Then Continue For
+                For Each br As BlockReference In refs
+                    If br.mBlock <> blocks(i) Then Continue For
                     ids.Add(br.ObjectId)
                     If Not blocks.Contains(br.OwnerId) Then blocks.Add(br.OwnerId)
                 Next
