@@ -115,8 +115,8 @@ Namespace Teigha.DatabaseServices
         Public Sub DetachXref(xrefId As ObjectId)
             Dim b As BlockTableRecord = TryCast(xrefId.Obj(), BlockTableRecord)
             If b Is Nothing OrElse b.IsErased OrElse Not b.IsFromExternalReference Then Throw New ArgumentException("eInvalidInput")
-            For Each r As BlockReference In AllObjects().OfType(Of BlockReference)().Where(Function(x) x.mBlock = xrefId AndAlso Not x.IsErased)
-                r.Erase()
+            For Each r As ObjectId In b.GetBlockReferenceIds(True, False)
+                r.Obj().Erase()
             Next
             b.Erase()
         End Sub
