@@ -107,8 +107,8 @@ Namespace Teigha.DatabaseServices
             If Not Reading Then Return
             If s Is Nothing Then s = "0"
             Dim lt As LayerTable = CType(Db.LayerTableId.Obj(), LayerTable)
-            If Not lt.Has(s) Then lt.Add(New LayerTableRecord With {.Name = s})
-            v = lt(s)
+            v = lt.Lookup(s)
+            If v.IsNull Then v = lt.Add(New LayerTableRecord With {.Name = s})
         End Sub
 
         ''' <summary>A block, by name.</summary>
@@ -183,8 +183,8 @@ Namespace Teigha.DatabaseServices
             Dim lt As LayerTable = CType(db.LayerTableId.Obj(), LayerTable)
             For Each g As XElement In el.Elements("LayerGroup")
                 Dim grp As New LayerGroup With {.Name = CStr(g.Attribute("Name"))}
-                For Each n As String In If(CStr(g.Attribute("Layers")), "").Split(";"c).Where(Function(x) lt.Has(x))
-                    grp.LayerIds.Add(lt(n))
+                For Each id As ObjectId In If(CStr(g.Attribute("Layers")), "").Split(";"c).Select(Function(x) lt.Lookup(x)).Where(Function(x) Not x.IsNull)
+                    grp.LayerIds.Add(id)
                 Next
                 ReadGroups(db, g, grp.NestedFilters)
                 into.Add(grp)

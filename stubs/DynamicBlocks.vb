@@ -28,7 +28,7 @@ Namespace Teigha.DatabaseServices
         Friend Function DynamicParent() As BlockTableRecord
             If mDynamicBlock = "" OrElse Database Is Nothing Then Return Nothing
             Dim bt As BlockTable = CType(Database.BlockTableId.Obj(), BlockTable)
-            Return If(bt.Has(mDynamicBlock), CType(bt(mDynamicBlock).Obj(), BlockTableRecord), Nothing)
+            Return CType(bt.Lookup(mDynamicBlock).Obj(), BlockTableRecord)
         End Function
 
         ''' <summary>The anonymous variants of this dynamic block.</summary>
