@@ -20,8 +20,7 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>The dynamic block's properties: name and the values it lists.</summary>
         Friend Function DynamicDefinitions() As List(Of KeyValuePair(Of String, String()))
-            Return mDynamicProperties.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(p) p.Split({"="c}, 2)).
-                Select(Function(p) New KeyValuePair(Of String, String())(p(0).Trim(), If(p.Length > 1, p(1), "").Split(","c).Select(Function(v) v.Trim()).ToArray())).ToList()
+            Return BlockReference.ParsePairs(mDynamicProperties).Select(Function(p) New KeyValuePair(Of String, String())(p.Key, p.Value.Split(","c).Select(Function(v) v.Trim()).ToArray())).ToList()
         End Function
 
         ''' <summary>The dynamic block whose variant this anonymous record is; Nothing for none.</summary>
@@ -95,6 +94,12 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>The parts of "NAME=value;...": names trimmed, values as written ("" for a part without "=").</summary>
+        Friend Shared Function ParsePairs(s As String) As List(Of KeyValuePair(Of String, String))
+            Return s.Split({";"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(p) p.Split({"="c}, 2)).
+                Select(Function(p) New KeyValuePair(Of String, String)(p(0).Trim(), If(p.Length > 1, p(1), ""))).ToList()
+        End Function
+
         Friend Shared Function FromText(s As String) As Object
             Dim d As Double
             If Double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, d) Then Return d
@@ -106,9 +111,8 @@ Namespace Teigha.DatabaseServices
             io.Value("DynamicValues", s)
             If io.Reading Then
                 mDynamicValues.Clear()
-                For Each part As String In s.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
-                    Dim kv() As String = part.Split({"="c}, 2)
-                    mDynamicValues(kv(0).Trim()) = FromText(If(kv.Length > 1, kv(1).Trim(), ""))
+                For Each kv In ParsePairs(s)
+                    mDynamicValues(kv.Key) = FromText(kv.Value.Trim())
                 Next
             End If
         End Sub
