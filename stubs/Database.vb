@@ -79,7 +79,8 @@ Namespace Teigha.DatabaseServices
 
         Public ReadOnly Property IsErased As Boolean
             Get
-                Return IsValid AndAlso Db.Find(H).IsErased
+                Dim o As DBObject = Obj()
+                Return o IsNot Nothing AndAlso o.IsErased
             End Get
         End Property
 
@@ -97,7 +98,7 @@ Namespace Teigha.DatabaseServices
 
         Public ReadOnly Property ObjectClass As RXClass
             Get
-                Dim o As DBObject = If(Db Is Nothing, Nothing, Db.Find(H))
+                Dim o As DBObject = Obj()
                 Return If(o Is Nothing, Nothing, o.ObjectClass)
             End Get
         End Property
