@@ -250,9 +250,6 @@ Namespace Teigha.DatabaseServices
             End If
         End Sub
 
-        Public Sub DowngradeOpen()
-        End Sub
-
         ''' <summary>A copy outside the database, of the same class.</summary>
         Public Overridable Function Clone() As Object
             Dim c As DBObject = CopyState()
@@ -348,12 +345,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property TopTransaction As Transaction
             Get
                 Return If(Stack.Count = 0, Nothing, Stack(Stack.Count - 1))
-            End Get
-        End Property
-
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return Stack.Count
             End Get
         End Property
     End Class

@@ -100,7 +100,6 @@ Namespace Bricscad.EditorInput
 
     Public Class PromptSelectionOptions
         Public Property MessageForAdding As String = "Select objects: "
-        Public Property SingleOnly As Boolean
     End Class
 
     Public Class PromptResult

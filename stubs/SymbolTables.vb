@@ -132,12 +132,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property HasAttributeDefinitions As Boolean
-            Get
-                Return mEntities.Any(Function(id) TypeOf id.Obj() Is AttributeDefinition AndAlso Not id.IsErased)
-            End Get
-        End Property
-
         Public Function AppendEntity(e As Entity) As ObjectId
             If Database Is Nothing Then Throw New InvalidOperationException("eNoDatabase")
             Database.Touch(Me)
