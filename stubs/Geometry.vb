@@ -162,8 +162,7 @@ Namespace Teigha.Geometry
         End Function
         ''' <summary>Angle of the vector's projection onto the plane, counter-clockwise from the plane's X axis, 0 to 2 pi.</summary>
         Public Function AngleOnPlane(pl As Plane) As Double
-            Dim a As Double = Math.Atan2(DotProduct(pl.YAxis), DotProduct(pl.XAxis))
-            Return If(a < 0, a + 2 * Math.PI, a)
+            Return New Vector2d(DotProduct(pl.XAxis), DotProduct(pl.YAxis)).Angle
         End Function
         Public Function IsCodirectionalTo(v As Vector3d) As Boolean
             Return IsCodirectionalTo(v, Tolerance.Global)
