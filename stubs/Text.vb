@@ -155,10 +155,15 @@ Namespace Teigha.DatabaseServices
                 Dim pivot As Point3d
                 Dim c As Point3d = BoxCorner(pivot)
                 Dim w As Double = Math.Max(mText.Length, 1) * mHeight * 0.8 * mWidthFactor
-                Dim turn As Matrix3d = Matrix3d.Rotation(mRotation, Vector3d.ZAxis, pivot)
-                Return Extents3d.Of3d({c, c + New Vector3d(w, 0, 0), c + New Vector3d(w, mHeight, 0), c + New Vector3d(0, mHeight, 0)}.Select(Function(p) p.TransformBy(turn)))
+                Return TurnedBoxExtents(c, w, mHeight, mRotation, pivot)
             End Get
         End Property
+
+        ''' <summary>Extents of the w x h box from the corner c, turned about Z by the angle around the pivot.</summary>
+        Friend Shared Function TurnedBoxExtents(c As Point3d, w As Double, h As Double, angle As Double, pivot As Point3d) As Extents3d
+            Dim turn As Matrix3d = Matrix3d.Rotation(angle, Vector3d.ZAxis, pivot)
+            Return Extents3d.Of3d({c, c + New Vector3d(w, 0, 0), c + New Vector3d(w, h, 0), c + New Vector3d(0, h, 0)}.Select(Function(p) p.TransformBy(turn)))
+        End Function
 
         ''' <summary>Moves the points; the rotation and height follow the transformed text direction.</summary>
         Public Overrides Sub TransformBy(m As Matrix3d)
@@ -376,8 +381,7 @@ Namespace Teigha.DatabaseServices
                 Dim h As Double = lines.Length * mTextHeight
                 Dim col As Integer = (mAttachment - 1) Mod 3, row As Integer = (mAttachment - 1) \ 3
                 Dim corner As Point3d = mLocation + New Vector3d(-w * col / 2, -h + h * row / 2, 0)
-                Dim turn As Matrix3d = Matrix3d.Rotation(Rotation, Vector3d.ZAxis, mLocation)
-                Return Extents3d.Of3d({corner, corner + New Vector3d(w, 0, 0), corner + New Vector3d(w, h, 0), corner + New Vector3d(0, h, 0)}.Select(Function(p) p.TransformBy(turn)))
+                Return DBText.TurnedBoxExtents(corner, w, h, Rotation, mLocation)
             End Get
         End Property
 
