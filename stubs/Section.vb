@@ -162,15 +162,7 @@ Namespace Teigha.DatabaseServices
                 ' Keeps u in 0..length and v in -below..above.
                 Dim bounds() As Func(Of Point2d, Double) = {Function(p) p.X, Function(p) length - p.X, Function(p) p.Y + mBelow, Function(p) mAbove - p.Y}
                 For Each d As Func(Of Point2d, Double) In bounds
-                    For k As Integer = 0 To loops.Count - 1
-                        Dim pts As List(Of Point2d) = loops(k), clipped As New List(Of Point2d)
-                        For i As Integer = 0 To pts.Count - 1
-                            Dim a As Point2d = pts(i), b As Point2d = pts((i + 1) Mod pts.Count)
-                            If d(a) >= 0 Then clipped.Add(a)
-                            If (d(a) >= 0) <> (d(b) >= 0) Then clipped.Add(a + a.GetVectorTo(b) * (d(a) / (d(a) - d(b))))
-                        Next
-                        loops(k) = clipped
-                    Next
+                    loops = loops.Select(Function(l) ClipLoop(l, d)).ToList()
                     pieces = pieces.Select(Function(sg) ClipSegment(sg, d)).Where(Function(sg) sg IsNot Nothing).ToList()
                 Next
                 loops = loops.Where(Function(l) l.Count > 2 AndAlso Facets.Area(l.Select(toWorld).ToArray()) > Facets.Tol).ToList()
@@ -206,8 +198,25 @@ Namespace Teigha.DatabaseServices
         Private Shared Function ClipSegment(sg As Point2d(), d As Func(Of Point2d, Double)) As Point2d()
             Dim da As Double = d(sg(0)), db As Double = d(sg(1))
             If da < 0 AndAlso db < 0 Then Return Nothing
-            Dim cut As Point2d = sg(0) + sg(0).GetVectorTo(sg(1)) * (da / (da - db))
-            Return If(da < 0, {cut, sg(1)}, If(db < 0, {sg(0), cut}, sg))
+            Dim c As Point2d = Cut(sg(0), sg(1), da, db)
+            Return If(da < 0, {c, sg(1)}, If(db < 0, {sg(0), c}, sg))
+        End Function
+
+        ''' <summary>The part of the closed loop where d is not negative, cut where d changes sign.</summary>
+        Private Shared Function ClipLoop(pts As List(Of Point2d), d As Func(Of Point2d, Double)) As List(Of Point2d)
+            Dim clipped As New List(Of Point2d)
+            For i As Integer = 0 To pts.Count - 1
+                Dim a As Point2d = pts(i), b As Point2d = pts((i + 1) Mod pts.Count)
+                Dim da As Double = d(a), db As Double = d(b)
+                If da >= 0 Then clipped.Add(a)
+                If (da >= 0) <> (db >= 0) Then clipped.Add(Cut(a, b, da, db))
+            Next
+            Return clipped
+        End Function
+
+        ''' <summary>The point between a and b where d, da at a and db at b, reaches zero.</summary>
+        Private Shared Function Cut(a As Point2d, b As Point2d, da As Double, db As Double) As Point2d
+            Return a + a.GetVectorTo(b) * (da / (da - db))
         End Function
 
         Friend Overrides Sub Persist(io As DwgIO)
