@@ -89,6 +89,13 @@ Namespace Teigha.DatabaseServices
             If s IsNot Nothing Then v = Color.Parse(s)
         End Sub
 
+        ''' <summary>Point loops as "x,y,z;x,y,z|x,y,z;..."; an empty list is left out, and a missing attribute reads as one.</summary>
+        Friend Sub Value(name As String, ByRef v As List(Of Point3d()))
+            Dim s As String = String.Join("|", v.Select(Function(l) String.Join(";", l.Select(Function(p) PtText(p)))))
+            Value(name, s)
+            If Reading Then v = s.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Split(";"c).Select(Function(p) Pt(p)).ToArray()).ToList()
+        End Sub
+
         Friend Sub EnumValue(Of T As Structure)(name As String, ByRef v As T, def As T)
             Dim s As String = Text(name, v.ToString(), v.Equals(def))
             If s IsNot Nothing Then v = CType([Enum].Parse(GetType(T), s, True), T)

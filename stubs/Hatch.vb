@@ -91,14 +91,10 @@ Namespace Teigha.DatabaseServices
             io.EnumValue("PatternType", mPatternType, HatchPatternType.PreDefined)
             io.Value("PatternName", mPatternName, "SOLID")
             io.Value("PatternScale", mPatternScale, 1)
-            Dim s As String = String.Join("|", mLoops.Select(Function(l) String.Join(";", l.Select(Function(p) DwgIO.PtText(p)))))
-            io.Value("Loops", s)
+            io.Value("Loops", mLoops)
             Dim t As String = String.Join(",", mLoopTypes.Select(Function(x) CInt(x)))
             io.Value("LoopTypes", t)
-            If io.Reading Then
-                mLoops = s.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Split(";"c).Select(Function(p) DwgIO.Pt(p)).ToArray()).ToList()
-                mLoopTypes = t.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) CType(CInt(x), HatchLoopTypes)).ToList()
-            End If
+            If io.Reading Then mLoopTypes = t.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) CType(CInt(x), HatchLoopTypes)).ToList()
         End Sub
     End Class
 

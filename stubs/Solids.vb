@@ -72,9 +72,7 @@ Namespace Teigha.DatabaseServices
 
         Friend Overrides Sub Persist(io As DwgIO)
             MyBase.Persist(io)
-            Dim s As String = String.Join("|", mFaces.Select(Function(f) String.Join(";", f.Select(Function(p) DwgIO.PtText(p)))))
-            io.Value("Faces", s)
-            If io.Reading Then mFaces = s.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(f) f.Split(";"c).Select(Function(p) DwgIO.Pt(p)).ToArray()).ToList()
+            io.Value("Faces", mFaces)
         End Sub
     End Class
 
