@@ -38,6 +38,7 @@ Namespace Teigha.DatabaseServices
         End Property
 
         Friend Shared Function Of3d(points As IEnumerable(Of Point3d)) As Extents3d
+            points = points.ToList()
             If Not points.Any() Then Throw New InvalidOperationException("eNullExtents")
             Return New Extents3d(New Point3d(points.Min(Function(p) p.X), points.Min(Function(p) p.Y), points.Min(Function(p) p.Z)),
                                  New Point3d(points.Max(Function(p) p.X), points.Max(Function(p) p.Y), points.Max(Function(p) p.Z)))
