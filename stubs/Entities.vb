@@ -231,7 +231,7 @@ Namespace Teigha.DatabaseServices
             Dim p As List(Of Point3d) = PathPoints()
             Dim best As Point3d = p(0)
             For i As Integer = 0 To p.Count - 2
-                Dim q As Point3d = p(i) + p(i).GetVectorTo(p(i + 1)) * SegmentParam(p(i), p(i + 1), point)
+                Dim q As Point3d = SegmentFoot(p(i), p(i + 1), point)
                 If q.DistanceTo(point) < best.DistanceTo(point) Then best = q
             Next
             Return best
@@ -305,6 +305,11 @@ Namespace Teigha.DatabaseServices
             Dim l2 As Double = v.DotProduct(v)
             If l2 = 0 Then Return 0
             Return Math.Max(0, Math.Min(1, a.GetVectorTo(p).DotProduct(v) / l2))
+        End Function
+
+        ''' <summary>The point of segment a-b closest to the point.</summary>
+        Friend Shared Function SegmentFoot(a As Point3d, b As Point3d, p As Point3d) As Point3d
+            Return a + a.GetVectorTo(b) * SegmentParam(a, b, p)
         End Function
     End Class
 

@@ -15,7 +15,7 @@ Namespace Teigha.Geometry
 
         ''' <summary>True when the point lies on the segment within the global point tolerance.</summary>
         Public Function IsOn(point As Point3d) As Boolean
-            Return (StartPoint + StartPoint.GetVectorTo(EndPoint) * DatabaseServices.Curve.SegmentParam(StartPoint, EndPoint, point)).IsEqualTo(point)
+            Return DatabaseServices.Curve.SegmentFoot(StartPoint, EndPoint, point).IsEqualTo(point)
         End Function
     End Class
 
