@@ -513,7 +513,7 @@ Namespace Teigha.DatabaseServices
             Return l
         End Function
 
-        ''' <summary>Moves and turns the polyline; it stays level, at the Z of its moved first vertex.</summary>
+        ''' <summary>Moves and turns the polyline; it stays level, at the Z that the point (0,0,elevation) moves to.</summary>
         Public Overrides Sub TransformBy(m As Matrix3d)
             For i As Integer = 0 To mVertices.Count - 1
                 Dim p As Point3d = GetPoint3dAt(i).TransformBy(m)
