@@ -39,18 +39,6 @@ Namespace Teigha.Colors
             Return New Color(method, index, 0, 0, 0)
         End Function
 
-        Public ReadOnly Property IsByLayer As Boolean
-            Get
-                Return ColorMethod = ColorMethod.ByLayer
-            End Get
-        End Property
-
-        Public ReadOnly Property ColorValue As System.Drawing.Color
-            Get
-                Return System.Drawing.Color.FromArgb(Red, Green, Blue)
-            End Get
-        End Property
-
         ''' <summary>"7", "256" or "r,g,b": the form kept in the drawing file.</summary>
         Public Overrides Function ToString() As String
             If ColorMethod = ColorMethod.ByColor Then Return Red & "," & Green & "," & Blue

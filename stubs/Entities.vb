@@ -348,12 +348,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property Delta As Vector3d
-            Get
-                Return mStart.GetVectorTo(mEnd)
-            End Get
-        End Property
-
         ''' <summary>Angle of the line in plan, 0 to 2 pi.</summary>
         Public ReadOnly Property Angle As Double
             Get
@@ -459,12 +453,6 @@ Namespace Teigha.DatabaseServices
         Public Function GetBulgeAt(index As Integer) As Double
             Return mVertices(index).Bulge
         End Function
-
-        Public Sub SetBulgeAt(index As Integer, bulge As Double)
-            Dim v As Vertex = mVertices(index)
-            v.Bulge = bulge
-            mVertices(index) = v
-        End Sub
 
         ''' <summary>The straight segment from vertex index to the next (the first after the last); an arc segment throws.</summary>
         Public Function GetLineSegmentAt(index As Integer) As LineSegment3d

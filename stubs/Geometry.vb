@@ -18,7 +18,6 @@ Namespace Teigha.Geometry
         Public Sub New(x As Double, y As Double)
             Me.X = x : Me.Y = y
         End Sub
-        Public Shared ReadOnly Property Origin As New Point2d(0, 0)
         Public Function GetVectorTo(p As Point2d) As Vector2d
             Return New Vector2d(p.X - X, p.Y - Y)
         End Function
@@ -247,12 +246,6 @@ Namespace Teigha.Geometry
             Return m(r, c)
         End Function
 
-        Public Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d()
-            End Get
-        End Property
-
         Friend Function Apply(p As Point3d, w As Double) As Point3d
             Return New Point3d(Cell(0, 0) * p.X + Cell(0, 1) * p.Y + Cell(0, 2) * p.Z + Cell(0, 3) * w,
                                Cell(1, 0) * p.X + Cell(1, 1) * p.Y + Cell(1, 2) * p.Z + Cell(1, 3) * w,
@@ -261,10 +254,6 @@ Namespace Teigha.Geometry
 
         Public Shared Function Displacement(v As Vector3d) As Matrix3d
             Return New Matrix3d({1, 0, 0, v.X, 0, 1, 0, v.Y, 0, 0, 1, v.Z})
-        End Function
-
-        Public Shared Function Scaling(factor As Double, center As Point3d) As Matrix3d
-            Return New Matrix3d({factor, 0, 0, center.X * (1 - factor), 0, factor, 0, center.Y * (1 - factor), 0, 0, factor, center.Z * (1 - factor)})
         End Function
 
         ''' <summary>Rotation by the angle about the axis through the centre, right-hand rule.</summary>
@@ -294,14 +283,6 @@ Namespace Teigha.Geometry
             Next
             Return New Matrix3d(v)
         End Operator
-
-        Public Function PreMultiplyBy(left As Matrix3d) As Matrix3d
-            Return left * Me
-        End Function
-
-        Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
-            Return Me * right
-        End Function
 
         Public Function Inverse() As Matrix3d
             Dim a As Double = Cell(0, 0), b As Double = Cell(0, 1), c As Double = Cell(0, 2)
