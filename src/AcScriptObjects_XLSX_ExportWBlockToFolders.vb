@@ -155,20 +155,19 @@ Imports System.Reflection.Emit
     Public Function WBlockToFolders(ByRef AcadDoc As Document) As Boolean
         Dim tResult As Boolean = True
 
+        Dim xlPackage As ExcelPackage = Nothing
         Try
+            ' Only %USERPROFILE% triggers expansion; other environment variables in
+            ' the path are left as they are.
+            If pFilePath.ToUpper.Contains("%USERPROFILE%") Then
+                pFilePath = Environment.ExpandEnvironmentVariables(pFilePath)
+            End If
             If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso IO.File.Exists(pFilePath) Then
 
                 'EPLus Package öffnen
-                Dim xlPackage As ExcelPackage = Nothing
                 Dim xlWorksheet As ExcelWorksheet = Nothing
 
                 Try
-                    ' Only %USERPROFILE% triggers expansion; other environment variables in
-                    ' the path are left as they are.
-                    If pFilePath.ToUpper.Contains("%USERPROFILE%") Then
-                        pFilePath = Environment.ExpandEnvironmentVariables(pFilePath)
-                    End If
-
                     xlPackage = New ExcelPackage(New FileInfo(pFilePath))
 
                     ' The sheet is looked up by name. If no sheet has that name, xlWorksheet
@@ -282,6 +281,7 @@ Imports System.Reflection.Emit
                                     ' For both bypass the tError handling, so it is not added
                                     ' twice.
                                     tRowsWithErrors.Add(tY) 'flag block import as concerning
+                                    tXRefDB.Dispose()
                                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                         TORTERIOMessaging.MessageAdd2("Quelldatei " & vbNewLine &
                                                                         IO.Path.Combine(tRowSourcePath, tRowSourceFile) & vbNewLine &
@@ -417,6 +417,11 @@ Imports System.Reflection.Emit
                                         Else
                                             TORTERIOMessaging.MessageAdd2("Error exporting blocks: " & exSave.Message)
                                         End If
+                                    Finally
+                                        If Not newTrans Is Nothing Then
+                                            newTrans.Dispose()
+                                        End If
+                                        newDB.Dispose()
                                     End Try
 
                                 Catch ex As Exception
@@ -431,6 +436,7 @@ Imports System.Reflection.Emit
                                         acTrans.Dispose()
                                         acTrans = Nothing
                                     End If
+                                    tXRefDB.Dispose()
                                 End Try
 
                             End If
@@ -508,7 +514,9 @@ Imports System.Reflection.Emit
             End If
             tResult = False
         Finally
-
+            If Not xlPackage Is Nothing Then
+                xlPackage.Dispose()
+            End If
         End Try
 
         Return tResult
@@ -639,25 +647,24 @@ Imports System.Reflection.Emit
         'strings
         '
         If Not tXPosValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tXPosValue.ToString.Trim) Then
-            ' Double.Parse uses the current culture and throws on non-numeric text. That
-            ' exception is not caught here, so it ends the whole run in the outer handler
-            ' instead of marking only this row.
-            XPos = Double.Parse(CStr(tXPosValue.ToString.Trim))
+            ' Double.TryParse uses the current culture; non-numeric text marks only this row
+            ' as failed.
+            If Not Double.TryParse(CStr(tXPosValue.ToString.Trim), XPos) Then tResult = False
         Else
             tResult = False
         End If
         If Not tYPosValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tYPosValue.ToString.Trim) Then
-            YPos = Double.Parse(CStr(tYPosValue.ToString.Trim))
+            If Not Double.TryParse(CStr(tYPosValue.ToString.Trim), YPos) Then tResult = False
         Else
             tResult = False
         End If
         If Not tXScaleValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tXScaleValue.ToString.Trim) Then
-            XScale = Double.Parse(CStr(tXScaleValue.ToString.Trim))
+            If Not Double.TryParse(CStr(tXScaleValue.ToString.Trim), XScale) Then tResult = False
         Else
             tResult = False
         End If
         If Not tYScaleValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tYScaleValue.ToString.Trim) Then
-            YScale = Double.Parse(CStr(tYScaleValue.ToString.Trim))
+            If Not Double.TryParse(CStr(tYScaleValue.ToString.Trim), YScale) Then tResult = False
         Else
             tResult = False
         End If
@@ -828,9 +835,9 @@ Imports System.Reflection.Emit
 
     Dim pColNameYPos As String = "POS_Y"
 
-    Dim pColNameXScale As String = "POS_X"
+    Dim pColNameXScale As String = "SCALE_X"
 
-    Dim pColNameYScale As String = "POS_Y"
+    Dim pColNameYScale As String = "SCALE_Y"
 
     Dim pColNameLayer As String = "LAYER"
 

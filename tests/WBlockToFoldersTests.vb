@@ -89,6 +89,51 @@ Public Class WBlockToFoldersTests
     End Sub
 
     <Fact>
+    Public Sub ARowWithTextForANumberIsListedAndTheOtherRowsAreExported()
+        IO.File.WriteAllText(IO.Path.Combine(Dir, "room.dwg"), "<Drawing><Line Layer=""Walls"" StartPoint=""1,1"" EndPoint=""9,9"" /></Drawing>")
+        Dim ok As Boolean
+        Dim messages = Run(New AcScriptObjects_XLSX_ExportWBlockToFolders,
+                           Workbook({"left", 0, 10, 10, "room.dwg", "Walls"}, {0, 0, 10, 10, "room.dwg", "Walls"}), ok)
+
+        Assert.True(ok)
+        Assert.Contains("could not be used in the function: 3", messages)
+        Assert.False(IO.File.Exists(IO.Path.Combine(Dir, "out0.dwg")))
+        Assert.Single(ModelSpace(Output("out1.dwg")))
+    End Sub
+
+    <Fact>
+    Public Sub WidthAndHeightAreReadFromTheColumnsNamedByTheirHeaders()
+        IO.File.WriteAllText(IO.Path.Combine(Dir, "room.dwg"), "<Drawing><Line Layer=""Walls"" StartPoint=""1,1"" EndPoint=""9,9"" /></Drawing>")
+        Dim file = Workbook({0, 0, 2, 2, "room.dwg", "Walls"})
+        Using p As New ExcelPackage(New IO.FileInfo(file))
+            Dim ws = p.Workbook.Worksheets("Rooms")
+            ws.Cells(2, 10).Value = "SCALE_X" : ws.Cells(2, 11).Value = "SCALE_Y"
+            ws.Cells(3, 10).Value = 10 : ws.Cells(3, 11).Value = 10
+            p.Save()
+        End Using
+        Dim ok As Boolean
+        Run(New AcScriptObjects_XLSX_ExportWBlockToFolders, file, ok)
+
+        Assert.Single(ModelSpace(Output("out0.dwg")))
+    End Sub
+
+    <Fact>
+    Public Sub AWorkbookPathWithUserProfileIsFound()
+        IO.File.WriteAllText(IO.Path.Combine(Dir, "room.dwg"), "<Drawing><Line Layer=""Walls"" StartPoint=""1,1"" EndPoint=""9,9"" /></Drawing>")
+        Workbook({0, 0, 10, 10, "room.dwg", "Walls"})
+        Dim old = Environment.GetEnvironmentVariable("USERPROFILE")
+        Environment.SetEnvironmentVariable("USERPROFILE", Dir)
+        Dim ok As Boolean
+        Try
+            Run(New AcScriptObjects_XLSX_ExportWBlockToFolders, IO.Path.Combine("%USERPROFILE%", "rooms.xlsx"), ok)
+        Finally
+            Environment.SetEnvironmentVariable("USERPROFILE", old)
+        End Try
+
+        Assert.Single(ModelSpace(Output("out0.dwg")))
+    End Sub
+
+    <Fact>
     Public Sub MissingWorkbookIsReportedAsNotFound()
         Dim ok As Boolean
         Dim messages = Run(New AcScriptObjects_XLSX_ExportWBlockToFolders, IO.Path.Combine(Dir, "none.xlsx"), ok)
