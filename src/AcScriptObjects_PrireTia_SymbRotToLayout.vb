@@ -339,6 +339,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
 
                 If SymbolSheet IsNot Nothing Then
                     Dim SymbolFilterColl As List(Of SymbolFilter) = readSheet(SymbolSheet)
+                    ExcelData.Dispose()
                     pAppForm = New F_SymbRotToLayout
 
 
@@ -559,7 +560,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                                             newAttRef.Layer = attRef.Layer
                                             newAttRef.HorizontalMode = attRef.HorizontalMode
                                             newAttRef.VerticalMode = attRef.VerticalMode
-                                            newAttRef.Rotation = attRef.Rotation + attRef.Rotation
+                                            newAttRef.Rotation = attRef.Rotation
                                             newAttRef.Color = attRef.Color
                                             newAttRef.Height = attRef.Height
                                             currBlRef.AttributeCollection.AppendAttribute(newAttRef)
@@ -568,16 +569,19 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                                     Next
                                     ' getBlRefXRecDataArray returns an empty array, not
                                     ' Nothing, when the record is missing, so Length is safe
-                                    ' to read. ReDim Preserve to Length grows the array by one
+                                    ' to read. A copy handle already listed is not added again.
+                                    ' Otherwise ReDim Preserve to Length grows the array by one
                                     ' slot: 2 entries become indices 0 to 2, and the copy
                                     ' handle goes into the last slot.
                                     Dim HandleArray As TypedValue() = getBlRefXRecDataArray(AcTrans, BlRefToRotate, XRecName_CopyHandles)
-                                    If HandleArray.Length = 0 Then
-                                        HandleArray = New TypedValue(0) {}
-                                    Else
-                                        ReDim Preserve HandleArray(HandleArray.Length)
+                                    If Not HandleArray.Any(Function(Hdl) Convert.ToString(Hdl.Value) = currBlRef.Handle.ToString) Then
+                                        If HandleArray.Length = 0 Then
+                                            HandleArray = New TypedValue(0) {}
+                                        Else
+                                            ReDim Preserve HandleArray(HandleArray.Length)
+                                        End If
+                                        HandleArray(HandleArray.Length - 1) = New TypedValue(DxfCode.Handle, currBlRef.Handle)
                                     End If
-                                    HandleArray(HandleArray.Length - 1) = New TypedValue(DxfCode.Handle, currBlRef.Handle)
 
                                     setBlRefXRecData(AcTrans, BlRefToRotate, HandleArray, XRecName_CopyHandles)
                                     ' HasCopies holds a single Boolean; hasCopies reads only
@@ -685,7 +689,8 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
 
     ''' <summary>
     ''' Reads one SymbolFilter per row from StartRow to the last used row. An empty sheet has no
-    ''' Dimension, so this throws and the run ends in the catch of rotateSymbols.
+    ''' Dimension, and a row with an empty cell cannot be read, so either throws and the run
+    ''' ends in the catch of rotateSymbols.
     ''' </summary>
     Private Function readSheet(ByVal Sheet As OfficeOpenXml.ExcelWorksheet) As List(Of SymbolFilter)
         Dim ReturnValue As New List(Of SymbolFilter)
@@ -696,8 +701,8 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                 Dim LayerFilter As String = ""
                 Dim Suffix As String = ""
                 Dim Action As String = ""
-                ' An empty cell gives Nothing and ToString throws. The catch then clears every
-                ' filter read so far, while rows after it are still read.
+                ' An empty cell gives Nothing and ToString throws. The catch then reports the row,
+                ' clears every filter read so far and passes the error on, so no row is used.
                 BlockFilter = Sheet.GetValue(rownumber, pBlockFilterCol).ToString
                 LayerFilter = Sheet.GetValue(rownumber, pLayerFilterCol).ToString
                 Suffix = Sheet.GetValue(rownumber, pSuffixCol).ToString
@@ -712,6 +717,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                     MessageAdd2("Could not read sheet on row " & rownumber)
                 End If
                 ReturnValue.Clear()
+                Throw
             End Try
         Next
 
@@ -815,9 +821,9 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
     End Function
 
     ''' <summary>
-    ''' A copy counts as correct when its layer ends with the raw suffix or with the suffix
-    ''' filled in with RotDeg, and its colour, linetype, lineweight and attribute tags match the
-    ''' source. Position and rotation are not checked. Example: suffix "_R%A%" with RotDeg 180
+    ''' A copy counts as correct when its layer ends, in any case, with the raw suffix or with
+    ''' the suffix filled in with RotDeg, and its colour, linetype, lineweight and attribute
+    ''' tags match the source. Position and rotation are not checked. Example: suffix "_R%A%" with RotDeg 180
     ''' gives "_R180", so a copy on a layer ending in "_R90" fails.
     ''' </summary>
     Private Function isCorrectCopy(ByRef TrAct As Transaction, ByRef CopyBlRef As BlockReference,
@@ -839,7 +845,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
             Dim CopyLayerName = CopyBlRef.Layer
             Dim CopyLayerTrimmedName As String = CopyLayerName.TrimEnd
             If ReturnValue Then
-                ReturnValue = CopyLayerName.ToUpper.EndsWith(Suffix) OrElse CopyLayerName.ToUpper.EndsWith(FilterAsString)
+                ReturnValue = CopyLayerName.ToUpper.EndsWith(Suffix.ToUpper) OrElse CopyLayerName.ToUpper.EndsWith(FilterAsString.ToUpper)
                 Dim LayerContainsOrgin As Boolean = CopyLayerName.ToUpper.Contains(SourceBlRef.Layer)
             End If
             If ReturnValue Then
@@ -1329,13 +1335,13 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                         If ExtDic.Contains(XRecName) AndAlso ExtDic.GetAt(XRecName).IsValid Then
                             Dim XRec As Xrecord = TrAct.GetObject(ExtDic.GetAt(XRecName), OpenMode.ForRead)
                             If XRec IsNot Nothing AndAlso XRec.Data IsNot Nothing Then
-                                Dim newValues(0) As TypedValue
+                                Dim newValues(-1) As TypedValue
                                 For Each RemoveValue As TypedValue In Values
                                     For Each ResBufValue As TypedValue In XRec.Data
                                         If ResBufValue.TypeCode = RemoveValue.TypeCode AndAlso ResBufValue.Value.ToString = RemoveValue.Value.ToString Then
                                         Else
-                                            newValues(newValues.Length - 1) = ResBufValue
                                             ReDim Preserve newValues(newValues.Length)
+                                            newValues(newValues.Length - 1) = ResBufValue
                                         End If
                                     Next
                                 Next

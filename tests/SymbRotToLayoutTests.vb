@@ -14,6 +14,10 @@ Public Class SymbRotToLayoutTests
 
     ''' <summary>Runs rotateSymbols with a sheet of rows (block, layer, suffix, action) under a header row.</summary>
     Private Shared Function Run(doc As Bricscad.ApplicationServices.Document, ParamArray rows As String()()) As Boolean
+        Return New AcScriptObjects_PrireTia_SymbRotToLayout With {.SourceFile = Sheet(rows), .RotDeg = 90}.rotateSymbols(doc)
+    End Function
+
+    Private Shared Function Sheet(ParamArray rows As String()()) As String
         Dim path = NewPath(".xlsx")
         Using p As New OfficeOpenXml.ExcelPackage(New IO.FileInfo(path))
             Dim ws = p.Workbook.Worksheets.Add("Symbols")
@@ -24,7 +28,7 @@ Public Class SymbRotToLayoutTests
             Next
             p.Save()
         End Using
-        Return New AcScriptObjects_PrireTia_SymbRotToLayout With {.SourceFile = path, .RotDeg = 90}.rotateSymbols(doc)
+        Return path
     End Function
 
     Private Shared Function Copies(doc As Bricscad.ApplicationServices.Document) As List(Of BlockReference)
@@ -92,6 +96,64 @@ Public Class SymbRotToLayoutTests
         Dim group = CType(Assert.Single(doc.Database.LayerFilters.Root.NestedFilters), LayerGroup)
         Assert.Equal("TORTERIOExcelImport_SourceLayers", group.Name)
         Assert.Equal({"EL", "SAN"}, group.LayerIds.Select(Function(id) Look(Of LayerTableRecord)(id).Name).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub LaterRunAppendsAMissingAttributeAtTheSourceAngle()
+        Dim doc = OpenDrawing(Drawing)
+        Dim row = {"SYM", "EL", "_R%A%", "ROTATE_BLOCK_90"}
+        Run(doc, row)
+        Dim db = doc.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim a1 = CType(tr.GetObject(db.GetObjectId(False, New Handle(&HA1), 0), OpenMode.ForWrite), BlockReference)
+            Dim room As New AttributeReference(New Teigha.Geometry.Point3d(10, 15, 0), "R1", "ROOM", ObjectId.Null) With {.Rotation = 0.5}
+            a1.AttributeCollection.AppendAttribute(room)
+            tr.AddNewlyCreatedDBObject(room, True)
+            tr.Commit()
+        End Using
+
+        Assert.True(Run(doc, row))
+
+        Dim atts = Copies(doc).Single().AttributeCollection.Cast(Of ObjectId)().Select(Function(id) Look(Of AttributeReference)(id))
+        Assert.Equal(0.5, atts.Single(Function(a) a.Tag = "ROOM").Rotation, 9)
+    End Sub
+
+    <Fact>
+    Public Sub LaterRunKeepsCopiesOfALowercaseSuffix()
+        Dim doc = OpenDrawing(Drawing)
+        Dim row = {"SYM", "EL", "_r%A%", "ROTATE_BLOCK_90"}
+        Run(doc, row)
+
+        Assert.True(Run(doc, row))
+
+        Assert.Equal(1, ModelSpace(doc.Database).OfType(Of BlockReference)().Count(Function(b) b.Layer = "EL_r90"))
+    End Sub
+
+    <Fact>
+    Public Sub RegeneratedCopyIsTheOnlyHandleOfItsSource()
+        Dim doc = OpenDrawing(Drawing)
+        Dim row = {"SYM", "EL", "_R%A%", "ROTATE_BLOCK_90"}
+        Run(doc, row)
+        Dim db = doc.Database
+        Dim a1Id = db.GetObjectId(False, New Handle(&HA1), 0)
+        Using tr = db.TransactionManager.StartTransaction()
+            CType(tr.GetObject(a1Id, OpenMode.ForWrite), BlockReference).ColorIndex = 3
+            tr.Commit()
+        End Using
+
+        Assert.True(New AcScriptObjects_PrireTia_SymbRotToLayout With {.SourceFile = Sheet(row), .RotDeg = 90, .RegenerateAll = True}.rotateSymbols(doc))
+
+        Dim copy = Copies(doc).Single()
+        Assert.Equal({copy.Handle.ToString()}, XrecordOf(Look(Of BlockReference)(a1Id), "TORTERIOExcelImport_CopyHandles").Select(Function(v) Convert.ToString(v.Value)))
+    End Sub
+
+    <Fact>
+    Public Sub RowWithAnEmptyCellFailsTheRun()
+        Dim doc = OpenDrawing(Drawing)
+
+        Assert.False(Run(doc, {"SYM", "EL", "_R%A%", "ROTATE_BLOCK_90"}, {"SYM", "EL", Nothing, "ROTATE_BLOCK_90"}, {"*", "SAN", "_R%A%", "ROTATE_BLOCK_180"}))
+
+        Assert.Empty(Copies(doc))
     End Sub
 
     <Fact>
