@@ -271,8 +271,9 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                         Dim PCol As New Point3dCollection
                                         If CrvTop.GetType = GetType(Polyline) Then
                                             ' For a lightweight polyline, parameter i is vertex i,
-                                            ' so seg walks the vertices.
-                                            For seg As Double = 0 To CrvTop.EndParam - 1
+                                            ' so seg walks the vertices; an open one ends at vertex
+                                            ' EndParam, a closed one at EndParam - 1.
+                                            For seg As Double = 0 To CrvTop.EndParam - If(CrvTop.Closed, 1, 0)
                                                 ' The picked segments are keyed by vertex index
                                                 ' stored as Double, so they match the loop
                                                 ' parameter. A vertex found in both picks takes the
@@ -343,6 +344,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                     ' ModelSpace is reopened because the old object belonged to
                                     ' the committed transaction.
                                     TrBriCad.Commit()
+                                    TrBriCad.Dispose()
 
                                     TrBriCad = AcadDoc.Database.TransactionManager.StartTransaction
                                     ModelSpace = getModelSpace(TrBriCad, AcadDB, OpenMode.ForWrite)
@@ -411,6 +413,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                                         End If
                                                         Dim newPntPV As New PolylineVertex3d(ptToAd)
                                                         myNewPoly.AppendVertex(newPntPV)
+                                                        TrBriCad.AddNewlyCreatedDBObject(newPntPV, True)
                                                     Next
                                                     myNewPoly.Closed = True
                                                 End If
@@ -469,8 +472,9 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                         If Not dimObj.Used Then
                                             If pointOnPLine(myExistPoly, dimObj.Position, vID) Then
                                                 ' A matched text without TextStart gives height 0
-                                                ' here.
+                                                ' here, and so does a blank text or none at all.
                                                 Dim newPntZ As Double = getSingleValueFromText(TrBriCad, AcadDoc, False, dimObj.TextObj)
+                                                If newPntZ = Double.MinValue Then newPntZ = 0
                                                 Dim newPnt As Point3d = ptToCheck.TransformBy(Matrix3d.Displacement(New Vector3d(0, 0, newPntZ)))
                                                 ' Key vID already holds the end point placed by the
                                                 ' previous labelled segment. Raising skippedVer
@@ -516,6 +520,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
                                         If Not dimObj.Used Then
                                             If pointOnPLine(myExistLine, dimObj.Position) Then
                                                 Dim newPntZ As Double = getSingleValueFromText(TrBriCad, AcadDoc, False, dimObj.TextObj)
+                                                If newPntZ = Double.MinValue Then newPntZ = 0
                                                 myCreatGeometry.Add(0, myExistLine.StartPoint.TransformBy(Matrix3d.Displacement(New Vector3d(0, 0, newPntZ))))
                                                 myCreatGeometry.Add(1, myExistLine.EndPoint.TransformBy(Matrix3d.Displacement(New Vector3d(0, 0, newPntZ))))
                                                 dimObj.Used = True
@@ -730,10 +735,10 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
         Return ret
     End Function
     ''' <summary>
-    ''' Prompts only when RetText is Nothing and SelectManual is set; otherwise an empty collection
-    ''' is returned and RetText is not read. Returns Nothing when TextStart or TextSep is missing.
-    ''' Example: "FUK= 1,50 bis 2,00" is split on "BIS" into "1,50 " and " 2,00", giving 1.5 and
-    ''' 2.0.
+    ''' Prompts only when RetText is Nothing and SelectManual is set; otherwise, or when the pick
+    ''' is cancelled, an empty collection is returned and RetText is not read. Returns Nothing when
+    ''' TextStart or TextSep is missing. Example: "FUK= 1,50 bis 2,00" is split on "BIS" into
+    ''' "1,50 " and " 2,00", giving 1.5 and 2.0.
     ''' </summary>
     Private Function getMultValueFromText(ByRef TrAct As Transaction, ByRef AcadDoc As Document, ByVal SelectManual As Boolean, Optional ByRef RetText As DBObject = Nothing) As DoubleCollection
         Dim ret As New DoubleCollection
@@ -754,7 +759,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
         End If
 
         '2. Text-Element Inhalt verarbeiten
-        If doit Then
+        If doit AndAlso RetText IsNot Nothing Then
             Dim TextStr As String = ""
             If RetText.GetType = GetType(MText) Then
                 Dim Text As MText = RetText

@@ -31,6 +31,7 @@ Public Class Basement2Dto3DTests
         Dim made = Run(New AcScriptObjects_PrireTia_Basement2Dto3D, Plan, "A0 5,0,0", "A1", "A0 5,5,0", "A2")
 
         Assert.Equal({"0: (0,0,1.5) (10,0,1.5) (10,5,2) (0,5,2) closed"}, made)
+        Assert.Equal(made, Run(New AcScriptObjects_PrireTia_Basement2Dto3D, Plan.Replace(" Closed=""true""", ""), "A0 5,0,0", "A1", "A0 5,5,0", "A2"))
         Assert.Empty(Run(New AcScriptObjects_PrireTia_Basement2Dto3D, Plan, "A0 5,0,0", "A1", "A0 5,5,0", "*Cancel*"))
     End Sub
 
