@@ -161,8 +161,8 @@ Public Class AcScriptObjects_PrireTia_ReplaceScaleFactors
                 ' Without an annotation scale collection nothing is removed or added, yet the
                 ' result is still True.
                 If oContexts Is Nothing = False Then
-                    ' remove all not wanted
-                    For Each oCurrObj As ObjectContext In oContexts
+                    ' remove all not wanted, walking a copy because the collection shrinks
+                    For Each oCurrObj As ObjectContext In oContexts.Cast(Of ObjectContext)().ToList()
                         Dim sScale As String = oCurrObj.Name
                         ' The match is an exact string comparison with the scale name, so "1:2.50"
                         ' or "1 : 2" in the drawing does not match "1:2.5" and gets removed.

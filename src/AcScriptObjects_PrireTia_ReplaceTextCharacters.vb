@@ -317,14 +317,14 @@ Imports CBox_BASE
     Private Function getReplaceList(List As String) As Dictionary(Of String, String)
         Dim retValue As New Dictionary(Of String, String)
 
-        ' Items are not trimmed. In "a|b; c|d" the second key is " c", with its leading space. A
+        ' Each item's leading spaces are dropped, so in "a|b; c|d" the second key is "c". A
         ' trailing ";" yields an empty item, which is reported as invalid syntax.
         Dim currList As String() = Split(List, ";")
         For Each tItem As String In currList
             If tItem.Length > 0 AndAlso tItem.Contains("|") = True Then
                 ' Only the first two parts are used. "a|b|c" maps "a" to "b" and ignores "c". Keys
                 ' and values may be longer than one character, e.g. "ä|ae".
-                Dim currPair As String() = Split(tItem, "|")
+                Dim currPair As String() = Split(tItem.TrimStart, "|")
 
                 ' A key or value that is empty or only whitespace is rejected. A character
                 ' therefore cannot be deleted, and a space cannot be the old or new value.

@@ -16,7 +16,7 @@ Namespace Teigha.DatabaseServices
         End Function
     End Class
 
-    ''' <summary>The drawing's annotation scales; For Each runs over a copy, so removing while enumerating is allowed.</summary>
+    ''' <summary>The drawing's annotation scales; For Each runs over the live list, so removing while enumerating throws.</summary>
     Public Class ObjectContextCollection
         Implements IEnumerable(Of ObjectContext)
         Private ReadOnly mDb As Database
@@ -39,7 +39,7 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Public Function GetEnumerator() As IEnumerator(Of ObjectContext) Implements IEnumerable(Of ObjectContext).GetEnumerator
-            Return mDb.Header.Scales.Cast(Of ObjectContext).ToList().GetEnumerator()
+            Return mDb.Header.Scales.Cast(Of ObjectContext).GetEnumerator()
         End Function
 
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator

@@ -21,7 +21,7 @@ Public Class ReplaceTextCharactersTests
     <Fact>
     Public Sub ReplacesInTextsMTextsAndAttributes()
         Dim doc = OpenDrawing(Drawing)
-        Dim item As New AcScriptObjects_PrireTia_ReplaceTextCharacters With {.CharacterList = "ä|ae;ß|ss"}
+        Dim item As New AcScriptObjects_PrireTia_ReplaceTextCharacters With {.CharacterList = "ä|ae; ß|ss"}
 
         Assert.True(item.replaceTextChar(doc))
 
