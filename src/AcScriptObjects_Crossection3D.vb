@@ -316,6 +316,8 @@ Public Class AcScriptObjects_Crossection3D
 			If DoCommit Then
 				tr.Commit()
 				tr = AcadDoc.Database.TransactionManager.StartTransaction
+				ModSpace = TORTERIOAcTools.getModelSpace(tr, DB, OpenMode.ForWrite)
+				BlTab = tr.GetObject(DB.BlockTableId, OpenMode.ForWrite)
 			End If
 
 			If DoAddSectionBlock Then
@@ -326,6 +328,7 @@ Public Class AcScriptObjects_Crossection3D
 				If Not tmpXRef Is Nothing Then
 					Dim tmpSectionBlock As BlockReference = SectionTest(EDIT, tmpXRef, BlTab, tr)
 					ModSpace.AppendEntity(tmpSectionBlock)
+					tr.AddNewlyCreatedDBObject(tmpSectionBlock, True)
 				End If
 			End If
 
@@ -355,7 +358,7 @@ Public Class AcScriptObjects_Crossection3D
 
 			tr.Commit()
 		Catch ex As Exception
-
+			EDIT.WriteMessage(vbNewLine & "Error " & ex.Message & vbNewLine)
 		Finally
 			If Not tr Is Nothing Then
 				tr.Dispose()
@@ -623,7 +626,9 @@ Public Class AcScriptObjects_Crossection3D
 												ActualSection.Erase()
 
 												If Not SectionCreated Then
-													eraseObsolete(Transaction, Database, BlTab, TempObjID, SourceFileList, TargetFileName, xRefIDs)
+													' Only this block's section block goes; the model stays for the
+													' other template blocks of this file and is removed after them.
+													eraseObsolete(Transaction, Database, BlTab, TempObjID, Nothing, TargetFileName, Nothing)
 													ErrorList.Add(SectionTemplateBlockRef.Handle)
 												Else
 													Dim ExportIDs As New ObjectIdCollection
@@ -757,7 +762,7 @@ Public Class AcScriptObjects_Crossection3D
 									For Each tmpSourceFile As String In SourceFileList
 										Dim tmpBlockName As String = IO.Path.GetFileNameWithoutExtension(tmpSourceFile)
 										If BlTab.Has(tmpBlockName) Then
-											Dim tmpBlockObj As DBObject = Transaction.GetObject(BlTab(tmpSourceFile), OpenMode.ForWrite)
+											Dim tmpBlockObj As DBObject = Transaction.GetObject(BlTab(tmpBlockName), OpenMode.ForWrite)
 											tmpBlockObj.Erase()
 										End If
 										' Dim styles whose name contains a model block name are
@@ -779,6 +784,7 @@ Public Class AcScriptObjects_Crossection3D
 							' Every layer not in the snapshot taken at the start is erased. This
 							' includes the section layers and the layers brought in by the bound
 							' model.
+							LayerTable = Transaction.GetObject(Database.LayerTableId, OpenMode.ForRead)
 							For Each LayerID As ObjectId In LayerTable
 								If Not LayerIDs.Contains(LayerID) Then
 									Dim NewLayer As LayerTableRecord = Transaction.GetObject(LayerID, OpenMode.ForWrite)
@@ -1237,6 +1243,7 @@ Public Class AcScriptObjects_Crossection3D
 						Dim SectionLayerID As ObjectId
 						If LayerTable.Has(NodLayer.Name) AndAlso LayerTable(NodLayer.Name).IsValid Then
 							SectionLayerID = LayerTable.Item(NodLayer.Name)
+							NodLayer.Dispose()
 						Else
 							SectionLayerID = LayerTable.Add(NodLayer)
 							TrAct.AddNewlyCreatedDBObject(NodLayer, True)
@@ -1474,7 +1481,7 @@ Public Class AcScriptObjects_Crossection3D
 	''' <summary>
 	''' Attaches the file under Name only when no block of that name exists, and places a reference
 	''' at the origin in Space. XRefID is set to the new or the existing block. Returns ObjectId.Null when
-	''' anything throws.
+	''' anything throws, and reports the error.
 	''' </summary>
 	Private Function importXRef(ByRef TrAct As Transaction, ByRef Space As BlockTableRecord, ByRef DB As Database,
 								Path As String, Name As String, ByRef XRefID As ObjectId) As ObjectId
@@ -1492,14 +1499,19 @@ Public Class AcScriptObjects_Crossection3D
 			BlRefID = Space.AppendEntity(XRefRef)
 			TrAct.AddNewlyCreatedDBObject(XRefRef, True)
 		Catch ex As Exception
-			Debug.Print("XXXX")
+			If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+				TORTERIOTools.TORTERIOMessaging.MessageAdd2("XRef '" & Path & "' konnte nicht geladen werden.", ex)
+			Else
+				TORTERIOTools.TORTERIOMessaging.MessageAdd2("XRef '" & Path & "' could not be attached.", ex)
+			End If
 		End Try
 		Return BlRefID
 	End Function
 
 
 	''' <summary>
-	''' Function to check every object if it is touching the baseblock extents
+	''' Function to check every object if it is touching the baseblock extents. An object without
+	''' valid extents is kept, as in isObjectToSmall, and left to the cut.
 	''' </summary>
 	''' <param name="Ent">active testobject</param>
 	''' <param name="BlRefExtents">extents of the base block</param>
@@ -1507,15 +1519,19 @@ Public Class AcScriptObjects_Crossection3D
 	Private Function isEntityTouchingBaseBlockExtents(ByRef Ent As Entity, ByRef BlRefExtents As Extents3d) As Boolean
 		Dim tmpSuccess As Boolean = True
 
-		Dim tmpEentExt As Extents3d = Ent.GeometricExtents
-		If tmpEentExt.MinPoint.X > BlRefExtents.MaxPoint.X OrElse
-				 tmpEentExt.MaxPoint.X < BlRefExtents.MinPoint.X OrElse
-				 tmpEentExt.MinPoint.Y > BlRefExtents.MaxPoint.Y OrElse
-				 tmpEentExt.MaxPoint.Y < BlRefExtents.MinPoint.Y OrElse
-				 tmpEentExt.MinPoint.Z > BlRefExtents.MaxPoint.Z OrElse
-				 tmpEentExt.MaxPoint.Z < BlRefExtents.MinPoint.Z Then
-			tmpSuccess = False
-		End If
+		Try
+			Dim tmpEentExt As Extents3d = Ent.GeometricExtents
+			If tmpEentExt.MinPoint.X > BlRefExtents.MaxPoint.X OrElse
+					 tmpEentExt.MaxPoint.X < BlRefExtents.MinPoint.X OrElse
+					 tmpEentExt.MinPoint.Y > BlRefExtents.MaxPoint.Y OrElse
+					 tmpEentExt.MaxPoint.Y < BlRefExtents.MinPoint.Y OrElse
+					 tmpEentExt.MinPoint.Z > BlRefExtents.MaxPoint.Z OrElse
+					 tmpEentExt.MaxPoint.Z < BlRefExtents.MinPoint.Z Then
+				tmpSuccess = False
+			End If
+		Catch ex As Exception
+			Debug.Print(ex.Message)
+		End Try
 
 		Return tmpSuccess
 	End Function
@@ -1543,8 +1559,11 @@ Public Class AcScriptObjects_Crossection3D
 			If Entity.GetType Is GetType(SubDMesh) Then
 				Dim aSubD As SubDMesh = Entity
 				Dim aSurface As Surface = aSubD.ConvertToSurface(False, False)
-				Section.GenerateSectionGeometry(aSurface, Fill, BG, FG, Furve, Curve)
-				aSurface.Dispose()
+				Try
+					Section.GenerateSectionGeometry(aSurface, Fill, BG, FG, Furve, Curve)
+				Finally
+					aSurface.Dispose()
+				End Try
 			Else
 				Try
 					Section.GenerateSectionGeometry(Entity, Fill, BG, FG, Furve, Curve)
@@ -1754,7 +1773,7 @@ Public Class AcScriptObjects_Crossection3D
 		End Get
 		Set(value As String)
 			If String.IsNullOrWhiteSpace(value) Then
-				pTemplateLayer = "*"
+				pTargetInsertLayer = "SectionInsert"
 			Else
 				pTargetInsertLayer = value
 			End If

@@ -15,11 +15,12 @@ Public Class Crossection3DTests
     End Function
 
     ''' <summary>
-    ''' Writes the model (two boxes) and the 2D template (reference block at 1000,500), and opens a
-    ''' drawing with a template block looking +X through both boxes at x = 50, its attributes as given.
+    ''' Writes the model (two boxes, and model after them) and the 2D template (reference block at
+    ''' 1000,500), and opens a drawing with a template block looking +X through both boxes at x = 50,
+    ''' its attributes as given.
     ''' </summary>
-    Private Function Open(direction As String, targetDir As String, Optional blocks As String = "") As Bricscad.ApplicationServices.Document
-        IO.File.WriteAllText(IO.Path.Combine(Dir, "model.dwg"), "<Drawing>" & Box("Steel", 0, 0, 100, 50, 30) & Box("Steel", 0, 80, 100, 120, 60) & "</Drawing>")
+    Private Function Open(direction As String, targetDir As String, Optional blocks As String = "", Optional model As String = "") As Bricscad.ApplicationServices.Document
+        IO.File.WriteAllText(IO.Path.Combine(Dir, "model.dwg"), "<Drawing>" & Box("Steel", 0, 0, 100, 50, 30) & Box("Steel", 0, 80, 100, 120, 60) & model & "</Drawing>")
         IO.File.WriteAllText(IO.Path.Combine(Dir, "ref2d.dwg"), "<Drawing><BlockTable><BlockTableRecord Name=""Mark"" /></BlockTable>" &
                              "<BlockReference Layer=""Refs"" Name=""Mark"" Position=""1000,500,0"" /></Drawing>")
         Dim atts = {"QUELLE_DATEINAMEN", IO.Path.Combine(Dir, "model.dwg"), "ZIEL_DATEIPFAD", targetDir, "ZIEL_DATEINAME", "out",
@@ -70,6 +71,18 @@ Public Class Crossection3DTests
         Assert.Equal(1500.0, hatch.Area, 6)
         Assert.Single(ModelSpace(doc.Database))
         Assert.False(Look(Of LayerTable)(doc.Database.LayerTableId).Has("ModelInsert"))
+    End Sub
+
+    <Fact>
+    Public Sub AModelEntityWithoutExtentsDoesNotStopTheSection()
+        Dim doc = Open("+X", Dir, model:="<Ray Layer=""Aux"" BasePoint=""0,0,0"" UnitDir=""1,0,0"" />")
+
+        Assert.True(New AcScriptObjects_Crossection3D With {.HiddenLinetype = "HIDDEN", .TargetRefBlockLayer = "Refs"}.Crossection3D(doc))
+
+        Dim db As Database = ReadDrawing(IO.Path.Combine(Dir, "out.dwg"))
+        Dim ref = ModelSpace(db).OfType(Of BlockReference).Single(Function(r) r.Layer = "SectionInsert")
+        Dim hatches = Look(Of BlockTableRecord)(ref.BlockTableRecord).Cast(Of ObjectId).Select(Function(id) Look(Of Entity)(id)).OfType(Of Hatch)
+        Assert.Equal({1500.0, 2400.0}, hatches.Select(Function(h) Math.Round(h.Area, 6)))
     End Sub
 
     <Fact>
