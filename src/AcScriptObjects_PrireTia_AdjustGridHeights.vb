@@ -346,11 +346,14 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
         Friend ReadOnly Property Curve2D As Curve
             Get
-                If pCurve2D Is Nothing Then
-                    ' The curve is projected along Z onto the XY plane through the origin.
-                    ' Distances between outlines and grid cells therefore ignore elevation.
-                    pCurve2D = pCurve.GetProjectedCurve(New Plane, Vector3d.ZAxis)
-                End If
+                ' Parallel tasks share the marker, so it is projected once, under a lock.
+                SyncLock Me
+                    If pCurve2D Is Nothing Then
+                        ' The curve is projected along Z onto the XY plane through the origin.
+                        ' Distances between outlines and grid cells therefore ignore elevation.
+                        pCurve2D = pCurve.GetProjectedCurve(New Plane, Vector3d.ZAxis)
+                    End If
+                End SyncLock
 
                 Return pCurve2D
             End Get
@@ -358,9 +361,12 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
         Friend ReadOnly Property Ext2D As Extents3d
             Get
-                If Not pExtentsEvaluated Then
-                    pExtents = Curve2D.GeometricExtents
-                End If
+                SyncLock Me
+                    If Not pExtentsEvaluated Then
+                        pExtents = Curve2D.GeometricExtents
+                        pExtentsEvaluated = True
+                    End If
+                End SyncLock
 
                 Return pExtents
             End Get
@@ -826,6 +832,8 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                         ' and max.
                         myMinZ = Double.MaxValue
                         myMaxZ = Double.MinValue
+                        ' The parallel tasks below share the range, so they update it one at a time.
+                        Dim myMinMaxLock As New Object
 
                         'loop trough grid points
                         If pMultithread Then 'Multithreading
@@ -836,7 +844,8 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                             myPo.MaxDegreeOfParallelism = Math.Max(1, System.Environment.ProcessorCount - pExcludedCores)
                             ' Rows along the first array dimension are handled one after
                             ' another. Only the cells within a row run in parallel, and each
-                            ' task writes only to its own array element.
+                            ' task writes only to its own array element and, under a lock, to
+                            ' the shared range.
                             For addX = 0 To pSharedPntArray.GetLength(0) - 1 'loop trough width
                                 System.Threading.Tasks.Parallel.For(0, pSharedPntArray.GetLength(1), myPo,
                                     Sub(tIndex As Integer)
@@ -854,8 +863,10 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                                                 ' Z. Its height still widens the min/max range used
                                                 ' for colouring.
                                                 If myClosestCrvs Is Nothing OrElse myClosestCrvs.Count = 0 Then 'no values
-                                                    If myArrPnt.Pnt.Z < myMinZ Then myMinZ = myArrPnt.Pnt.Z
-                                                    If myArrPnt.Pnt.Z > myMaxZ Then myMaxZ = myArrPnt.Pnt.Z
+                                                    SyncLock myMinMaxLock
+                                                        If myArrPnt.Pnt.Z < myMinZ Then myMinZ = myArrPnt.Pnt.Z
+                                                        If myArrPnt.Pnt.Z > myMaxZ Then myMaxZ = myArrPnt.Pnt.Z
+                                                    End SyncLock
                                                 Else
                                                     Dim myRefPntList As String = ""
                                                     For Each myPnt As myBlowCurve In myClosestCrvs
@@ -876,8 +887,10 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
                                                     Dim myNewZ As Double = getNewZ(myActTr, myArrPnt.Pnt, myClosestCrvs)
 
-                                                    If myNewZ < myMinZ Then myMinZ = myNewZ
-                                                    If myNewZ > myMaxZ Then myMaxZ = myNewZ
+                                                    SyncLock myMinMaxLock
+                                                        If myNewZ < myMinZ Then myMinZ = myNewZ
+                                                        If myNewZ > myMaxZ Then myMaxZ = myNewZ
+                                                    End SyncLock
                                                     ' Only Z is replaced, so the cell keeps its X/Y
                                                     ' position in the grid.
                                                     myArrPnt.Pnt = New Point3d(myArrPnt.Pnt.X, myArrPnt.Pnt.Y, myNewZ)
@@ -1031,8 +1044,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
     End Function
     Private Function getNewZ(ByRef TrAct As TeighaDb.Transaction,
                             Pnt As Point3d, BlowCurves As List(Of myBlowCurve)) As Double
-        ' Returns 0 when an exception occurs, because the Catch block leaves this initial
-        ' value in place.
+        ' When an exception occurs, the error is reported and the cell keeps its Z.
         getNewZ = 0
         Try
             Dim myPlane = New Plane
@@ -1089,7 +1101,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
                     ' Outside every outline, weighting uses the 2D distance to each marker's
                     ' outline (getDist2D), not to its centre as in formula 1. Invalid markers
-                    ' are left out of both sums.
+                    ' are left out of both sums; with no valid marker the cell keeps its Z.
                     Dim sum As Double = 0
                     Dim sumInv As Double = 0
                     For Each myCrc As myBlowCurve In BlowCurves
@@ -1104,7 +1116,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                         Else
                         End If
                     Next
-                    getNewZ = sum / sumInv
+                    getNewZ = If(sumInv > 0, sum / sumInv, Pnt.Z)
                 End If
 
 
@@ -1112,56 +1124,61 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
 
         Catch ex As System.Exception
-
+            getNewZ = Pnt.Z
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                TORTERIOMessaging.MessageAdd2("Funktion fehlgeschlagen", ex)
+            Else
+                TORTERIOMessaging.MessageAdd2("function error", ex)
+            End If
         End Try
     End Function
     Private Function getClosestCurves(ByRef TrAct As TeighaDb.Transaction,
                                      ByRef GridElementCenter As Point3d, ByRef BlowCurves As List(Of myBlowCurve), Count As Integer) As List(Of myBlowCurve)
         getClosestCurves = New List(Of myBlowCurve)
-        ' Any exception here is swallowed, and the markers collected so far are returned.
+        ' A marker that cannot be measured (its centre was reported as not evaluable) is left
+        ' out; the others still count.
         Try
 
             Dim myPlane As New Plane
             Dim GridElementCenter2D As New Point3d(GridElementCenter.X, GridElementCenter.Y, 0)
-            Dim SortedList As New SortedList(Of Double, myBlowCurve)
+            Dim SortedList As New List(Of KeyValuePair(Of Double, myBlowCurve))
 
             For Each myCrc As myBlowCurve In BlowCurves
-                'faster check out for points being in effective range (Speed!)
-                If pInfluenceRadius > 0 Then
-                    ' Fast pre-check: getDist2DEXT is the centre distance minus the full 2D
-                    ' extents diagonal, clamped at 0. That is never more than the real
-                    ' distance to the outline, so a marker rejected here is surely out of
-                    ' range. Example: centre 10 away, diagonal 4, gives 6; only markers under
-                    ' the radius go on to the exact test.
-                    Dim myFirstCheckDist As Double = myCrc.getDist2DEXT(GridElementCenter2D)
-                    If myFirstCheckDist < pInfluenceRadius Then
-                        Dim myRealDist As Double = myCrc.getDist2D(GridElementCenter2D)
-                        ' The exact test includes the boundary (<=), while the pre-check above
-                        ' is strict (<).
-                        If myRealDist <= pInfluenceRadius Then
-                            ' SortedList keys must be unique. When two markers lie at exactly
-                            ' the same distance, only the first one met is kept and the second
-                            ' never influences this cell.
-                            If Not SortedList.ContainsKey(myRealDist) Then
-                                SortedList.Add(myRealDist, myCrc)
+                Try
+                    'faster check out for points being in effective range (Speed!)
+                    If pInfluenceRadius > 0 Then
+                        ' Fast pre-check: getDist2DEXT is the centre distance minus the full 2D
+                        ' extents diagonal, clamped at 0. That is never more than the real
+                        ' distance to the outline, so a marker rejected here is surely out of
+                        ' range. Example: centre 10 away, diagonal 4, gives 6; only markers under
+                        ' the radius go on to the exact test.
+                        Dim myFirstCheckDist As Double = myCrc.getDist2DEXT(GridElementCenter2D)
+                        If myFirstCheckDist < pInfluenceRadius Then
+                            Dim myRealDist As Double = myCrc.getDist2D(GridElementCenter2D)
+                            ' The exact test includes the boundary (<=), while the pre-check above
+                            ' is strict (<).
+                            If myRealDist <= pInfluenceRadius Then
+                                ' Markers at exactly the same distance are all kept, in the
+                                ' order met.
+                                SortedList.Add(New KeyValuePair(Of Double, myBlowCurve)(myRealDist, myCrc))
                             End If
                         End If
-                    End If
-                Else
-                    Dim myDist As Double = myCrc.getDist2D(GridElementCenter2D)
-                    If pInfluenceRadius <= 0 OrElse myDist <= pInfluenceRadius Then
-                        If Not SortedList.ContainsKey(myDist) Then
-                            SortedList.Add(myDist, myCrc)
+                    Else
+                        Dim myDist As Double = myCrc.getDist2D(GridElementCenter2D)
+                        If pInfluenceRadius <= 0 OrElse myDist <= pInfluenceRadius Then
+                            SortedList.Add(New KeyValuePair(Of Double, myBlowCurve)(myDist, myCrc))
                         End If
                     End If
-                End If
+                Catch ex As System.Exception
+                End Try
             Next
 
-            ' SortedList values come out in ascending distance, so this takes the Count
-            ' nearest markers. Fewer are returned when fewer qualify. An empty list means no
-            ' marker is in range.
-            For i = 0 To SortedList.Count - 1
-                getClosestCurves.Add(SortedList.Values(i))
+            ' Sorted by ascending distance (a stable sort, so ties keep their order), this
+            ' takes the Count nearest markers. Fewer are returned when fewer qualify. An empty
+            ' list means no marker is in range.
+            Dim myByDist = SortedList.OrderBy(Function(kv) kv.Key).ToList()
+            For i = 0 To myByDist.Count - 1
+                getClosestCurves.Add(myByDist(i).Value)
                 If i = Count - 1 Then Exit For
             Next
 
