@@ -222,6 +222,8 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                     ' both minZ and maxZ.
                     Dim minZ As Double = Double.MaxValue
                     Dim maxZ As Double = Double.MinValue
+                    ' The parallel tasks below share the range, so they update it one at a time.
+                    Dim minMaxLock As New Object
 
                     ' A copy of the points as they were before the run, so every average reads
                     ' the old heights of its neighbours, not ones already smoothed.
@@ -251,13 +253,15 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
 
                                                                                           Dim newZ As Double = getNewZ(PntArrayCopy, p1, WeightMatrix)
 
-                                                                                          If newZ < minZ Then
-                                                                                              minZ = newZ
-                                                                                          End If
+                                                                                          SyncLock minMaxLock
+                                                                                              If newZ < minZ Then
+                                                                                                  minZ = newZ
+                                                                                              End If
 
-                                                                                          If newZ > maxZ Then
-                                                                                              maxZ = newZ
-                                                                                          End If
+                                                                                              If newZ > maxZ Then
+                                                                                                  maxZ = newZ
+                                                                                              End If
+                                                                                          End SyncLock
 
                                                                                           Dim p2 As New Teigha.Geometry.Point3d(p1.Pnt.X, p1.Pnt.Y, newZ)
                                                                                           Dim v1 = p1.Pnt.GetVectorTo(p2)
@@ -396,16 +400,15 @@ Imports _cADU = TORTERIO.CBox.CreateEntityFromZDrive
                 ' weights and every cell present the weights add up to 16 + 4×8 + 4×6 + 4×4 +
                 ' 12×2 = 112. On a flat surface at Z 10 with the centre at Z 17, that gives
                 ' (16×17 + 96×10) / 112 = 1232 / 112 = 11. If every weight that gets summed is
-                ' zero, this is 0/0, which yields NaN instead of throwing, so the Catch below
-                ' does not run.
-                newZ = sumZ / sumWeights
+                ' zero, the point keeps its height.
+                newZ = If(sumWeights > 0, sumZ / sumWeights, ArrayPnt.Pnt.Z)
 
 
             End If
         Catch ex As Exception
-            ' On any error, 0.0 is returned and the caller uses it as the point's new height.
+            ' On any error, the point keeps its height.
             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("getNewZ Error: " & ex.Message, Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Standard, False, Nothing)
-            Return 0.0
+            Return ArrayPnt.Pnt.Z
         End Try
 
         Return newZ
