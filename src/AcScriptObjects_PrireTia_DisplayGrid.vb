@@ -354,8 +354,10 @@ End Property
                 BTR.AppendEntity(Pline)
                 BTR.AppendEntity(AD_ID)
                 BTR.AppendEntity(AD_REF_PNTS)
-                'add the new object to the transaction
+                'add the new objects to the transaction
                 TrAct.AddNewlyCreatedDBObject(Pline, True)
+                TrAct.AddNewlyCreatedDBObject(AD_ID, True)
+                TrAct.AddNewlyCreatedDBObject(AD_REF_PNTS, True)
                 BlockID = BTR.Id
             End If
 
