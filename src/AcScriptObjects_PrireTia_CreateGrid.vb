@@ -127,6 +127,7 @@ Imports System.Drawing
         Private pColorCached As Boolean = False
         Private pColorCached_Z As Double = Double.MinValue
         Private pColorCachedValue As teigha.Colors.Color = Nothing
+        Private pColorCached_Args As Object = Nothing
 
         Public Sub New(ByVal Pnt3D As Point3d,
                     ByVal Pnt00 As Point3d,
@@ -134,8 +135,7 @@ Imports System.Drawing
                     ByVal isInside As Boolean,
                     ByVal ArrayX As Integer,
                     ByVal ArrayY As Integer)
-            pID = pNextPntID
-            pNextPntID += 1
+            pID = System.Threading.Interlocked.Increment(pNextPntID) - 1
             pPnt = Pnt3D
             pArrayX = ArrayX
             pArrayY = ArrayY
@@ -242,8 +242,10 @@ Imports System.Drawing
         ''' </summary>
         Friend Function getColor(ByVal ZMin As Double, ByVal ZMax As Double, ByVal ColMin As System.Drawing.Color, ByVal ColMax As System.Drawing.Color) As teigha.Colors.Color
             Dim retColor As New teigha.Colors.Color
+            ' The cached color holds only for the Z, range and colors it was computed from.
+            Dim tColorArgs = Tuple.Create(ZMin, ZMax, ColMin, ColMax)
             'the color of the point
-            If pColorCached = False OrElse pColorCached_Z <> pPnt.Z Then
+            If pColorCached = False OrElse pColorCached_Z <> pPnt.Z OrElse Not tColorArgs.Equals(pColorCached_Args) Then
                 Try
                     Dim curColor As System.Drawing.Color = Drawing.Color.Yellow
                     Dim Z As Double = pPnt.Z
@@ -271,6 +273,7 @@ Imports System.Drawing
                     pColorCachedValue = retColor
                     pColorCached = True
                     pColorCached_Z = pPnt.Z
+                    pColorCached_Args = tColorArgs
                 Catch ex As Exception
                     ' On failure the color is black and the cached flag is not set. A later
                     ' call with the same Z therefore tries again and reports again.
@@ -282,6 +285,8 @@ Imports System.Drawing
                         TORTERIOMessaging.MessageAdd2("Color could not be assigned, value: " & pPnt.Z.ToString)
                     End If
                 End Try
+            Else
+                retColor = pColorCachedValue
             End If
             Return retColor
         End Function
@@ -411,6 +416,7 @@ Imports System.Drawing
                     Dim myArr(,) As myArrayPnt = getGridPnts(TrAct, mySpace, extents, OutP, CenteredPoly, AngleStart, matrixOrg, Translationmatrix, PntDist)
                     ' Length counts every cell of the array. That includes points outside the
                     ' border and the last row and column, which getGridPnts leaves as Nothing.
+                    ' getGridPnts returns Nothing when no node lies inside the border.
                     If myArr IsNot Nothing AndAlso myArr.Length > 0 Then
                         ' The grid is stored before the commit, so it stays stored even if the
                         ' commit throws afterwards.
@@ -544,16 +550,15 @@ Imports System.Drawing
             Dim CurPoly As New Polyline
             Dim StartPnt As PromptPointResult = Editor.GetPoint(BorderStartPointText)
             If StartPnt.Status = PromptStatus.OK Then
-                ' Convert2d with a default Plane projects onto the WCS XY plane, so the drawn
-                ' border lies at elevation 0 whatever Z the picks had.
-                CurPoly.AddVertexAt(CurPoly.NumberOfVertices, StartPnt.Value.Convert2d(New Plane()), 0.0#, 0.0#, 0.0#)
                 Dim NextPntOpt As New PromptPointOptions(BorderNextPointText)
                 NextPntOpt.BasePoint = StartPnt.Value
                 NextPntOpt.UseBasePoint = True
                 ' Any non-OK status ends the loop, Enter and Esc alike. The border is kept
                 ' with however many points were picked, even if the first pick was the only
-                ' one.
+                ' one. The loop adds each pick once, the first one included.
                 Do While StartPnt.Status = PromptStatus.OK
+                    ' Convert2d with a default Plane projects onto the WCS XY plane, so the drawn
+                    ' border lies at elevation 0 whatever Z the picks had.
                     CurPoly.AddVertexAt(CurPoly.NumberOfVertices, StartPnt.Value.Convert2d(New Plane()), 0.0#, 0.0#, 0.0#)
                     NextPntOpt.BasePoint = StartPnt.Value
                     StartPnt = Editor.GetPoint(NextPntOpt)
@@ -754,6 +759,8 @@ Imports System.Drawing
                 End If
             End If
         Next
+        ' A grid with no node inside the border is no grid.
+        If NumPntsInSide = 0 Then myArr = Nothing
         Return myArr
     End Function
     ''' <summary>

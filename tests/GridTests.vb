@@ -69,6 +69,18 @@ Public Class GridTests
                      GridRefs(saved).Select(Function(r) $"{r.Position.X},{r.Position.Y}").OrderBy(Function(s) s))
     End Sub
 
+    ''' <summary>A second Grid adjustment with both colours blue leaves every height as it was and turns every node blue.</summary>
+    <Fact>
+    Public Sub SecondAdjustmentWithOtherColoursRecoloursTheNodes()
+        Dim doc = GridAdjustTests.Adjusted(MakeGrid("<Circle Layer=""CBoxExcelPnt"" Center=""2,2,-1"" Radius=""0.5"" /><Circle Layer=""CBoxExcelPnt"" Center=""8,2,-3"" Radius=""0.5"" />"),
+                                           New AcScriptObjects_PrireTia_AdjustGridHeights())
+
+        GridAdjustTests.Adjusted(doc, New AcScriptObjects_PrireTia_AdjustGridHeights With {.MinColorRGB = Drawing.Color.Blue, .MaxColorRGB = Drawing.Color.Blue})
+        Assert.True(New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc))
+
+        Assert.All(GridRefs(doc.Database), Sub(r) Assert.Equal("0,0,255", r.Color.ToString()))
+    End Sub
+
     <Fact>
     Public Sub OpenBorderIsRefusedAndDisplayNeedsAGridOfThisDrawing()
         MakeGrid()
