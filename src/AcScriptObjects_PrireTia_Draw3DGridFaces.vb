@@ -147,10 +147,10 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                     TrAct = AcadDoc.Database.TransactionManager.StartTransaction
                     Dim SpaceCur As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, acCurDb, OpenMode.ForWrite)
                     Dim ContourPnts As New Dictionary(Of Double, DBObjectCollection)
-                    ' Both intervals are scaled by 100 before Mod, so whole hundredths compare as
-                    ' whole numbers. Example: 1 and 0.2 give 100 Mod 20 = 0, which passes. 1 and
-                    ' 0.3 give 100 Mod 30 = 10, which fails.
-                    Dim MajorLine As Boolean = CBool(((pContourIntervalMjr) * 100) Mod (pContourIntervalMnr * 100) = 0)
+                    ' Both intervals are scaled by 100 and rounded before Mod, so whole hundredths
+                    ' compare as whole numbers. Example: 1 and 0.2 give 100 Mod 20 = 0, which
+                    ' passes. 1 and 0.3 give 100 Mod 30 = 10, which fails.
+                    Dim MajorLine As Boolean = CBool(Round(pContourIntervalMjr * 100) Mod Round(pContourIntervalMnr * 100) = 0)
                     If MajorLine = False Then
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Major contour interval (" & pContourIntervalMjr & ") ist kein Vielfaches von minor contour interval (" & pContourIntervalMnr & ")", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Debug, False, Nothing)
@@ -706,11 +706,17 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                         ' lifts the polyline to the level, which sets its Elevation.
                         tContourLine.TransformBy(Matrix3d.Displacement(New Vector3d(0, 0, Startheight)))
                         retColl.Add(tContourLine)
+                    Else
+                        tContourLine.Dispose()
                     End If
                 Catch ex As Exception
                 End Try
                 Startheight += pContourIntervalMnr
             End While
+            ' The edge lines only served the cutting and never go to the database.
+            For Each tLine As Line In Lines
+                tLine.Dispose()
+            Next
         End If
         Return retColl
     End Function
@@ -785,6 +791,10 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                                                                                   End If
                                                                               Next
                                                                           End Sub)
+        ' The pieces were cloned and joined above; none of them goes to the database.
+        For Each tPiece As DBObject In ContourLineColl
+            tPiece.Dispose()
+        Next
         For Each tPoly As DBObject In pResColl
             retColl.Add(tPoly)
         Next

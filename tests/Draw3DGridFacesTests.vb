@@ -96,17 +96,18 @@ Public Class Draw3DGridFacesTests
         Next
     End Sub
 
-    ''' <summary>Major interval 0.4 on the slope: its multiples (1.2 and 2.0 too) lie on the major layer, the other levels on the minor one.</summary>
-    <Fact>
-    Public Sub MultiplesOfTheMajorIntervalLieOnTheMajorLayer()
+    ''' <summary>Major interval 0.4 or 2.2 (220.00000000000003 hundredths) on the slope: its multiples (1.2 and 2.0 too) lie on the major layer, the other levels on the minor one.</summary>
+    <Theory, InlineData(0.4, "0.4 0.8 1.2 1.6 2 2.4 2.8"), InlineData(2.2, "2.2")>
+    Public Sub MultiplesOfTheMajorIntervalLieOnTheMajorLayer(major As Double, majors As String)
         Dim doc = GridAdjustTests.Adjusted(GridTests.MakeGrid(Slope), New AcScriptObjects_PrireTia_AdjustGridHeights())
 
-        Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.CreateContours = True, .ContourIntervalMjr = 0.4}.drawGrid3D(doc))
+        Assert.True(New AcScriptObjects_PrireTia_Draw3DGridFaces With {.CreateContours = True, .ContourIntervalMjr = major}.drawGrid3D(doc))
 
         Dim levels = Function(layer As String) ModelSpace(doc.Database).OfType(Of Polyline)().Where(Function(p) p.Layer = layer).
             Select(Function(p) Math.Round(p.Elevation, 9)).Distinct().OrderBy(Function(z) z)
-        Assert.Equal({0.4, 0.8, 1.2, 1.6, 2.0, 2.4, 2.8}, levels("CBoxContourMjr"))
-        Assert.Equal({0.2, 0.6, 1.0, 1.4, 1.8, 2.2, 2.6}, levels("CBoxContourMnr"))
+        Dim expected = majors.Split(" "c).Select(Function(z) Double.Parse(z, Globalization.CultureInfo.InvariantCulture)).ToList()
+        Assert.Equal(expected, levels("CBoxContourMjr"))
+        Assert.Equal(Enumerable.Range(1, 14).Select(Function(i) i / 5).Except(expected), levels("CBoxContourMnr"))
     End Sub
 
 End Class
