@@ -138,7 +138,8 @@ Public Class AcScriptObjects_StyleByMaterialCode
     End Function
 
     ''' <summary>
-    ''' Holds one table row. TransparencyPercent is used as a fraction, so 1 maps to byte 255.
+    ''' Holds one table row. TransparencyPercent is used as a fraction, so 0 maps to alpha 255 (opaque)
+    ''' and 1 to alpha 0.
     ''' </summary>
     Private Class Material
         Sub New(MaterialCode As String, LayerPrefix As String, RGB As Color, HatchType As String, Transparency As Double, Scale As Double)
@@ -220,6 +221,7 @@ Public Class AcScriptObjects_StyleByMaterialCode
         Dim ed As Editor = AcadDoc.Editor
         Dim docLock As DocumentLock = Nothing
         Dim ta As Transaction = Nothing
+        Dim package As OfficeOpenXml.ExcelPackage = Nothing
         Dim endOK As Boolean = True
 
         Try
@@ -229,7 +231,6 @@ Public Class AcScriptObjects_StyleByMaterialCode
             If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso System.IO.File.Exists(pFilePath) Then
 
                 'Read the Register file
-                Dim package As OfficeOpenXml.ExcelPackage = Nothing
                 Dim wsheet As OfficeOpenXml.ExcelWorksheet = Nothing
 
                 Try
@@ -317,8 +318,7 @@ Public Class AcScriptObjects_StyleByMaterialCode
                         If matcode Is Nothing Then Continue For
 
                         Dim layerprefix As String = wsheet.GetValue(i, colLayer)?.ToString
-                        ' The RGB text is passed without a null check, so every row with a
-                        ' material code needs an RGB cell.
+                        ' An empty RGB cell gives black, as an unreadable one does.
                         Dim rgb As Color = ColorFromRGBString(wsheet.GetValue(i, colRGB)?.ToString)
                         Dim hatch As String = wsheet.GetValue(i, colHatch)?.ToString
                         ' Commas become points so that Val reads "0,5" as 0.5. An empty cell
@@ -452,9 +452,10 @@ Public Class AcScriptObjects_StyleByMaterialCode
         Finally
 
             ' The transaction is disposed before the document lock is released, in reverse
-            ' order of acquisition.
+            ' order of acquisition; the workbook is released on every path.
             ta?.Dispose()
             docLock?.Dispose()
+            package?.Dispose()
 
         End Try
 
@@ -485,28 +486,25 @@ Public Class AcScriptObjects_StyleByMaterialCode
                 Dim ltr As LayerTableRecord = TrAct.GetObject(lid, OpenMode.ForWrite)
                 BlockRef.LayerId = lid
 
-                ' The fraction is scaled to a byte alpha, and the conversion rounds half to
-                ' even: 0.5 gives 127.5, stored as 128, and 0.3 gives 76.5, stored as 76. A
-                ' value above 1 or below 0 throws OverflowException, which the Catch below
-                ' only prints; by then the reference is already on the new layer, but the
-                ' layer colour and hatch are not set.
-                Dim trans As Byte = 255 * Material.TransparencyPercent
+                ' The opaque part (1 - transparency) is scaled to a byte alpha, and the conversion
+                ' rounds half to even: 0.5 gives 127.5, stored as 128, and 0.3 gives 178.5, stored
+                ' as 178; an empty cell (0) stays opaque. A value above 1 or below 0 throws
+                ' OverflowException, which the Catch below only prints; by then the reference is
+                ' already on the new layer, but the layer colour and hatch are not set.
+                Dim trans As Byte = 255 * (1 - Material.TransparencyPercent)
                 ltr.Transparency = New Transparency(trans)
                 ltr.Color = Material.RGB
 
-                Dim _IsDynamicBlockDone As Boolean = False
-
                 If BlockRef.IsDynamicBlock Then
-                    _IsDynamicBlockDone = True
                     For Each dynProp As DynamicBlockReferenceProperty In BlockRef.DynamicBlockReferencePropertyCollection
 
                         If dynProp.PropertyName.ToUpper = pDynPropNameHatchPattern.ToUpper Then
                             Dim allowed As Object() = dynProp.GetAllowedValues
                             For Each v As Object In allowed
                                 ' The comparison is case-insensitive. If no allowed value
-                                ' matches the material's hatch type, the pattern is left
-                                ' unchanged.
-                                If v.ToString.ToUpper = Material.Hatch.ToUpper Then
+                                ' matches the material's hatch type (or its cell is empty), the
+                                ' pattern is left unchanged.
+                                If v.ToString.ToUpper = Material.Hatch?.ToUpper Then
                                     dynProp.Value = v
                                 End If
                             Next
@@ -516,11 +514,6 @@ Public Class AcScriptObjects_StyleByMaterialCode
                             dynProp.Value = Material.Scale
                         End If
                     Next
-                End If
-
-                'fringe case with dynamic blocks.
-                If Not _IsDynamicBlockDone Then
-                    ltr.IsFrozen = True
                 End If
             End If
 
@@ -556,10 +549,10 @@ Public Class AcScriptObjects_StyleByMaterialCode
     ''' <summary>
     ''' The input may use ';' or ',' as the separator. A parse error keeps the components read
     ''' so far and leaves the rest at 0, so "255;abc;10" gives (255,0,0) and "10;20" gives
-    ''' (10,20,0). A component above 255 fails to parse.
+    ''' (10,20,0). A component above 255 fails to parse, and Nothing gives (0,0,0).
     ''' </summary>
     Private Function ColorFromRGBString(RGB As String) As Color
-        Dim s As String = RGB.Replace(",", ";")
+        Dim s As String = RGB?.Replace(",", ";")
         Dim r As Byte = 0
         Dim g As Byte = 0
         Dim b As Byte = 0

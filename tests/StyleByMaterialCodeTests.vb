@@ -10,15 +10,15 @@ Public Class StyleByMaterialCodeTests
         "<BlockTableRecord Name=""Door"" DynamicProperties=""HATCHPATTERN=SOLID,ANSI31;HATCHSCALE=1""><AttributeDefinition Tag=""MAT"" /></BlockTableRecord>" &
         "<BlockTableRecord Name=""*U1"" DynamicBlock=""Door"" /></BlockTable>"
 
-    ''' <summary>A workbook with the two materials, headers in row 1 (columns not in the default order).</summary>
-    Private Shared Function WriteSheet() As String
+    ''' <summary>A workbook with the two materials and any more rows, headers in row 1 (columns not in the default order).</summary>
+    Private Shared Function WriteSheet(ParamArray more As Object()()) As String
         Dim path = NewPath(".xlsx")
         Using p As New ExcelPackage(New IO.FileInfo(path))
             Dim ws = p.Workbook.Worksheets.Add("Mat")
             Dim rows = {New Object() {"Layer-praefix", "Materialcode", "RGB-code", "Hatching type", "Transparency", "Scale"},
                         New Object() {"M_Concrete", "BET", "200;200;200", "solid", "0,3", "2,5"},
-                        New Object() {"M_Brick", "ZIE", "180,60,40", "ANSI31", 0.5, 1}}
-            For r = 0 To 2
+                        New Object() {"M_Brick", "ZIE", "180,60,40", "ANSI31", 0.5, 1}}.Concat(more).ToArray()
+            For r = 0 To rows.Length - 1
                 For c = 0 To 5
                     ws.Cells(r + 1, c + 1).Value = rows(r)(c)
                 Next
@@ -55,8 +55,25 @@ Public Class StyleByMaterialCodeTests
         Dim brick = Layer(doc.Database, "M_Brick")
         Assert.Equal(Color.FromRgb(180, 60, 40), brick.Color)
         Assert.Equal(128, brick.Transparency.Alpha)
-        Assert.Equal(76, Layer(doc.Database, "M_Concrete").Transparency.Alpha)
+        Assert.Equal(178, Layer(doc.Database, "M_Concrete").Transparency.Alpha)
         Assert.Empty(ModelSpace(doc.Database).OfType(Of Line)())
+    End Sub
+
+    <Fact>
+    Public Sub EmptyCellsLeaveTheMaterialLayerOpaqueVisibleAndTheRunGoing()
+        Dim doc = OpenDrawing("<Drawing>" & Blocks &
+            "<BlockReference Name=""Wall""><AttributeReference Tag=""MAT"" TextString=""PUT"" /></BlockReference>" &
+            "<BlockReference Name=""Door""><AttributeReference Tag=""MAT"" TextString=""PUT"" /></BlockReference></Drawing>")
+        Dim item As New AcScriptObjects_StyleByMaterialCode With {.FilePath = WriteSheet(New Object() {"M_Plaster", "PUT", Nothing, Nothing, Nothing, 3}), .SheetName = "Mat"}
+
+        Assert.True(item.StyleByMaterial(doc))
+
+        Dim r = Refs(doc.Database)
+        Assert.Equal({"M_Plaster", "M_Plaster"}, r.Select(Function(b) b.Layer))
+        Assert.Equal({"SOLID", "3"}, r(1).DynamicBlockReferencePropertyCollection.Select(Function(p) p.Value.ToString()))
+        Dim plaster = Layer(doc.Database, "M_Plaster")
+        Assert.Equal(255, plaster.Transparency.Alpha)
+        Assert.False(plaster.IsFrozen)
     End Sub
 
     <Fact>
