@@ -186,6 +186,7 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
           Else
             TORTERIOMessaging.MessageAdd2("Unknown exception while XRefBind.")
           End If
+          myretvalue = False
         End Try
       Else
         If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -223,7 +224,7 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
         myRetValue = False
       End If
 
-      Dim myExcelFile As ExcelPackage = New ExcelPackage
+      Dim myExcelFile As ExcelPackage = Nothing
       ' The workbook is opened only when the path was found; a failure to open sets the result to
       ' False and skips all later steps.
       If myRetValue Then
@@ -242,9 +243,13 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
       Dim myFilterList As New List(Of FilterClass.SearchCriteria)
       If myRetValue Then
         If Not (myExcelFile Is Nothing) Then
-          ' Only the first worksheet of the workbook is read.
-          Dim mySheet As ExcelWorksheet = myExcelFile.Workbook.Worksheets.Item(1)
-          myFilterList = readSheet(mySheet)
+          ' Only the first worksheet of the workbook is read; the workbook is released once read.
+          Try
+            Dim mySheet As ExcelWorksheet = myExcelFile.Workbook.Worksheets.Item(1)
+            myFilterList = readSheet(mySheet)
+          Finally
+            myExcelFile.Dispose()
+          End Try
         Else
           If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
             TORTERIOMessaging.MessageAdd2("Quelldaten Datei nicht gefunden")
@@ -371,37 +376,34 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
         Try
           ' Name and value columns are paired by position. With headers Such_Attribut1,
           ' Such_Wert1, Such_Attribut2, Such_Wert2 in columns 1 to 4, pairs are (1,2) and (3,4).
-          ' If the counts differ, no search pairs are read for any row.
-          If mySearchAttrColIndexList.Count = mySearchValColIndexList.Count Then
-            For myCur As Integer = 0 To mySearchAttrColIndexList.Count - 1
-              Dim myAttrName As Object = Sheet.GetValue(myY, mySearchAttrColIndexList.Item(myCur))
-              Dim myAttrVal As Object = Sheet.GetValue(myY, mySearchValColIndexList.Item(myCur))
-              If myAttrName IsNot Nothing AndAlso myAttrVal IsNot Nothing Then
-                ' A pair is kept only if both cells hold non-blank text, so a row cannot write an
-                ' empty value, and a blank search cell drops that condition instead of requiring
-                ' an empty attribute.
-                If Not String.IsNullOrWhiteSpace(myAttrName.ToString) AndAlso Not String.IsNullOrWhiteSpace(myAttrVal.ToString) Then
-                  mySearchAttrList.Add(New KeyValuePair(Of String, String)(myAttrName.ToString, myAttrVal.ToString))
-                End If
+          ' If the counts differ, a name or value column without a partner is left out, as a
+          ' pair with a blank cell is.
+          For myCur As Integer = 0 To Math.Min(mySearchAttrColIndexList.Count, mySearchValColIndexList.Count) - 1
+            Dim myAttrName As Object = Sheet.GetValue(myY, mySearchAttrColIndexList.Item(myCur))
+            Dim myAttrVal As Object = Sheet.GetValue(myY, mySearchValColIndexList.Item(myCur))
+            If myAttrName IsNot Nothing AndAlso myAttrVal IsNot Nothing Then
+              ' A pair is kept only if both cells hold non-blank text, so a row cannot write an
+              ' empty value, and a blank search cell drops that condition instead of requiring
+              ' an empty attribute.
+              If Not String.IsNullOrWhiteSpace(myAttrName.ToString) AndAlso Not String.IsNullOrWhiteSpace(myAttrVal.ToString) Then
+                mySearchAttrList.Add(New KeyValuePair(Of String, String)(myAttrName.ToString, myAttrVal.ToString))
               End If
-            Next
-          End If
+            End If
+          Next
 
-          If myTargetAttrColIndexList.Count = myTargetValColIndexList.Count Then
-            For myCur As Integer = 0 To myTargetAttrColIndexList.Count - 1
-              Dim myTargetAttrName As Object = Sheet.GetValue(myY, myTargetAttrColIndexList.Item(myCur))
-              Dim myTargetAttrVal As Object = Sheet.GetValue(myY, myTargetValColIndexList.Item(myCur))
-              If myTargetAttrName IsNot Nothing AndAlso myTargetAttrVal IsNot Nothing Then
-                If Not String.IsNullOrWhiteSpace(myTargetAttrName.ToString) AndAlso Not String.IsNullOrWhiteSpace(myTargetAttrVal.ToString) Then
-                  myTargetAttrList.Add(New KeyValuePair(Of String, String)(myTargetAttrName.ToString, myTargetAttrVal.ToString))
-                End If
+          For myCur As Integer = 0 To Math.Min(myTargetAttrColIndexList.Count, myTargetValColIndexList.Count) - 1
+            Dim myTargetAttrName As Object = Sheet.GetValue(myY, myTargetAttrColIndexList.Item(myCur))
+            Dim myTargetAttrVal As Object = Sheet.GetValue(myY, myTargetValColIndexList.Item(myCur))
+            If myTargetAttrName IsNot Nothing AndAlso myTargetAttrVal IsNot Nothing Then
+              If Not String.IsNullOrWhiteSpace(myTargetAttrName.ToString) AndAlso Not String.IsNullOrWhiteSpace(myTargetAttrVal.ToString) Then
+                myTargetAttrList.Add(New KeyValuePair(Of String, String)(myTargetAttrName.ToString, myTargetAttrVal.ToString))
               End If
-            Next
-          End If
+            End If
+          Next
 
-          ' Every data row is added even with empty lists. A row with no search pairs matches
-          ' every block in matchAttributes.
-          myRetVal.Add(New FilterClass.SearchCriteria(myY, mySearchAttrList, myTargetAttrList))
+          ' A row with no search pairs matches every block in matchAttributes; a blank row, with
+          ' no pairs at all, is left out so that it does not stop the rows after it.
+          If mySearchAttrList.Count > 0 OrElse myTargetAttrList.Count > 0 Then myRetVal.Add(New FilterClass.SearchCriteria(myY, mySearchAttrList, myTargetAttrList))
 
         Catch ex As Exception
           TORTERIOMessaging.MessageAdd2(ex.Message)

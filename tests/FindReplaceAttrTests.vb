@@ -63,6 +63,20 @@ Public Class FindReplaceAttrTests
     End Sub
 
     <Fact>
+    Public Sub AnUnpairedSearchColumnOrABlankRowLeavesTheOtherRowsConditions()
+        Dim doc = OpenDrawing(Drawing)
+        Dim path = Sheet({"Such_Attribut", "Such_Wert", "Such_Attribut2", "Ziel_Attribut", "Ziel_Wert"},
+                         {},
+                         {"NAME", "Kitchen", "LEVEL", "AREA", 12},
+                         {"NAME", "Hall", Nothing, "AREA", 7})
+        Dim item As New AcScriptObjects_PrireTia_FindReplaceAttr With {.SourceFilePath = path, .BlockName = "R*", .BlockLayerName = "0"}
+
+        Assert.True(item.FindReplaceAttributes(doc))
+
+        Assert.Equal({"Kitchen:12", "Kitchen:", "Kitchen:", "Hall:7"}, Areas(doc.Database))
+    End Sub
+
+    <Fact>
     Public Sub MissingSheetFailsAndTheGateRefuses()
         Dim doc = OpenDrawing(Drawing)
         Dim item As New AcScriptObjects_PrireTia_FindReplaceAttr With {.SourceFilePath = NewPath(".xlsx")}
