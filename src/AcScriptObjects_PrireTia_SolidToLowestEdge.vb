@@ -242,15 +242,13 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                 AcadLock = AcadDoc.LockDocument
                 TrAct = AcadDoc.Database.TransactionManager.StartTransaction
 
-                ' The patterns are "*" plus each suffix, so anything on a layer whose name
-                ' ends in a suffix is erased, not only earlier output. The surface layers
-                ' ("_Surfaces_" & suffix) end in the same suffixes and are cleared with them.
-                ' A source layer matching one of these patterns would have its solids erased
-                ' before they are read.
+                ' Each pattern names this source layer's output layers for one suffix, its
+                ' line layer and its surface layer ("_Surfaces_" & suffix), so the output of
+                ' other source layers with the same suffixes stays.
                 If pDeleteExisting = True Then
-                    deleteFromLayer(TrAct, AcadEd, "*" & pLowestLayerSuffix)
-                    deleteFromLayer(TrAct, AcadEd, "*" & pWallLayerSuffix)
-                    deleteFromLayer(TrAct, AcadEd, "*" & pOtherRegionsSuffix)
+                    deleteFromLayer(TrAct, AcadEd, pSourceLayer & "_" & pLowestLayerSuffix & "," & pSourceLayer & "_Surfaces_" & pLowestLayerSuffix)
+                    deleteFromLayer(TrAct, AcadEd, pSourceLayer & "_" & pWallLayerSuffix & "," & pSourceLayer & "_Surfaces_" & pWallLayerSuffix)
+                    deleteFromLayer(TrAct, AcadEd, pSourceLayer & "_" & pOtherRegionsSuffix & "," & pSourceLayer & "_Surfaces_" & pOtherRegionsSuffix)
                     ' Catches every debug layer written below (Debug_Exploded, Debug_Rays,
                     ' Debug_RayPoints).
                     deleteFromLayer(TrAct, AcadEd, "*Debug*")
@@ -289,12 +287,11 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                         Dim tVolumeFaces As New List(Of volumeFace)
                         Dim tAllPoints As Point3dCollection = New Point3dCollection
                         Dim tSolObjs As DBObjectCollection = New DBObjectCollection
-                        ' Every exploded piece is typed as Region below. Any other type raises
-                        ' an exception in the loop, which ends the run in the outer Catch with
-                        ' nothing committed.
+                        ' Only the regions (planar faces) are read below. A curved face is no
+                        ' region; its edges come with the planar faces it meets.
                         Solid.Explode(tSolObjs)
 
-                        For Each tReg As Region In tSolObjs
+                        For Each tReg As Region In tSolObjs.OfType(Of Region)()
                             Dim tBrep As Brep = New Brep(tReg)
                             For Each tEdge As Teigha.BoundaryRepresentation.Edge In tBrep.Edges
                                 For Each tLoop As BoundaryLoop In tEdge.Loops
@@ -313,15 +310,15 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                             Dim tExpObjs As DBObjectCollection = New DBObjectCollection
                             tReg.Explode(tExpObjs)
 
-                            For Each tObj As Line In tExpObjs
+                            For Each tObj As Curve In tExpObjs
                                 Dim tPlane As Plane = New Plane
                                 Dim tVertical As Boolean = False
 
                                 ' New Plane is the WCS XY plane, so Convert2d drops Z. For
                                 ' example, (3,4,0)-(3,4,2.5) both map to (3,4), so the line
-                                ' counts as vertical.
+                                ' counts as vertical. An arc or circle never does.
                                 Dim tPoint2d As Point2d = tObj.StartPoint.Convert2d(tPlane)
-                                If tPoint2d.IsEqualTo(tObj.EndPoint.Convert2d(tPlane)) Then
+                                If TypeOf tObj Is Line AndAlso tPoint2d.IsEqualTo(tObj.EndPoint.Convert2d(tPlane)) Then
                                     If Not containsEqualLine(tObj, tObjsWallLines) Then
                                         tObjsWallLines.Add(tObj)
                                     End If
@@ -362,8 +359,8 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                                         tRayEnt.UnitDir = tRay.Direction
                                         insertOffset(TrAct, ModelSpace, tRayEnt, "Debug_Rays")
                                     End If
+                                    Dim tCounterCaught As Integer = 0
                                     For Each tVFaceCheck As volumeFace In tVolumeFaces
-                                        Dim tCounterCaught As Integer = 0
                                         ' Skips the face the ray starts on.
                                         If tVFaceCheck.ID <> tVFace.ID Then
                                             Try
@@ -408,11 +405,11 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                                     ' vertex. The face is marked lowest and its remaining
                                     ' vertices are not tested.
                                     If tCounter <= 0 Then
-                                        tVolumeFaces2.Add(tVFace)
+                                        If Not tVolumeFaces2.Contains(tVFace) Then tVolumeFaces2.Add(tVFace)
                                         tVFace.isLowest = True
                                         Exit For
                                     End If
-                                    tVolumeFaces2.Add(tVFace)
+                                    If Not tVolumeFaces2.Contains(tVFace) Then tVolumeFaces2.Add(tVFace)
                                     tRay.Dispose()
                                 End If
 
@@ -425,6 +422,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
                                 For nr As Integer = 0 To tVolumeFaces2.Count - 1
                                     Dim tVFace As volumeFace = tVolumeFaces2.Item(nr)
                                     Dim tReg As Region = tVFace.Region
+                                    If tReg Is Nothing Then Continue For
                                     ' Vertical means the face plane's normal has a Z of
                                     ' exactly 0.
                                     If tVFace.isVertical Then
@@ -443,13 +441,13 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
 
                     ' Output is written only after all solids are processed. Each layer name
                     ' is the source layer, "_" and a suffix, e.g. "Base_Lowest".
-                    For Each itm As Line In tObjsLowestLines
+                    For Each itm As Curve In tObjsLowestLines
                         insertOffset(TrAct, ModelSpace, itm, pSourceLayer & "_" & pLowestLayerSuffix, pZOffset)
                     Next
-                    For Each itm As Line In tObjsWallLines
+                    For Each itm As Curve In tObjsWallLines
                         insertOffset(TrAct, ModelSpace, itm, pSourceLayer & "_" & pWallLayerSuffix, pZOffset)
                     Next
-                    For Each itm As Line In tObjsOtherLines
+                    For Each itm As Curve In tObjsOtherLines
                         insertOffset(TrAct, ModelSpace, itm, pSourceLayer & "_" & pOtherRegionsSuffix, pZOffset)
                     Next
                 End If
@@ -490,15 +488,15 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
     ''' it. This keeps the rays off the shared end vertices. Edges of 0.005 or less use their
     ''' own end points.
     ''' </summary>
-    Private Function lowestEdge(Edge As Line, Regions As DBObjectCollection) As Boolean
+    Private Function lowestEdge(Edge As Curve, Regions As DBObjectCollection) As Boolean
         Dim tRet As Boolean = False
 
         Dim Pnt1 As Point3d
         Dim Pnt2 As Point3d
 
-        If Edge.Length > 0.005 Then
+        If Edge.GetDistanceAtParameter(Edge.EndParam) > 0.005 Then
             Pnt1 = Edge.GetPointAtDist(0.002)
-            Pnt2 = Edge.GetPointAtDist(Edge.Length - 0.002)
+            Pnt2 = Edge.GetPointAtDist(Edge.GetDistanceAtParameter(Edge.EndParam) - 0.002)
         Else
             Pnt1 = Edge.StartPoint
             Pnt2 = Edge.EndPoint
@@ -508,7 +506,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
         Dim tCounter1 As Integer = 0
         Dim tCounter2 As Integer = 0
 
-        For Each tReg As Region In Regions
+        For Each tReg As Entity In Regions
             Try
                 ' Disposed regions are skipped and add no hits.
                 If Not tReg Is Nothing AndAlso Not tReg.IsDisposed Then
@@ -558,9 +556,8 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
     Private Function containsEqualLine(Line As Curve, LineCollection As DBObjectCollection) As Boolean
         Dim tRet As Boolean = False
         For Each tLine As Curve In LineCollection
-            ' Length is compared as an exact Double. Two lines that differ only by rounding
-            ' noise in length are both kept.
-            If Line.GetDistanceAtParameter(Line.EndParam) = tLine.GetDistanceAtParameter(tLine.EndParam) Then
+            ' Lengths within 0.001 count as equal, so rounding noise does not keep a line twice.
+            If Math.Abs(Line.GetDistanceAtParameter(Line.EndParam) - tLine.GetDistanceAtParameter(tLine.EndParam)) < 0.001 Then
                 If pointsEqual(Line.StartPoint, tLine.StartPoint) AndAlso pointsEqual(Line.EndPoint, tLine.EndPoint) Then
                     tRet = True
                     Exit For
@@ -715,7 +712,7 @@ Public Class AcScriptObjects_PrireTia_SolidToLowestEdge
 #Region "  Public Properties"
 
     ''' <summary>
-    ''' The value is used as a suffix, both in output layer names and in the "*" deletion
+    ''' The value is used as a suffix, both in output layer names and in the deletion
     ''' pattern.
     ''' </summary>
     <Browsable(True)>

@@ -232,7 +232,7 @@ Imports hb = Teigha.BoundaryRepresentation
                 Dim tmpLayers As String() = pTargetLayerSuffix.Split(";")
                 If pDeleteExisting Then
                     For Each Layer As String In tmpLayers
-                        deleteFromLayer(tmpTrAct, AcadEd, "*" & Layer)
+                        deleteFromLayer(tmpTrAct, AcadEd, pSourceLayer & "_" & Layer)
                     Next
                 End If
 
@@ -284,6 +284,7 @@ Imports hb = Teigha.BoundaryRepresentation
 
                                 For Each tmpFace As Teigha.DatabaseServices.Face In tmpExplosion
                                     Dim tmpFaceRegion As Region = Nothing
+                                    tmpRegionRunningTemp = Nothing
 
                                     Try
                                         Dim planeSurface As New DBObjectCollection
@@ -317,7 +318,9 @@ Imports hb = Teigha.BoundaryRepresentation
                                             If tmpBrep.Surf.GeometricExtents.MaxPoint.Z > highestPoint Then highestPoint = tmpBrep.Surf.GeometricExtents.MaxPoint.Z
                                         End If
 
-                                        tmpRegionRunning = tmpRegionRunningTemp
+                                        ' Only a failed union restores its snapshot; a face whose
+                                        ' region could not be made leaves the running region as it is.
+                                        If Not tmpRegionRunningTemp Is Nothing Then tmpRegionRunning = tmpRegionRunningTemp
 
                                     End Try
 
@@ -406,6 +409,8 @@ Imports hb = Teigha.BoundaryRepresentation
 
                             Try
                                 tmpSolid.BooleanOperation(BooleanOperationType.BoolUnite, tmpDBO_s(i))
+                                tmpLastSolid.Dispose()
+                                tmpToSolid.Dispose()
                             Catch ex As System.Exception
                                 tmpCollectionCombixed.Add(tmpLastSolid)
                                 tmpSolid = tmpToSolid

@@ -12,7 +12,7 @@ Namespace Teigha.DatabaseServices
         Public Sub New()
         End Sub
 
-        ''' <summary>One region, outside the database, for each closed curve or 3D face of the set.</summary>
+        ''' <summary>One region, outside the database, for each closed curve or 3D face of the set; one that bounds no area throws.</summary>
         Public Shared Function CreateFromCurves(curveSegments As DBObjectCollection) As DBObjectCollection
             Dim regions As New DBObjectCollection
             For Each o As DBObject In curveSegments
@@ -27,6 +27,7 @@ Namespace Teigha.DatabaseServices
                 End If
                 Dim r As New Region With {.mLayer = CType(o, Entity).mLayer}
                 r.mFaces.Add(Facets.Clean(pts))
+                If r.mFaces(0).Length < 3 OrElse Facets.Area(r.mFaces(0)) < Facets.Tol Then Throw New ArgumentException("eInvalidInput: the loop bounds no area")
                 regions.Add(r)
             Next
             Return regions

@@ -29,6 +29,19 @@ Public Class SolidsTests
     End Sub
 
     <Fact>
+    Public Sub EachFaceIsDrawnOnceAsSurface()
+        ' A tetrahedron whose slanted faces start at the apex, which has the bottom face below it.
+        Dim doc = OpenDrawing("<Drawing><Solid3d Layer=""S"" Faces=""0,0,0;0,10,0;10,0,0|2,2,5;0,0,0;10,0,0|" &
+            "2,2,5;10,0,0;0,10,0|2,2,5;0,10,0;0,0,0"" /></Drawing>")
+        Dim item As New AcScriptObjects_PrireTia_SolidToLowestEdge With {.SourceLayer = "S", .ShowSurfaces = True}
+
+        Assert.True(item.SolidToEdge(doc))
+        Assert.True(item.SolidToEdge(doc))
+
+        Assert.Equal(4, ModelSpace(doc.Database).OfType(Of Region)().Count(Function(r) r.Layer.StartsWith("S_Surfaces_")))
+    End Sub
+
+    <Fact>
     Public Sub EmptySourceLayerIsReportedByBothJobs()
         Dim doc = OpenDrawing("<Drawing><Line Layer=""S"" StartPoint=""0,0"" EndPoint=""1,1"" /></Drawing>")
         Dim result As Boolean = True
@@ -45,17 +58,20 @@ Public Class SolidsTests
     <Fact>
     Public Sub DeleteExistingErasesEarlierOutputFirst()
         Dim doc = OpenDrawing("<Drawing>" & Box &
-            "<Line Layer=""Old_Lowest"" StartPoint=""0,0"" EndPoint=""1,1"" />" &
-            "<Region Layer=""R"" Faces=""0,0,0;1,0,0;1,1,0;0,1,0"" /><Solid3d Layer=""R_Solids"" Faces=""0,0,0;1,0,0;1,1,0"" /></Drawing>")
+            "<Line Layer=""S_Lowest"" StartPoint=""0,0"" EndPoint=""1,1"" /><Line Layer=""Q_Lowest"" StartPoint=""0,0"" EndPoint=""1,1"" />" &
+            "<Region Layer=""R"" Faces=""0,0,0;1,0,0;1,1,0;0,1,0"" /><Solid3d Layer=""R_Solids"" Faces=""0,0,0;1,0,0;1,1,0"" />" &
+            "<Solid3d Layer=""Q_Solids"" Faces=""0,0,0;1,0,0;1,1,0"" /></Drawing>")
         Dim edges As New AcScriptObjects_PrireTia_SolidToLowestEdge With {.SourceLayer = "S"}
 
         Assert.True(edges.SolidToEdge(doc))
         Assert.True(edges.SolidToEdge(doc))
         Assert.True(New AcScriptObjects_PrireTia_SurfaceToSolid With {.SourceLayer = "R"}.SurfaceToSolid(doc))
 
-        Assert.Empty(OnLayer(doc, "Old_Lowest"))
         Assert.Equal(4, OnLayer(doc, "S_Lowest").Count)
         Assert.Single(OnLayer(doc, "R_Solids"))
+        ' The output of another source layer with the same suffixes stays.
+        Assert.Single(OnLayer(doc, "Q_Lowest"))
+        Assert.Single(OnLayer(doc, "Q_Solids"))
         edges.DeleteExisting = False
         Assert.True(edges.SolidToEdge(doc))
         Assert.Equal(8, OnLayer(doc, "S_Lowest").Count)
@@ -89,6 +105,17 @@ Public Class SolidsTests
         Assert.Contains("Could not evaluate objects with the following handles: 7A", messages)
         Dim solid As Solid3d = Assert.Single(OnLayer(doc, "T_Solids"))
         Assert.Equal(50 * 1.1 + 12.5 * 0.1, solid.MassProperties.Volume, 6)
+    End Sub
+
+    <Fact>
+    Public Sub MeshFaceWithoutAreaKeepsTheFacesUnitedBefore()
+        Dim doc = OpenDrawing("<Drawing>" &
+            "<PolyFaceMesh Layer=""T"" Faces=""0,0,0;5,0,0;5,5,0;0,5,0|5,0,0;10,0,0;10,5,0;5,5,0|0,0,0;5,0,0;10,0,0"" /></Drawing>")
+
+        Assert.True(New AcScriptObjects_PrireTia_SurfaceToSolid With {.SourceLayer = "T"}.SurfaceToSolid(doc))
+
+        Dim solid As Solid3d = Assert.Single(OnLayer(doc, "T_Solids"))
+        Assert.Equal(50 * 0.1, solid.MassProperties.Volume, 6)
     End Sub
 
 End Class
