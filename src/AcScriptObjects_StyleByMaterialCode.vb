@@ -495,7 +495,10 @@ Public Class AcScriptObjects_StyleByMaterialCode
                 ltr.Transparency = New Transparency(trans)
                 ltr.Color = Material.RGB
 
+                Dim _IsDynamicBlockDone As Boolean = False
+
                 If BlockRef.IsDynamicBlock Then
+                    _IsDynamicBlockDone = True
                     For Each dynProp As DynamicBlockReferenceProperty In BlockRef.DynamicBlockReferencePropertyCollection
 
                         If dynProp.PropertyName.ToUpper = pDynPropNameHatchPattern.ToUpper Then
@@ -514,6 +517,11 @@ Public Class AcScriptObjects_StyleByMaterialCode
                             dynProp.Value = Material.Scale
                         End If
                     Next
+                End If
+
+                'fringe case with dynamic blocks: the layer is thawed, so the block shows.
+                If Not _IsDynamicBlockDone Then
+                    ltr.IsFrozen = False
                 End If
             End If
 
