@@ -227,6 +227,12 @@ Public Class AcScriptObjects_StyleByMaterialCode
         Try
 
 
+            ' Only the presence of %USERPROFILE% triggers expansion, but once it does,
+            ' every environment variable in the path is expanded.
+            If pFilePath.ToUpper.Contains("%USERPROFILE%") Then
+                pFilePath = Environment.ExpandEnvironmentVariables(pFilePath)
+            End If
+
             'check validity of input
             If Not String.IsNullOrWhiteSpace(pFilePath) AndAlso System.IO.File.Exists(pFilePath) Then
 
@@ -234,12 +240,6 @@ Public Class AcScriptObjects_StyleByMaterialCode
                 Dim wsheet As OfficeOpenXml.ExcelWorksheet = Nothing
 
                 Try
-                    ' Only the presence of %USERPROFILE% triggers expansion, but once it does,
-                    ' every environment variable in the path is expanded.
-                    If pFilePath.ToUpper.Contains("%USERPROFILE%") Then
-                        pFilePath = Environment.ExpandEnvironmentVariables(pFilePath)
-                    End If
-
                     ' Opening fails while the workbook is open in Excel, which the message
                     ' below reports. The indexer returns Nothing for an unknown sheet name.
                     package = New OfficeOpenXml.ExcelPackage(New IO.FileInfo(pFilePath))

@@ -77,6 +77,22 @@ Public Class StyleByMaterialCodeTests
     End Sub
 
     <Fact>
+    Public Sub AWorkbookPathWithUserProfileIsFound()
+        Dim doc = OpenDrawing("<Drawing>" & Blocks & "<BlockReference Name=""Wall""><AttributeReference Tag=""MAT"" TextString=""ZIE"" /></BlockReference></Drawing>")
+        Dim sheet = WriteSheet()
+        Dim old = Environment.GetEnvironmentVariable("USERPROFILE")
+        Environment.SetEnvironmentVariable("USERPROFILE", IO.Path.GetDirectoryName(sheet))
+        Try
+            Dim item As New AcScriptObjects_StyleByMaterialCode With {.FilePath = IO.Path.Combine("%USERPROFILE%", IO.Path.GetFileName(sheet)), .SheetName = "Mat"}
+            Assert.True(item.StyleByMaterial(doc))
+        Finally
+            Environment.SetEnvironmentVariable("USERPROFILE", old)
+        End Try
+
+        Assert.Equal("M_Brick", Refs(doc.Database)(0).Layer)
+    End Sub
+
+    <Fact>
     Public Sub MarksUnknownCodesInFilteredBlocksWithALineToTheOrigin()
         Dim doc = OpenDrawing("<Drawing>" & Blocks &
             "<BlockReference Name=""Wall"" Position=""30,10""><AttributeReference Tag=""MAT"" TextString=""XYZ"" /></BlockReference>" &
