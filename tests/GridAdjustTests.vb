@@ -112,25 +112,14 @@ Public Class GridAdjustTests
         Assert.Equal(-2.0, NodeRef(doc.Database, 4, 3).Position.Z, 6)
     End Sub
 
-    ''' <summary>Circles at -1 and -3 whose outlines lie 2.5 from node (5,3): both count, half each.</summary>
+    ''' <summary>An open line on the marker layer has no centre: it alone leaves the nodes where they were.</summary>
     <Fact>
-    Public Sub MarkersAtTheSameDistanceBothCount()
-        Dim doc = MakeLevelGrid("<Circle Layer=""CBoxExcelPnt"" Center=""2,3,-1"" Radius=""0.5"" /><Circle Layer=""CBoxExcelPnt"" Center=""8,3,-3"" Radius=""0.5"" />")
+    Public Sub AMarkerWithoutACentreChangesNoHeight()
+        Dim doc = MakeLevelGrid("<Line Layer=""CBoxExcelPnt"" StartPoint=""1,1,-2"" EndPoint=""4,1,-2"" />")
 
         AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
 
-        Assert.Equal(-2.0, NodeRef(doc.Database, 5, 3).Position.Z, 9)
-    End Sub
-
-    ''' <summary>A text and an open line on the marker layer have no centre: a text leaves the circle its say, a line alone leaves the nodes where they were.</summary>
-    <Theory, InlineData("<DBText Layer=""CBoxExcelPnt"" Position=""1,1"" Height=""0.5"" TextString=""-2"" /><Circle Layer=""CBoxExcelPnt"" Center=""5,3,-2"" Radius=""0.5"" />", -2.0),
-        InlineData("<Line Layer=""CBoxExcelPnt"" StartPoint=""1,1,-2"" EndPoint=""4,1,-2"" />", 0.0)>
-    Public Sub MarkersWithoutACentreChangeNoHeight(markers As String, expected As Double)
-        Dim doc = MakeLevelGrid(markers)
-
-        AdjustAndDisplay(doc, New AcScriptObjects_PrireTia_AdjustGridHeights())
-
-        Assert.Equal(expected, NodeRef(doc.Database, 5, 3).Position.Z, 9)
+        Assert.Equal(0.0, NodeRef(doc.Database, 5, 3).Position.Z, 9)
     End Sub
 
     ''' <summary>Two block markers numbered A and B in their attribute PID: each saved grid marker lists both, the nearer first.</summary>

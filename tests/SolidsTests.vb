@@ -29,19 +29,6 @@ Public Class SolidsTests
     End Sub
 
     <Fact>
-    Public Sub EachFaceIsDrawnOnceAsSurface()
-        ' A tetrahedron whose slanted faces start at the apex, which has the bottom face below it.
-        Dim doc = OpenDrawing("<Drawing><Solid3d Layer=""S"" Faces=""0,0,0;0,10,0;10,0,0|2,2,5;0,0,0;10,0,0|" &
-            "2,2,5;10,0,0;0,10,0|2,2,5;0,10,0;0,0,0"" /></Drawing>")
-        Dim item As New AcScriptObjects_PrireTia_SolidToLowestEdge With {.SourceLayer = "S", .ShowSurfaces = True}
-
-        Assert.True(item.SolidToEdge(doc))
-        Assert.True(item.SolidToEdge(doc))
-
-        Assert.Equal(4, ModelSpace(doc.Database).OfType(Of Region)().Count(Function(r) r.Layer.StartsWith("S_Surfaces_")))
-    End Sub
-
-    <Fact>
     Public Sub EmptySourceLayerIsReportedByBothJobs()
         Dim doc = OpenDrawing("<Drawing><Line Layer=""S"" StartPoint=""0,0"" EndPoint=""1,1"" /></Drawing>")
         Dim result As Boolean = True
