@@ -185,7 +185,7 @@ Public Class AcScriptObjects_Crossection3D
 						Dim tmp_BG As Array = Nothing,
 							tmp_FG As Array = Nothing,
 							tmp_Fill As Array = Nothing,
-							tmp_Furve As Array = Nothing,
+							tmp_FCurve As Array = Nothing,
 							tmp_Curve As Array = Nothing
 
 						Dim CornerPoint1 As New Point3d(0, 0, 0),
@@ -197,7 +197,7 @@ Public Class AcScriptObjects_Crossection3D
 						tr.AddNewlyCreatedDBObject(tmpSection, True)
 
 						tmpSection.GenerateSectionGeometry(sol,
-								 tmp_Fill, tmp_BG, tmp_FG, tmp_Furve, tmp_Curve)
+								 tmp_Fill, tmp_BG, tmp_FG, tmp_FCurve, tmp_Curve)
 
 						Dim tmpLayerID As ObjectId = TORTERIOAcTools.createLayer(tr, AcadDoc.Database, "Section_BG", 7, -1, 0.0, "", True, True, 0)
 						For Each tmpAcEnt As Entity In tmp_BG
@@ -212,7 +212,7 @@ Public Class AcScriptObjects_Crossection3D
 							tr.AddNewlyCreatedDBObject(tmpAcEnt, True)
 						Next
 						tmpLayerID = TORTERIOAcTools.createLayer(tr, AcadDoc.Database, "Section_FCurve", 7, -1, 0.0, "", True, True, 0)
-						For Each tmpAcEnt As Entity In tmp_Furve
+						For Each tmpAcEnt As Entity In tmp_FCurve
 							tmpAcEnt.LayerId = tmpLayerID
 							ModSpace.AppendEntity(tmpAcEnt)
 							tr.AddNewlyCreatedDBObject(tmpAcEnt, True)
@@ -375,9 +375,9 @@ Public Class AcScriptObjects_Crossection3D
 	''' Routine Crossection3D 
 	''' </summary>
 	''' <param name="AcadDoc">Active document</param>
-	''' <reweleases>
+	''' <releases>
 	''' - 2022-07-12 Function Skeleton created
-	''' </reweleases>
+	''' </releases>
 	''' <remarks></remarks>
 	''' <returns></returns>
 	Public Function Crossection3D(ByRef AcadDoc As Document) As Boolean
@@ -493,9 +493,9 @@ Public Class AcScriptObjects_Crossection3D
 
 							' Xref importieren und merken
 							xRefIDs = New ObjectIdCollection
-							Dim HatchLayerID As ObjectId = CBoxToolsCAD.createLayer(Transaction, Database, pModelInsertLayer, False)
+							Dim ModelInsertLayerID As ObjectId = CBoxToolsCAD.createLayer(Transaction, Database, pModelInsertLayer, False)
 
-							Dim NewBlockDefID As New ObjectIdCollection
+							Dim NewBlockRefIDs As New ObjectIdCollection
 
 							Dim xRefBlDefID As New ObjectId,
 								xRefBlRefID As New ObjectId
@@ -510,7 +510,7 @@ Public Class AcScriptObjects_Crossection3D
 
 									xRefIDs.Add(xRefBlDefID)
 									If Not xRefBlRefID.IsNull Then
-										NewBlockDefID.Add(xRefBlRefID)
+										NewBlockRefIDs.Add(xRefBlRefID)
 									End If
 								End If
 							End If
@@ -1190,8 +1190,8 @@ Public Class AcScriptObjects_Crossection3D
 				ErrorItems = New Dictionary(Of String, Integer)
 				Dim tmpInt As Integer = 0
 				Dim tmpCount As String = xRefExplEnts.Count.ToString
-				Dim ExternalXRefExts As Extents3d = SectionTemplateBlockRef.GeometricExtents
-				Dim xRefNameFromFullFileName As String = TORTERIOAcTools.BlockRefGetAttValue(TrAct, SectionTemplateBlockRef.AttributeCollection, pAttNameTargetFile)
+				Dim TemplateBlockExts As Extents3d = SectionTemplateBlockRef.GeometricExtents
+				Dim TargetFileName As String = TORTERIOAcTools.BlockRefGetAttValue(TrAct, SectionTemplateBlockRef.AttributeCollection, pAttNameTargetFile)
 				Dim tmpTime As DateTime = Now
 
 				For Each xrefEnt As Entity In xRefExplEnts
@@ -1200,14 +1200,14 @@ Public Class AcScriptObjects_Crossection3D
 					' overwrite the previous progress line.
 					If (tmpInt Mod 1000) = 0 Then
 						Dim tmpX2 As Double = Math.Round((Now - tmpTime).TotalSeconds, 1)
-						TORTERIOAcConn.AcSendMessage(Space(79) & vbCr & "File: " & xRefNameFromFullFileName & ".dwg / " _
+						TORTERIOAcConn.AcSendMessage(Space(79) & vbCr & "File: " & TargetFileName & ".dwg / " _
 												 & "Item: " & tmpInt.ToString & " From " _
 												 & tmpCount _
 												 & " / Time(s): " & tmpX2.ToString _
 												 , False, True, False)
 					End If
 
-					If Not isEntityTouchingBaseBlockExtents(xrefEnt, ExternalXRefExts) Then
+					If Not isEntityTouchingBaseBlockExtents(xrefEnt, TemplateBlockExts) Then
 						Continue For
 					End If
 
@@ -1549,7 +1549,7 @@ Public Class AcScriptObjects_Crossection3D
 						  ByRef BG As Array,
 						  ByRef FG As Array,
 						  ByRef Curve As Array,
-						  ByRef Furve As Array,
+						  ByRef XCurve As Array,
 						  ByRef Fill As Array,
 						  Optional FillArrays As Boolean = True) As Boolean
 
@@ -1560,13 +1560,13 @@ Public Class AcScriptObjects_Crossection3D
 				Dim aSubD As SubDMesh = Entity
 				Dim aSurface As Surface = aSubD.ConvertToSurface(False, False)
 				Try
-					Section.GenerateSectionGeometry(aSurface, Fill, BG, FG, Furve, Curve)
+					Section.GenerateSectionGeometry(aSurface, Fill, BG, FG, XCurve, Curve)
 				Finally
 					aSurface.Dispose()
 				End Try
 			Else
 				Try
-					Section.GenerateSectionGeometry(Entity, Fill, BG, FG, Furve, Curve)
+					Section.GenerateSectionGeometry(Entity, Fill, BG, FG, XCurve, Curve)
 				Catch ex As Exception
 					Success = False
 					Dim tmpKey As String = Entity.GetType.Name
@@ -1589,7 +1589,7 @@ Public Class AcScriptObjects_Crossection3D
 				combinedLength += Fill.Length
 				combinedLength += BG.Length
 				combinedLength += FG.Length
-				combinedLength += Furve.Length
+				combinedLength += XCurve.Length
 				combinedLength += Curve.Length
 
 				If combinedLength > 0 Then
