@@ -373,7 +373,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                         Dim CopyDict As New Dictionary(Of Handle, SourceSymbol)
                         Dim NewHandleDict As New Dictionary(Of Handle, Handle)
 
-                        Dim SourceLayerList As New List(Of LayerTableRecord)
+                        Dim CopyLayerList As New List(Of LayerTableRecord)
                         ' Rows are processed in sheet order, which decides which filter wins
                         ' for a block matched by several rows.
                         For Each SymbolFilter As SymbolFilter In SymbolFilterColl
@@ -404,15 +404,15 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                             If AcSSetSuffix IsNot Nothing Then
                                 For Each Obj As SelectedObject In AcSSetSuffix
                                     Try
-                                        Dim SourceLayer As LayerTableRecord = getObjectLayer(AcTrans, AcDB, Obj.ObjectId)
+                                        Dim CopyLayer As LayerTableRecord = getObjectLayer(AcTrans, AcDB, Obj.ObjectId)
                                         ' Layers of existing copies are unlocked so the copies
                                         ' can be opened for write, updated or erased. They are
                                         ' relocked only at the end of the branch that runs
                                         ' when no dialog is shown.
-                                        SourceLayer.IsLocked = False
+                                        CopyLayer.IsLocked = False
                                         AcObjColl.Add(AcTrans.GetObject(Obj.ObjectId, OpenMode.ForWrite))
-                                        If Not SourceLayerList.Contains(SourceLayer) Then
-                                            SourceLayerList.Add(SourceLayer)
+                                        If Not CopyLayerList.Contains(CopyLayer) Then
+                                            CopyLayerList.Add(CopyLayer)
                                         End If
                                     Catch ex As System.Exception
                                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
@@ -550,8 +550,8 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                                     ' Attribute values are pushed from source to copy by tag.
                                     ' A tag that is missing on the copy is appended as a new
                                     ' attribute at the copy's insertion point.
-                                    For Each samhandle As ObjectId In BlRefToRotate.AttributeCollection
-                                        Dim attRef As AttributeReference = AcTrans.GetObject(samhandle, OpenMode.ForRead)
+                                    For Each attHandle As ObjectId In BlRefToRotate.AttributeCollection
+                                        Dim attRef As AttributeReference = AcTrans.GetObject(attHandle, OpenMode.ForRead)
                                         Dim BufferRef As AttributeReference = BlockRefGetAttRef(AcTrans, currBlRef.AttributeCollection, attRef.Tag, OpenMode.ForWrite)
                                         If BufferRef IsNot Nothing Then
                                             BlockRefSetAttValue(AcTrans, currBlRef.AttributeCollection, attRef.Tag, attRef.TextString, False, False)
@@ -643,7 +643,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
 
                             ' Relocks the layers that were unlocked while copies were
                             ' collected.
-                            For Each LayerToLock As LayerTableRecord In SourceLayerList
+                            For Each LayerToLock As LayerTableRecord In CopyLayerList
                                 LayerToLock.IsLocked = True
                             Next
                         End If
@@ -791,13 +791,13 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                         Dim copyAttColl As AttributeCollection = copy.AttributeCollection
                         If copyAttColl.Count = AttributeColl.Count Then
                             For i As Integer = 0 To AttributeColl.Count - 1
-                                Dim currCopyAtt As AttributeReference = TrAct.GetObject(AttributeColl(i), OpenMode.ForRead)
-                                Dim CurrOrigAtt As AttributeReference = TrAct.GetObject(copyAttColl(i), OpenMode.ForRead)
-                                If currCopyAtt.Tag.ToUpper <> CurrOrigAtt.Tag.ToUpper Then
+                                Dim CurrOrigAtt As AttributeReference = TrAct.GetObject(AttributeColl(i), OpenMode.ForRead)
+                                Dim currCopyAtt As AttributeReference = TrAct.GetObject(copyAttColl(i), OpenMode.ForRead)
+                                If CurrOrigAtt.Tag.ToUpper <> currCopyAtt.Tag.ToUpper Then
                                     AttributesOK = False
                                     Exit For
                                 Else
-                                    If currCopyAtt.TextString.ToUpper <> CurrOrigAtt.TextString.ToUpper Then
+                                    If CurrOrigAtt.TextString.ToUpper <> currCopyAtt.TextString.ToUpper Then
                                         AttributesOK = False
                                         Exit For
                                     End If
@@ -996,12 +996,12 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
                                     ByVal SourceBlRefColl As DBObjectCollection) As Boolean
         Dim ReturnValue As Boolean = True
         If CopyBlRefColl IsNot Nothing Then
-            For Each CopyBlRef As BlockReference In SourceBlRefColl
-                Dim CopyHandles As TypedValue() = getBlRefXRecDataArray(TrAct, CopyBlRef, XRecName_CopyHandles)
+            For Each SourceBlRef As BlockReference In SourceBlRefColl
+                Dim CopyHandles As TypedValue() = getBlRefXRecDataArray(TrAct, SourceBlRef, XRecName_CopyHandles)
                 If CopyHandles IsNot Nothing Then
                     For i As Integer = 0 To CopyHandles.Length - 1
                         Dim hdl As Handle = New Handle(Convert.ToInt64(CopyHandles(i).Value.ToString, 16))
-                        Dim copyObj As DBObject = getObjectByHandle(TrAct, CopyBlRef.Database, hdl.ToString, OpenMode.ForRead)
+                        Dim copyObj As DBObject = getObjectByHandle(TrAct, SourceBlRef.Database, hdl.ToString, OpenMode.ForRead)
                         If copyObj.IsErased Then
                             ReturnValue = False
                             Exit For
@@ -1373,20 +1373,20 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
             ' Example: source layer "EL_SYM", suffix "_R%A%" and RotDeg 90 give the copy layer
             ' "EL_SYM_R90". A suffix without a placeholder is appended unchanged.
             Dim FilterAsString As String = Regex.Replace(Filter.Suffix, "%(.*?)%", RotDeg.ToString)
-            Dim sourcelayerid As ObjectId = createLayer(TrAct, AcDB, SourceBlRefOpen.Layer & FilterAsString, False)
-            Dim sourceLayer As LayerTableRecord = TrAct.GetObject(sourcelayerid, OpenMode.ForWrite)
+            Dim copyLayerId As ObjectId = createLayer(TrAct, AcDB, SourceBlRefOpen.Layer & FilterAsString, False)
+            Dim copyLayer As LayerTableRecord = TrAct.GetObject(copyLayerId, OpenMode.ForWrite)
             ' The copy layer takes the colour of the source layer.
-            sourceLayer.Color = getLayerDef(TrAct, AcDB, SourceBlRef.Layer, OpenMode.ForWrite).Color
+            copyLayer.Color = getLayerDef(TrAct, AcDB, SourceBlRef.Layer, OpenMode.ForWrite).Color
 
             Dim TempCopyBlRef As BlockReference = SourceBlRefOpen.Clone
-            TempCopyBlRef.LayerId = sourcelayerid
+            TempCopyBlRef.LayerId = copyLayerId
             ' The clone is appended and added to the transaction before performAction, which
             ' does nothing for an object without a valid ObjectId.
             ActMSpace.AppendEntity(TempCopyBlRef)
             TrAct.AddNewlyCreatedDBObject(TempCopyBlRef, True)
             performAction(TrAct, TempCopyBlRef, Filter.Action, SourceBlRefOpen.Position, RotDeg)
             ' The copy layer is locked only after the copy has been rotated.
-            sourceLayer.IsLocked = True
+            copyLayer.IsLocked = True
 
             Dim BaseAttPosition As Point3d = SourceBlRefOpen.Position
             If Not TempCopyBlRef.ExtensionDictionary.IsValid Then
@@ -1410,9 +1410,7 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
             End If
             extDic = TrAct.GetObject(SourceBlRefOpen.ExtensionDictionary, OpenMode.ForWrite)
 
-            ' 290 is the DXF code for a Boolean, the same value as DxfCode.Bool used for
-            ' HasCopies in rotateSymbols.
-            Dim cpDataCOPY As New TypedValue(290, True)
+            Dim cpDataCOPY As New TypedValue(DxfCode.Bool, True)
             ' CopyDWGs always ends up with exactly one entry, the active document's name.
             ' valuesCOPYDWG starts empty and both branches grow it to a single slot.
             Dim valuesCOPYHANDLE(-1) As TypedValue
@@ -1431,8 +1429,8 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
             valuesCOPYHANDLE(valuesCOPYHANDLE.Length - 1) = New TypedValue(DxfCode.Handle, TempCopyBlRef.Handle)
             valuesCOPYDWG(valuesCOPYDWG.Length - 1) = New TypedValue(DxfCode.ExtendedDataAsciiString, ActDoc.Name)
 
-            Dim cpDataCOPYHandle As New ResultBuffer(cpDataCOPY)
-            Dim cpDataCOPHANDLE As New ResultBuffer(valuesCOPYHANDLE)
+            Dim cpDataHASCOPIES As New ResultBuffer(cpDataCOPY)
+            Dim cpDataCOPYHANDLE As New ResultBuffer(valuesCOPYHANDLE)
             Dim cpDataCOPYDWG As New ResultBuffer(valuesCOPYDWG)
 
             Dim Xrec1 As New Xrecord
@@ -1448,8 +1446,8 @@ Public Class AcScriptObjects_PrireTia_SymbRotToLayout
             TrAct.AddNewlyCreatedDBObject(Xrec2, True)
             TrAct.AddNewlyCreatedDBObject(Xrec3, True)
 
-            Xrec1.Data = cpDataCOPYHandle
-            Xrec2.Data = cpDataCOPHANDLE
+            Xrec1.Data = cpDataHASCOPIES
+            Xrec2.Data = cpDataCOPYHANDLE
             Xrec3.Data = cpDataCOPYDWG
 
             ReturnValue = TempCopyBlRef
