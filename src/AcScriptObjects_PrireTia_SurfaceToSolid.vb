@@ -102,9 +102,9 @@ Imports hb = Teigha.BoundaryRepresentation
 
             Catch ex As System.Exception
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler", ex, 255, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 Else
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, 255, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End If
                 b = False
             Finally
@@ -113,9 +113,9 @@ Imports hb = Teigha.BoundaryRepresentation
             End Try
         Else
             If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, 255, False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             Else
-                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, 255, False, Nothing)
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ").", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             End If
             b = False
         End If
@@ -334,9 +334,9 @@ Imports hb = Teigha.BoundaryRepresentation
 
                             Catch ex As System.Exception
                                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Auslesen des Objekts mit dem Handle '" & tmpOID.Handle.ToString & "'.", ex, 255, False, Nothing)
+                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Auslesen des Objekts mit dem Handle '" & tmpOID.Handle.ToString & "'.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                                 Else
-                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error reading the object with handle '" & tmpOID.Handle.ToString & "'.", ex, 255, False, Nothing)
+                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error reading the object with handle '" & tmpOID.Handle.ToString & "'.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                                 End If
                                 ' One unreadable mesh stops the whole run, and nothing is
                                 ' committed, including any deletions.
@@ -357,9 +357,9 @@ Imports hb = Teigha.BoundaryRepresentation
 
                 Else
                     If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Es konnten keine Flächen auf dem Layer '" & pSourceLayer & "' gefunden werden.", Nothing, 255, False, Nothing)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Es konnten keine Flächen auf dem Layer '" & pSourceLayer & "' gefunden werden.", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     Else
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not find surfaces on layer '" & pSourceLayer & "'.", Nothing, 255, False, Nothing)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not find surfaces on layer '" & pSourceLayer & "'.", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     End If
                     tmpB = False
                 End If
@@ -393,7 +393,7 @@ Imports hb = Teigha.BoundaryRepresentation
 
                     Next
 
-                    Dim tmpCollectionCombixed As New DBObjectCollection
+                    Dim tmpCollectionCombined As New DBObjectCollection
 
                     If tmpDBO_s.Count > 0 Then
                         Dim tmpSolid As Solid3d = tmpDBO_s(0)
@@ -412,15 +412,15 @@ Imports hb = Teigha.BoundaryRepresentation
                                 tmpLastSolid.Dispose()
                                 tmpToSolid.Dispose()
                             Catch ex As System.Exception
-                                tmpCollectionCombixed.Add(tmpLastSolid)
+                                tmpCollectionCombined.Add(tmpLastSolid)
                                 tmpSolid = tmpToSolid
                             End Try
                         Next
-                        tmpCollectionCombixed.Add(tmpSolid)
+                        tmpCollectionCombined.Add(tmpSolid)
                     End If
 
 
-                    For Each tmpSolid As Solid3d In tmpCollectionCombixed
+                    For Each tmpSolid As Solid3d In tmpCollectionCombined
                         ' The whole suffix string is used here, while deletion splits it on ";".
                         insertOffset(tmpTrAct, tmpModelSpace, tmpSolid, pSourceLayer & "_" & pTargetLayerSuffix, pZOffset)
                     Next
@@ -437,18 +437,18 @@ Imports hb = Teigha.BoundaryRepresentation
                     If tmpBadObjects.Count > 0 Then
                         Dim tmpHandles As String = String.Join(";", tmpBadObjects)
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Objekte mit den foldenden Handles konnten nicht erfasst werden: " & tmpHandles, Nothing, 255, False, Nothing)
+                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Objekte mit den foldenden Handles konnten nicht erfasst werden: " & tmpHandles, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         Else
-                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not evaluate objects with the following handles: " & tmpHandles, Nothing, 255, False, Nothing)
+                            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Could not evaluate objects with the following handles: " & tmpHandles, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         End If
                     End If
                 End If
 
             Catch ex As System.Exception
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Funktion fehlgeschlagen", ex, 255, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Funktion fehlgeschlagen", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 Else
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error running function", ex, 255, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error running function", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 End If
                 tmpB = False
             Finally
