@@ -584,7 +584,7 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
     ''' under the pick point. Cancelling returns an empty dictionary, which the caller treats as
     ''' abort.
     ''' </summary>
-    Private Function getSegmentIDColl(ByRef TrAct As Transaction, ByRef Editor As Editor, ByRef [RetCurve] As Curve) As Dictionary(Of Double, Point3d)
+    Private Function getSegmentIDColl(ByRef TrAct As Transaction, ByRef Editor As Editor, ByRef RetCurve As Curve) As Dictionary(Of Double, Point3d)
         Dim res As New Dictionary(Of Double, Point3d)
         Dim ret As Boolean = True
         Dim myPointPickText As String = ""
@@ -605,9 +605,9 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
         If ret Then
             IsPline = True
             myPickedEntityId = mPres.ObjectId
-            [RetCurve] = TryCast(TrAct.GetObject(myPickedEntityId, OpenMode.ForWrite), Curve)
+            RetCurve = TryCast(TrAct.GetObject(myPickedEntityId, OpenMode.ForWrite), Curve)
             ' The exact type comparison rejects Polyline2d, Polyline3d and any derived type.
-            If [RetCurve] Is Nothing OrElse Not [RetCurve].GetType = GetType(Polyline) Then IsPline = False
+            If RetCurve Is Nothing OrElse Not RetCurve.GetType = GetType(Polyline) Then IsPline = False
             While Not IsPline
                 mPres = Editor.GetNestedEntity(mPoptNested)
                 If mPres.Status = PromptStatus.Cancel Then
@@ -616,11 +616,11 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
 
                 If ret Then
                     myPickedEntityId = mPres.ObjectId
-                    [RetCurve] = TryCast(TrAct.GetObject(myPickedEntityId, OpenMode.ForWrite), Curve)
-                    If [RetCurve] Is Nothing Then
+                    RetCurve = TryCast(TrAct.GetObject(myPickedEntityId, OpenMode.ForWrite), Curve)
+                    If RetCurve Is Nothing Then
                         IsPline = False
                     Else
-                        If [RetCurve].GetType <> GetType(Polyline) Then
+                        If RetCurve.GetType <> GetType(Polyline) Then
                             IsPline = False
                             If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                 AcSendMessage(vbNewLine & "Linie muss eine Polylinie sein.", True, False, True)
@@ -639,20 +639,20 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
         End If
 
         If ret Then
-            Dim SelPnt As Point3d = [RetCurve].GetClosestPointTo(mPres.PickedPoint, False)
+            Dim SelPnt As Point3d = RetCurve.GetClosestPointTo(mPres.PickedPoint, False)
             ' Flooring the parameter gives the picked segment. A pick on the very end of an open
             ' polyline gives SegmentID equal to EndParam.
-            Dim SegID As Integer = Math.Floor([RetCurve].GetParameterAtPoint(SelPnt))
+            Dim SegID As Integer = Math.Floor(RetCurve.GetParameterAtPoint(SelPnt))
             If SegID >= 0 Then
                 Dim Segments As New Dictionary(Of Integer, Point3d)
-                If [RetCurve].GetType = GetType(Polyline) Then
-                    Segments = getPointsOfSegment([RetCurve], SegID)
+                If RetCurve.GetType = GetType(Polyline) Then
+                    Segments = getPointsOfSegment(RetCurve, SegID)
                     If Segments.Count > 0 Then
                         For Each item As KeyValuePair(Of Integer, Point3d) In Segments
                             res.Add(item.Key, item.Value)
                         Next
                     End If
-                ElseIf [RetCurve].GetType = GetType(Line) Then
+                ElseIf RetCurve.GetType = GetType(Line) Then
                     'in diesem Fall keine Eingabe erwünscht. Stattdessen sollte der Befehl Basement2Dto3D im Sinne einer 3D-Diagonalenerstellung angewandt werden.
                     res.Clear()
                 End If
@@ -699,8 +699,8 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
             Else
                 textSel_Ask = vbNewLine & "Select text"
             End If
-            Dim TanTypes() As String = {"AcDbText", "AcDbMText"}
-            Dim Text As DBObject = selectSingle_byGeomName(TrAct, AcadDoc, textSel_Ask, TanTypes, OpenMode.ForRead, True)
+            Dim TextTypes() As String = {"AcDbText", "AcDbMText"}
+            Dim Text As DBObject = selectSingle_byGeomName(TrAct, AcadDoc, textSel_Ask, TextTypes, OpenMode.ForRead, True)
             RetText = Text
         End If
 
@@ -751,8 +751,8 @@ Imports TORTERIO.CBoxToolsCAD.CBoxConstants
             Else
                 textSel_Ask = vbNewLine & "Select text"
             End If
-            Dim TanTypes() As String = {"AcDbText", "AcDbMText"}
-            Dim Text As DBObject = selectSingle_byGeomName(TrAct, AcadDoc, textSel_Ask, TanTypes, OpenMode.ForRead, True)
+            Dim TextTypes() As String = {"AcDbText", "AcDbMText"}
+            Dim Text As DBObject = selectSingle_byGeomName(TrAct, AcadDoc, textSel_Ask, TextTypes, OpenMode.ForRead, True)
             RetText = Text
         Else
             doit = False

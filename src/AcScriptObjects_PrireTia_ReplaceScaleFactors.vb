@@ -123,7 +123,7 @@ Public Class AcScriptObjects_PrireTia_ReplaceScaleFactors
     Public Function ReplaceScaleFactors(ByRef AcadDoc As Document) As Boolean
         Dim db As Database = AcadDoc.Database
         Dim acLckDoc As DocumentLock = Nothing
-        Dim Acaed As Editor = AcadDoc.Editor
+        Dim AcadEd As Editor = AcadDoc.Editor
         Dim trans As Transaction = Nothing
         Dim RVBool As Boolean = True
 
