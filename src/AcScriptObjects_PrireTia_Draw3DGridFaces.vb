@@ -150,7 +150,7 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                     ' Both intervals are scaled by 100 and rounded before Mod, so whole hundredths
                     ' compare as whole numbers. Example: 1 and 0.2 give 100 Mod 20 = 0, which
                     ' passes. 1 and 0.3 give 100 Mod 30 = 10, which fails.
-                    Dim MajorLine As Boolean = CBool(Round(pContourIntervalMjr * 100) Mod Round(pContourIntervalMnr * 100) = 0)
+                    Dim MajorLine As Boolean = Round(pContourIntervalMjr * 100) Mod Round(pContourIntervalMnr * 100) = 0
                     If MajorLine = False Then
                         If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                             TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Major contour interval (" & pContourIntervalMjr & ") ist kein Vielfaches von minor contour interval (" & pContourIntervalMnr & ")", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Debug, False, Nothing)
@@ -660,29 +660,27 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                 Dim vertCount As Integer = 0
                 For Each tLine As Line In Lines
                     Dim reverse As Boolean = False
-                    Dim startParam As Double = Double.MinValue
-                    Dim EndParam As Double = Double.MaxValue
-                    ' startParam ends up holding the higher Z of the edge and EndParam the lower.
+                    Dim highZ As Double = Double.MinValue
+                    Dim lowZ As Double = Double.MaxValue
                     ' reverse is True when the StartPoint is the higher end.
-                    startParam = tLine.EndPoint.Z
-                    EndParam = tLine.EndPoint.Z
-                    If tLine.StartPoint.Z > startParam Then
-                        startParam = tLine.StartPoint.Z
+                    highZ = tLine.EndPoint.Z
+                    lowZ = tLine.EndPoint.Z
+                    If tLine.StartPoint.Z > highZ Then
+                        highZ = tLine.StartPoint.Z
                         reverse = True
                     End If
-                    If tLine.StartPoint.Z < EndParam Then
-                        EndParam = tLine.StartPoint.Z
+                    If tLine.StartPoint.Z < lowZ Then
+                        lowZ = tLine.StartPoint.Z
                     End If
-                    Dim paramDelta As Double = startParam - EndParam
-                    If startParam >= Startheight AndAlso EndParam <= Startheight Then
+                    If highZ >= Startheight AndAlso lowZ <= Startheight Then
                         'ermitteln param
                         Dim tparam As Double = 1
-                        If startParam <> EndParam Then
+                        If highZ <> lowZ Then
                             ' tparam is the fraction along the edge from its lower end, flipped
                             ' when the StartPoint is the higher end. Example: start Z 4, end Z 2,
                             ' level 2.5 gives (2.5 - 2) / 2 = 0.25, flipped to 0.75 from the
                             ' start: 4 - 0.75 * 2 = 2.5.
-                            tparam = (Startheight - EndParam) / (startParam - EndParam)
+                            tparam = (Startheight - lowZ) / (highZ - lowZ)
                             If reverse = True Then tparam = 1 - tparam
                             ' A Line's parameter runs from 0 at StartParam to its length at
                             ' EndParam, so the fraction times that span is the parameter of the
@@ -812,14 +810,14 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
         Try
             If pMultiThread Then
             Else
-                For indiCount As Integer = 0 To LongCount - 2
+                For longIdx As Integer = 0 To LongCount - 2
                     For crossIdx As Integer = 0 To CrossCount - 2
                         Dim pFaceColl As New SortedList(Of Integer, myArrayPnt)
                         Try
-                            If Array(indiCount, crossIdx) IsNot Nothing AndAlso Array(indiCount, crossIdx).IsInside = True Then pFaceColl.Add(0, Array(indiCount, crossIdx))
-                            If Array(indiCount, crossIdx + 1) IsNot Nothing AndAlso Array(indiCount, crossIdx + 1).IsInside = True Then pFaceColl.Add(1, Array(indiCount, crossIdx + 1))
-                            If Array(indiCount + 1, crossIdx + 1) IsNot Nothing AndAlso Array(indiCount + 1, crossIdx + 1).IsInside = True Then pFaceColl.Add(2, Array(indiCount + 1, crossIdx + 1))
-                            If Array(indiCount + 1, crossIdx) IsNot Nothing AndAlso Array(indiCount + 1, crossIdx).IsInside = True Then pFaceColl.Add(3, Array(indiCount + 1, crossIdx))
+                            If Array(longIdx, crossIdx) IsNot Nothing AndAlso Array(longIdx, crossIdx).IsInside = True Then pFaceColl.Add(0, Array(longIdx, crossIdx))
+                            If Array(longIdx, crossIdx + 1) IsNot Nothing AndAlso Array(longIdx, crossIdx + 1).IsInside = True Then pFaceColl.Add(1, Array(longIdx, crossIdx + 1))
+                            If Array(longIdx + 1, crossIdx + 1) IsNot Nothing AndAlso Array(longIdx + 1, crossIdx + 1).IsInside = True Then pFaceColl.Add(2, Array(longIdx + 1, crossIdx + 1))
+                            If Array(longIdx + 1, crossIdx) IsNot Nothing AndAlso Array(longIdx + 1, crossIdx).IsInside = True Then pFaceColl.Add(3, Array(longIdx + 1, crossIdx))
                         Catch ex As Exception
                         End Try
                         If pFaceColl.Count = 4 Then
@@ -832,8 +830,8 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
                                 If Edges.ContainsKey(tEdge.ID) = False Then Edges.Add(tEdge.ID, tEdge)
                             Next
                             retList.Add(tNewFace)
-                            FaceArray.SetValue(tNewFace, indiCount, crossIdx)
-                            tNewFace.ArrPos = {indiCount, crossIdx}
+                            FaceArray.SetValue(tNewFace, longIdx, crossIdx)
+                            tNewFace.ArrPos = {longIdx, crossIdx}
                         End If
                     Next
                 Next
