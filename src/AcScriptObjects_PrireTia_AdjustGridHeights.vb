@@ -1141,7 +1141,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 
             Dim myPlane As New Plane
             Dim GridElementCenter2D As New Point3d(GridElementCenter.X, GridElementCenter.Y, 0)
-            Dim SortedList As New List(Of KeyValuePair(Of Double, myBlowCurve))
+            Dim myInRange As New List(Of KeyValuePair(Of Double, myBlowCurve))
 
             For Each myCrc As myBlowCurve In BlowCurves
                 Try
@@ -1160,13 +1160,13 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
                             If myRealDist <= pInfluenceRadius Then
                                 ' Markers at exactly the same distance are all kept, in the
                                 ' order met.
-                                SortedList.Add(New KeyValuePair(Of Double, myBlowCurve)(myRealDist, myCrc))
+                                myInRange.Add(New KeyValuePair(Of Double, myBlowCurve)(myRealDist, myCrc))
                             End If
                         End If
                     Else
                         Dim myDist As Double = myCrc.getDist2D(GridElementCenter2D)
                         If pInfluenceRadius <= 0 OrElse myDist <= pInfluenceRadius Then
-                            SortedList.Add(New KeyValuePair(Of Double, myBlowCurve)(myDist, myCrc))
+                            myInRange.Add(New KeyValuePair(Of Double, myBlowCurve)(myDist, myCrc))
                         End If
                     End If
                 Catch ex As System.Exception
@@ -1176,7 +1176,7 @@ Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
             ' Sorted by ascending distance (a stable sort, so ties keep their order), this
             ' takes the Count nearest markers. Fewer are returned when fewer qualify. An empty
             ' list means no marker is in range.
-            Dim myByDist = SortedList.OrderBy(Function(kv) kv.Key).ToList()
+            Dim myByDist = myInRange.OrderBy(Function(kv) kv.Key).ToList()
             For i = 0 To myByDist.Count - 1
                 getClosestCurves.Add(myByDist(i).Value)
                 If i = Count - 1 Then Exit For
