@@ -223,7 +223,7 @@ End Property
                 'Get the grid object and insert it to all point
                 Dim GridBlRef As Teigha.DatabaseServices.ObjectId = getGridObject(TrAct, Space)
                 If GridBlRef.IsValid AndAlso Not GridBlRef.IsErased Then
-                    Dim GridGridBlRefObj As Teigha.DatabaseServices.BlockReference = TrAct.GetObject(GridBlRef, OpenMode.ForRead)
+                    Dim GridBlRefObj As Teigha.DatabaseServices.BlockReference = TrAct.GetObject(GridBlRef, OpenMode.ForRead)
 
                     ' loopCount only advances for inserted markers, so IDs run from 0 to n-1
                     ' with no gaps for skipped or outside points.
@@ -249,9 +249,9 @@ End Property
                         End If
                     Next
 
-                    If Not GridGridBlRefObj Is Nothing AndAlso Not GridGridBlRefObj.IsErased Then
-                        GridGridBlRefObj.Erase()
-                        GridGridBlRefObj = Nothing
+                    If Not GridBlRefObj Is Nothing AndAlso Not GridBlRefObj.IsErased Then
+                        GridBlRefObj.Erase()
+                        GridBlRefObj = Nothing
                     End If
                 Else
                     ' Returning False here skips the commit, so nothing from this run stays in

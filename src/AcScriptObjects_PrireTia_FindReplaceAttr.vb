@@ -351,7 +351,7 @@ Public Class AcScriptObjects_PrireTia_FindReplaceAttr
       Dim myXLimit As Integer = Sheet.Dimension.End.Column
       For myX As Integer = 1 To myXLimit
         ' Convert.ToString turns an empty header cell into "", which matches no non-empty prefix.
-        Dim myStr As String = Convert.ToString(CType(Sheet.Cells(1, myX), ExcelRangeBase).Value).ToUpper
+        Dim myStr As String = Convert.ToString(Sheet.Cells(1, myX).Value).ToUpper
 
         ' Headers are matched by prefix with Like on uppercased text, so "Such_Attribut_2" counts
         ' as a search attribute column; characters such as ?, # or [ in a configured name act as
