@@ -171,7 +171,7 @@ Imports System.Reflection.Emit
                     xlPackage = New ExcelPackage(New FileInfo(pFilePath))
 
                     ' The sheet is looked up by name. If no sheet has that name, xlWorksheet
-                    ' stays Nothing and the run reports it at 441.
+                    ' stays Nothing and the run reports the missing sheet below.
                     xlWorksheet = xlPackage.Workbook.Worksheets(pSheetName)
 
                 Catch ex As Exception
@@ -229,7 +229,7 @@ Imports System.Reflection.Emit
                         Dim tRowsWithErrors As New List(Of Integer)
 
                         ' tError is shared across rows and must be cleared once the row is
-                        ' handled (see 398). Otherwise every later row would be treated as
+                        ' handled. Otherwise every later row would be treated as
                         ' failed.
                         Dim tError As Boolean = False
                         'analyse each row
@@ -273,7 +273,7 @@ Imports System.Reflection.Emit
                                 Dim tXRefDB As New Database(False, True)
                                 Try
                                     ' FileShare.Read lets the drawing be read while other
-                                    ' readers have it open. The exception at 265 is expected
+                                    ' readers have it open. An exception here is expected
                                     ' when it is open for writing.
                                     tXRefDB.ReadDwgFile(IO.Path.Combine(tRowSourcePath, tRowSourceFile), IO.FileShare.Read, True, "")
                                 Catch ex2 As Exception
@@ -318,7 +318,7 @@ Imports System.Reflection.Emit
                                     Dim tBlocksCol As New ObjectIdCollection
 
                                     ' This list stays empty unless pAlwaysIncludeXRefs is set,
-                                    ' so the xref check at 327 can only match in that mode.
+                                    ' so the xref check in the loop below can only match in that mode.
                                     Dim tRowXRefsIDs As New List(Of String)
 
                                     'only in importMode Always = True add the XRef files to the collection of blocks to copy and skip blocks with same name
@@ -448,7 +448,7 @@ Imports System.Reflection.Emit
                                 tRowsWithErrors.Add(tY)
 
                                 ' With AbortOnError set, the rows already exported stay on
-                                ' disk and no failed-row summary is shown (see 429).
+                                ' disk and no failed-row summary is shown.
                                 If AbortOnError Then
                                     If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
                                         TORTERIOMessaging.MessageAdd2("Fehler in Zeile " & CStr(tY) & ". Funktion abgebrochen")
@@ -649,22 +649,22 @@ Imports System.Reflection.Emit
         If Not tXPosValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tXPosValue.ToString.Trim) Then
             ' Double.TryParse uses the current culture; non-numeric text marks only this row
             ' as failed.
-            If Not Double.TryParse(CStr(tXPosValue.ToString.Trim), XPos) Then tResult = False
+            If Not Double.TryParse(tXPosValue.ToString.Trim, XPos) Then tResult = False
         Else
             tResult = False
         End If
         If Not tYPosValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tYPosValue.ToString.Trim) Then
-            If Not Double.TryParse(CStr(tYPosValue.ToString.Trim), YPos) Then tResult = False
+            If Not Double.TryParse(tYPosValue.ToString.Trim, YPos) Then tResult = False
         Else
             tResult = False
         End If
         If Not tXScaleValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tXScaleValue.ToString.Trim) Then
-            If Not Double.TryParse(CStr(tXScaleValue.ToString.Trim), XScale) Then tResult = False
+            If Not Double.TryParse(tXScaleValue.ToString.Trim, XScale) Then tResult = False
         Else
             tResult = False
         End If
         If Not tYScaleValue Is Nothing AndAlso Not String.IsNullOrWhiteSpace(tYScaleValue.ToString.Trim) Then
-            If Not Double.TryParse(CStr(tYScaleValue.ToString.Trim), YScale) Then tResult = False
+            If Not Double.TryParse(tYScaleValue.ToString.Trim, YScale) Then tResult = False
         Else
             tResult = False
         End If
