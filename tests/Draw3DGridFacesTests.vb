@@ -32,7 +32,7 @@ Public Class Draw3DGridFacesTests
         Next
     End Sub
 
-    ''' <summary>The issue's try: contours every 0.2, joined across cells, straightened, majors (multiples of 1) on their own layer.</summary>
+    ''' <summary>Contours every 0.2, joined across cells, straightened, majors (multiples of 1) on their own layer.</summary>
     <Fact>
     Public Sub CboxContoursLieAtTheirLevelsJoinedAndStraight()
         Dim path = NewPath(".dwg")
@@ -69,7 +69,7 @@ Public Class Draw3DGridFacesTests
     End Sub
 
     ''' <summary>
-    ''' The issue's valley: a 6 x 6 grid (nodes 1 to 5), circle markers at Z = 0.05 + 0.5 |x + y - 6|. Run twice on the
+    ''' A valley: a 6 x 6 grid (nodes 1 to 5), circle markers at Z = 0.05 + 0.5 |x + y - 6|. Run twice on the
     ''' grid, style 1 splits the valley cells along x + y = 6 and style 2 starts those quads on it: no triangle v0 v1 v2
     ''' or v0 v2 v3 of a face has corners on both sides of the valley.
     ''' </summary>

@@ -16,7 +16,7 @@ Public Class GridAdjustTests
         Return doc
     End Function
 
-    ''' <summary>Z of the Display grid marker at the node (x, y).</summary>
+    ''' <summary>The Display grid marker at the node (x, y).</summary>
     Private Shared Function NodeRef(db As Database, x As Double, y As Double) As BlockReference
         Return ModelSpace(db).OfType(Of BlockReference)().Single(Function(r) r.Layer = "CBoxRasterBlock" AndAlso Math.Abs(r.Position.X - x) < 0.001 AndAlso Math.Abs(r.Position.Y - y) < 0.001)
     End Function
@@ -36,7 +36,7 @@ Public Class GridAdjustTests
         Assert.True(New AcScriptObjects_PrireTia_DisplayGrid().displayGrid(doc))
     End Sub
 
-    ''' <summary>The issue's try: three circles at depths -1, -2 and -3; nodes inside a circle take its depth, colours run yellow (highest) to red (deepest).</summary>
+    ''' <summary>Three circles at depths -1, -2 and -3; nodes inside a circle take its depth, colours run yellow (highest) to red (deepest).</summary>
     <Fact>
     Public Sub CboxHeightsFollowTheMarkers()
         Dim path = NewPath(".dwg")
