@@ -106,8 +106,8 @@ Namespace Teigha.DatabaseServices
         ''' in Volume state clipped to the section line and the heights; the other kinds stay empty.
         ''' An entity that is not a planar-faced body throws.
         ''' </summary>
-        Public Sub GenerateSectionGeometry(pEnt As Entity, ByRef pIntBoundaryEnts As Array, ByRef pIntFillEnts As Array, ByRef pBackgroudEnts As Array,
-                                           ByRef pForegroudEnts As Array, ByRef pCurveTangencyEnts As Array)
+        Public Sub GenerateSectionGeometry(pEnt As Entity, ByRef pIntBoundaryEnts As Array, ByRef pIntFillEnts As Array, ByRef pBackgroundEnts As Array,
+                                           ByRef pForegroundEnts As Array, ByRef pCurveTangencyEnts As Array)
             Dim body As FacetedEntity = TryCast(pEnt, FacetedEntity)
             If body Is Nothing Then Throw New InvalidOperationException("eNotApplicable")
             Dim o As Point3d = mVertices(0)
@@ -189,8 +189,8 @@ Namespace Teigha.DatabaseServices
             End If
             pIntBoundaryEnts = boundary.ToArray()
             pIntFillEnts = fill.ToArray()
-            pBackgroudEnts = New Entity() {}
-            pForegroudEnts = New Entity() {}
+            pBackgroundEnts = New Entity() {}
+            pForegroundEnts = New Entity() {}
             pCurveTangencyEnts = New Entity() {}
         End Sub
 
