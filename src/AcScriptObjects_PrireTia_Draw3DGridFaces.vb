@@ -580,12 +580,10 @@ Imports TORTERIO.CBox.AcScriptObjects_PrireTia_CreateGrid
     ''' </summary>
     Private Function smallestAng(ByVal List As List(Of KeyValuePair(Of Integer, Double)), ByVal minAngle As Double) As KeyValuePair(Of Integer, Double)
         Dim ReturnValue As New KeyValuePair(Of Integer, Double)
-        Dim SmallestValue As New KeyValuePair(Of Integer, Double)
         For Each tval As KeyValuePair(Of Integer, Double) In List
             If tval.Value < minAngle Then
             Else
-                SmallestValue = tval
-                ReturnValue = SmallestValue
+                ReturnValue = tval
                 Exit For
             End If
         Next
